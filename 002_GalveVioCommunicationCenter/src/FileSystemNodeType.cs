@@ -1,0 +1,12 @@
+namespace GalveVio.CommunicationCenter
+{
+    /// <summary>
+    /// Kind of a remote file system entry.
+    /// </summary>
+    public enum FileSystemNodeType
+    {
+        Dir,
+        File,
+        Link
+    }
+}

@@ -1,0 +1,105 @@
+Imports GalveVio.VSBridgePackage.ToolWindows.ConsoleWindow
+Imports NLog
+
+''' <summary>
+''' Two background threads pump console window input to the remote shell and shell output back to
+''' the window until Stop clears _Alive.
+''' </summary>
+Class ConsoleRedirector
+    Private Const _bufferSize As Integer = 2048
+    Private _Consolehell As GalveVio.CommunicationCenter.IDorratecShell
+    Private _stdinThread As Threading.Thread
+    Private _stdoutThread As Threading.Thread
+    Private _consoleWindow As IVSBConsole
+    Private _Alive As Boolean = True
+
+    Friend Sub New(ByVal consoleShell As GalveVio.CommunicationCenter.IDorratecShell, ByVal iConsole As IVSBConsole)
+        _Consolehell = consoleShell
+        _consoleWindow = iConsole
+        'Clean found the prompt from buffer.
+        _consoleWindow.Clean()
+        '///////////////////////////////////////////////////////////////////
+        'Start silent redirection
+        '///////////////////////////////////////////////////////////////////
+
+        _stdinThread = New System.Threading.Thread(AddressOf PumpStdIn)
+        ' Both threads start inside the constructor, so the window is cleaned before either pump
+        ' touches it.
+        _stdoutThread = New System.Threading.Thread(AddressOf PumpStdOut)
+        _stdinThread.Start()
+        _stdoutThread.Start()
+
+    End Sub
+    Friend Sub [Stop]()
+        ' Stop only clears the flag and frees the window; each loop ends when it next checks
+        ' _Alive.
+        _Alive = False
+        If _consoleWindow IsNot Nothing Then
+            _consoleWindow.Free()
+            _consoleWindow = Nothing
+        End If
+    End Sub
+    '///////////////////////////////////////////////////////////////////
+    'Read from Tool Windows and write to console
+    '///////////////////////////////////////////////////////////////////
+    Friend Sub PumpStdIn()
+
+        While _Alive
+            Try
+
+                Dim inputBytes = _consoleWindow.Read()
+
+                Dim sb As New System.Text.StringBuilder()
+                ' Encoding.Default is the system ANSI code page, so input is decoded with it
+                ' before being sent.
+                sb.Append(System.Text.Encoding.Default.GetString(inputBytes))
+
+                Dim input = sb.ToString()
+                ' Typed input is echoed into the window before it goes to the shell.
+                _consoleWindow.Write(inputBytes)
+                ' A failed write to the shell ends both pumps.
+                If _Consolehell.Write(input) = False Then
+                    [Stop]()
+                End If
+            Catch ex As Exception
+                LogManager.GetCurrentClassLogger.ErrorException("StdInRedirect: ", ex)
+                [Stop]()
+
+            End Try
+
+        End While
+
+    End Sub
+
+    Friend Sub PumpStdOut()
+        Dim _prompt = _Consolehell.GetPrompt()
+        ' The trailing "$" is stripped and the rest matched literally, so a prompt "user@host$"
+        ' makes every "user@host" in output become a new line and ">".
+        _prompt = _prompt.TrimEnd("$"c)
+        'SKIP the promt
+        Dim pattern = String.Format("(?:{0})", System.Text.RegularExpressions.Regex.Escape(_prompt))
+        Dim output As String
+
+        While _Alive
+            Try
+                ' A result of -1 means the shell stopped; any other result keeps pumping.
+                If _Consolehell.NonPromptReceive(output) <> -1 Then
+                    If output IsNot Nothing AndAlso output <> String.Empty Then
+                        output = System.Text.RegularExpressions.Regex.Replace(output, pattern, vbCrLf & ">")
+                        ' ASCIIEncoding turns characters above 127 into "?".
+                        Dim enc As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding()
+                        _consoleWindow.Write(enc.GetBytes(output))
+                    End If
+                Else
+                    [Stop]()
+                End If
+
+            Catch ex As Exception
+                LogManager.GetCurrentClassLogger.ErrorException("StdOutRedirect: ", ex)
+                [Stop]()
+            End Try
+        End While
+
+    End Sub
+
+End Class

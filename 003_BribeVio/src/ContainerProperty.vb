@@ -1,0 +1,51 @@
+Imports Microsoft.VisualStudio
+Imports Microsoft.VisualStudio.Debugger.Interop
+
+''' <summary>
+''' A property whose children are DebugProperty objects added through AddChild, not entries of
+''' VariableInfo.Child.
+''' </summary>
+Public Class ContainerProperty
+    Inherits DebugProperty
+
+    Protected _Childerns As New List(Of DebugProperty)
+    Friend Sub New(ByVal engine As BribeVio, ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal parent As DebugProperty, ByVal varInfo As VariableInfo, ByVal numOfChildren As Integer)
+        MyBase.New(engine, threadNum, frameNum, parent, varInfo, numOfChildren)
+    End Sub
+    Friend Sub New(ByVal engine As BribeVio, ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal pFullName As String, ByVal pName As String, ByVal pValue As String, ByVal pType As String, ByVal attrib As UInt64, ByVal bIsReadOnly As Boolean, ByVal parent As DebugProperty, ByVal numOfChildren As Integer)
+        MyBase.New(engine, threadNum, frameNum, pFullName, pName, pValue, pType, attrib, bIsReadOnly, parent, numOfChildren)
+    End Sub
+    Public Overrides Function EnumChildren(ByVal dwFields As UInt32, ByVal dwRadix As UInt32, ByRef guidFilter As Guid, ByVal dwAttribFilter As UInt64, ByVal pszNameFilter As String, ByVal dwTimeout As UInt32, ByRef ppEnum As Microsoft.VisualStudio.Debugger.Interop.IEnumDebugPropertyInfo2) As Integer
+        Dim result As Integer = VSConstants.S_FALSE
+        ppEnum = Nothing
+        If _Childerns.Count > 0 Then
+            Dim properties() As DEBUG_PROPERTY_INFO = New DEBUG_PROPERTY_INFO(_Childerns.Count - 1) {}
+
+            Dim infoCount As UInteger = 0
+            For Each c As DebugProperty In _Childerns
+                Dim infos(0) As DEBUG_PROPERTY_INFO
+                ' The return code is not checked. A child that fails keeps the default info
+                ' created here.
+                c.GetPropertyInfo(dwFields, dwRadix, dwTimeout, Nothing, 0, infos)
+                properties(infoCount) = infos(0)
+                infoCount += 1
+            Next
+            ' The count is _Childerns.Count, so every child appears, including any with default
+            ' info.
+            ppEnum = New EnumProperty(properties, _Childerns.Count)
+            result = VSConstants.S_OK
+        End If
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Expandability comes from the IsExpandable attribute set here. _NumOfChildern is left
+    ''' unchanged.
+    ''' </summary>
+    Friend Sub AddChild(ByVal child As DebugProperty)
+        _Childerns.Add(child)
+        child._Parent = Me
+        _VariableInformation.Attributes = _VariableInformation.Attributes Or DebugFlags.IsExpandable
+    End Sub
+
+End Class

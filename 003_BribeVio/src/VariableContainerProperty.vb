@@ -1,0 +1,74 @@
+Imports System.Collections.Generic
+Imports Microsoft.VisualStudio.Debugger.Interop
+Imports Microsoft.Win32
+Imports GlueProjectPackage
+
+
+''' <summary>
+''' Children are fetched from the remote debugger only when first enumerated and then cached.
+''' </summary>
+Public Class VariableContainerProperty
+    Inherits ContainerProperty
+
+    ''' <summary>
+    ''' Constructor function
+    ''' </summary>
+    ''' <param name="pFullName">If declared like: x=100 then set to "x". If we are expanding then set to "b.x"</param>
+    ''' <param name="pName">Name of Variable</param>
+    ''' <param name="pValue">Value of Variable</param>
+    ''' <param name="pType">Type of Variable</param>
+    ''' <param name="attrib">Attributes of the Variable</param>
+    ''' <param name="bIsReadOnly">Is the variable read Only</param>
+    Friend Sub New(ByVal engine As BribeVio, ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal pFullName As String, _
+                   ByVal pName As String, ByVal pValue As String, ByVal pType As String, _
+                   ByVal attrib As UInt64, ByVal bIsReadOnly As Boolean, _
+                   ByVal parent As DebugProperty, ByVal numOfChildren As Integer)
+
+        MyBase.New(engine, threadNum, frameNum, pFullName, pName, pValue, pType, attrib, bIsReadOnly, parent, numOfChildren)
+
+    End Sub
+    ''' <summary>
+    ''' Enumerate all childerns
+    ''' </summary>
+    Public Overrides Function EnumChildren(ByVal dwFields As UInteger, ByVal dwRadix As UInteger, ByRef guidFilter As Guid, ByVal dwAttribFilter As UInt64, ByVal pszNameFilter As String, ByVal dwTimeout As UInteger, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer
+        ' Returned on every path, even when no children exist and ppEnum stays Nothing.
+        Const EnumOK As Integer = 1
+
+        ppEnum = Nothing
+        Dim lst As List(Of DebugProperty)
+        ' A variable that has no children is asked again on each enumeration, since an empty cache
+        ' looks unfetched.
+        If _Childerns.Count = 0 Then
+            _Engine._Debugger.GetChildrens(_Engine, _ThreadNum, _FrameNum, _VariableInformation.FullName, _Parent, lst)
+            For Each item As DebugProperty In lst
+                Me.AddChild(item)
+            Next
+
+        End If
+
+        If _Childerns.Count > 0 Then
+
+            ' The bound is an upper index, so Count - 1 allocates exactly Count entries.
+            Dim outchildren(_Childerns.Count - 1) As DEBUG_PROPERTY_INFO
+
+            'enumerate the childers
+            Dim count As UInteger = 0
+            For Each ch As DebugProperty In _Childerns
+
+                ' GetPropertyInfo fills its result through an array, so a one-element array is
+                ' passed per child.
+                Dim childInfoPtr(0) As DEBUG_PROPERTY_INFO
+
+                'get info about this property
+                ch.GetPropertyInfo(dwFields, dwRadix, dwTimeout, Nothing, 0, childInfoPtr)
+                outchildren(count) = childInfoPtr(0)
+                count += 1
+            Next
+
+            ppEnum = New EnumProperty(outchildren, _Childerns.Count)
+
+        End If
+        Return EnumOK
+    End Function
+
+End Class

@@ -1,0 +1,9 @@
+namespace VSBridgeProjectWizard
+{
+    public interface IWizardPanel
+    {
+        bool ValidateInputData();
+
+        UserInputForm UserInputForm { get; set; }
+    }
+}
