@@ -9,4 +9,16 @@ namespace GalveVio.CommunicationCenter
         File,
         Link
     }
+
+    public static class LsEntryExtensions
+    {
+        public static FileSystemNodeType GetNodeType(this Tamir.SharpSsh.jsch.ChannelSftp.LsEntry entry)
+        {
+            if (entry.getAttrs().isLink())
+            {
+                return FileSystemNodeType.Link;
+            }
+            return entry.getAttrs().isDir() ? FileSystemNodeType.Dir : FileSystemNodeType.File;
+        }
+    }
 }

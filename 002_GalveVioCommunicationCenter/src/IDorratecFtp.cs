@@ -20,5 +20,13 @@ namespace GalveVio.CommunicationCenter
         bool Rm(string file);
         bool IsConnected();
         bool Pwd(out string currentDir);
+        /// <summary>
+        /// Copies a remote file, or a folder with all its contents, into a local folder.
+        /// </summary>
+        bool TransferToHost(string remoteFullPath, FileSystemNodeType nodeType, string localFolder);
+        /// <summary>
+        /// Copies a local folder with all its contents into a remote folder.
+        /// </summary>
+        bool TransferFromHost(string localFolder, string remoteFullPath);
     }
 }

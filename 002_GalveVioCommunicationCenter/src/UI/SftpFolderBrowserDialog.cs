@@ -53,7 +53,7 @@ namespace GalveVio.CommunicationCenter.UI
                 var item = (FileSystemNodeListViewItem)_lstFileSystemNodes.SelectedItems[0];
                 var fileSystemNode = item.FileSystemNode;
                 // A selected file leaves isValid false, so the warning is shown.
-                if (fileSystemNode.FileSystemNodeType == FileSystemNodeType.Directory)
+                if (fileSystemNode.FileSystemNodeType == FileSystemNodeType.Dir)
                 {
                     Path = fileSystemNode.Path;
                     FileName = "";

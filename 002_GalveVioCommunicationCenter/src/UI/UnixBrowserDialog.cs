@@ -870,8 +870,8 @@ namespace GalveVio.CommunicationCenter.UI
 
         /// <summary>
         /// Returning true keeps Enter from reaching the AcceptButton and keeps Tab from moving
-        /// focus. Enter navigates to the typed path and closes the dropdown (wParam 0). The first
-        /// Tab opens the dropdown (wParam 1); later Tabs move to the next item and stop at the
+        /// focus. Enter navigates to the typed path and closes the dropdown. The first
+        /// Tab opens the dropdown; later Tabs move to the next item and stop at the
         /// last.
         /// </summary>
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
@@ -879,14 +879,13 @@ namespace GalveVio.CommunicationCenter.UI
             if (keyData == Keys.Enter  && _cmbPath.Focused)
             {
                 GotoPath(_cmbPath.Text);
-                var res = _cmbPath.Handle;
-                SendMessage(res.ToInt32(), CB_SHOWDROPDOWN, 0, IntPtr.Zero);
+                _cmbPath.DroppedDown = false;
                 return true; // indicate that you handled this keystroke
             }
 
             if (keyData == Keys.Tab && _cmbPath.Focused && !_isCmbDropedDown)
             {
-                SendMessage(_cmbPath.Handle.ToInt32(), CB_SHOWDROPDOWN, 1, IntPtr.Zero);
+                _cmbPath.DroppedDown = true;
                 return true; // indicate that you handled this keystroke
             }
 
