@@ -65,14 +65,14 @@ namespace GalveVio.VSBridgePackage
             execShell.Clear();
             consoleShell.Clear();
 
-            _ConsoleInterface.Show();
-            _Console = new ConsoleRedirect(consoleShell, _ConsoleInterface);
-
             // Set output link for program
             string devTTY;
             // Both redirections below point at this tty, so program output appears on consoleShell
-            // rather than on execShell.
+            // rather than on execShell. It is asked before the console starts reading that shell.
             BashShellUtill.GetTTY(consoleShell, out devTTY);
+
+            _ConsoleInterface.Show();
+            _Console = new ConsoleRedirect(consoleShell, _ConsoleInterface);
 
             // Build Run command
             String command = "cd " + _WorkingDir;
@@ -91,7 +91,7 @@ namespace GalveVio.VSBridgePackage
             command = command + " > " + devTTY;
             command = command + " < " + devTTY;
             // No receive loop follows, so Execute returns without waiting for the program to exit.
-            execShell.Send(command);
+            hr = execShell.Send(command) ? VSConstants.S_OK : VSConstants.E_FAIL;
 
             return hr;
         }

@@ -27,6 +27,11 @@ namespace GalveVio.VSBridgePackage
         {
         }
 
+        public void Dispose()
+        {
+            vsproject = null;
+        }
+
         #region IVSMDCodeDomProvider Members
 
         /// <summary>
