@@ -1,6 +1,6 @@
 #!/bin/bash
 # Start: the Visual Studio stand-in, with the extension's parts, in a virtual X display (or on
-# $DISPLAY when one is set). Type "help" at its prompt for the commands.
+# $DISPLAY when one is set). An unknown word at its prompt lists the commands.
 set -e
 cd "$(dirname "$0")"
 export VSB_HOST=${VSB_HOST:-127.0.0.1} VSB_USER=${VSB_USER:-vsbtest} VSB_PASSWORD=${VSB_PASSWORD:-vsbtest-Pass1}

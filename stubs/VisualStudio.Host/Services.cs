@@ -113,11 +113,33 @@ namespace VisualStudio.Host
 
         public int LaunchDebugTargets(uint cTargets, IntPtr rgDebugTargetInfo)
         {
-            var info = (VsDebugTargetInfo)Marshal.PtrToStructure(rgDebugTargetInfo, typeof(VsDebugTargetInfo));
+            // Mono's PtrToStructure cannot convert the BSTR fields, so they are read one by one.
+            var info = new VsDebugTargetInfo
+            {
+                grfLaunch = (uint)Marshal.ReadInt32(rgDebugTargetInfo, Offset("grfLaunch")),
+                bstrExe = Bstr(rgDebugTargetInfo, "bstrExe"),
+                bstrArg = Bstr(rgDebugTargetInfo, "bstrArg"),
+                bstrCurDir = Bstr(rgDebugTargetInfo, "bstrCurDir"),
+                bstrOptions = Bstr(rgDebugTargetInfo, "bstrOptions"),
+                bstrPortName = Bstr(rgDebugTargetInfo, "bstrPortName"),
+                bstrRemoteMachine = Bstr(rgDebugTargetInfo, "bstrRemoteMachine"),
+                clsidCustom = (Guid)Marshal.PtrToStructure(rgDebugTargetInfo + Offset("clsidCustom"), typeof(Guid)),
+                clsidPortSupplier = (Guid)Marshal.PtrToStructure(rgDebugTargetInfo + Offset("clsidPortSupplier"), typeof(Guid)),
+            };
             Console.WriteLine("[vs] LaunchDebugTargets exe={0} args={1} dir={2} port={3} engine={4} portsupplier={5}",
                 info.bstrExe, info.bstrArg, info.bstrCurDir, info.bstrPortName, info.clsidCustom, info.clsidPortSupplier);
             Console.WriteLine("[vs]   options=" + info.bstrOptions);
             return Launch == null ? VSConstants.S_OK : Launch(info);
+        }
+
+        private static int Offset(string field)
+        {
+            return (int)Marshal.OffsetOf(typeof(VsDebugTargetInfo), field);
+        }
+
+        private static string Bstr(IntPtr info, string field)
+        {
+            return Marshal.PtrToStringBSTR(Marshal.ReadIntPtr(info, Offset(field)));
         }
 
         public int GetMode(DBGMODE[] pdbgmode) { return VSConstants.E_NOTIMPL; }
