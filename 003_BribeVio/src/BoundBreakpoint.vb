@@ -10,11 +10,11 @@ Friend Class BoundBreakpoint
 
   Friend _PendingBreakpoint As PendingBreakpoint
   Private _BreakpointResolution As BreakpointResolution
-  Private _Engine As BribeVio.BribeVio
+  Private _Engine As BribeVio
   Private _Enabled As Boolean
   Private _Deleted As Boolean
 
-  Friend Sub New(engine As BribeVio.BribeVio, pendingBreakpoint As PendingBreakpoint, breakpointResolution As BreakpointResolution)
+  Friend Sub New(engine As BribeVio, pendingBreakpoint As PendingBreakpoint, breakpointResolution As BreakpointResolution)
     _Engine = engine
     _PendingBreakpoint = pendingBreakpoint
     _BreakpointResolution = breakpointResolution
@@ -92,15 +92,15 @@ Friend Class BoundBreakpoint
   ''' <summary>
   ''' The three branches cover every case, so pState never stays 0.
   ''' </summary>
-  Public Function GetState(<Out> ByRef pState As UInteger) As Integer Implements IDebugBoundBreakpoint2.GetState
-    pState = 0
+  Public Function GetState(pState() As enum_BP_STATE) As Integer Implements IDebugBoundBreakpoint2.GetState
+    pState(0) = 0
 
     If _Deleted Then
-      pState = enum_BP_STATE.BPS_DELETED
+      pState(0) = enum_BP_STATE.BPS_DELETED
     ElseIf _Enabled Then
-      pState = enum_BP_STATE.BPS_ENABLED
+      pState(0) = enum_BP_STATE.BPS_ENABLED
     ElseIf Not _Enabled Then
-      pState = enum_BP_STATE.BPS_DISABLED
+      pState(0) = enum_BP_STATE.BPS_DISABLED
     End If
 
     Return 0
@@ -137,7 +137,7 @@ Friend Class BoundBreakpoint
 
     Dim unixBreakpointNumber As Integer
     If _Engine._BreakpointManager.TryGetNumber(Me, unixBreakpointNumber) Then
-      _Engine._Debugger.SetIgnoreCount(unixBreakpointNumber, bpPassCount)
+      _Engine._Debugger.SetPassCount(unixBreakpointNumber, bpPassCount)
       hr = 0
     End If
     Return hr

@@ -6,7 +6,7 @@ Imports Microsoft.VisualStudio.Debugger.Interop
 ''' numbers.
 ''' </summary>
 Friend Class BreakpointManager
-  Private Property _Engine As BribeVio.BribeVio
+  Private Property _Engine As BribeVio
 
   Private _PendingBpList As New List(Of PendingBreakpoint)
   Private _UnixBreakpointNumberToPendingBP As New Dictionary(Of Integer, PendingBreakpoint)
@@ -18,7 +18,7 @@ Friend Class BreakpointManager
   Private _UnixBreakpointNumberToBoundBP As New Dictionary(Of Integer, BoundBreakpoint)
   Private _BoundBPToUnixBreakpointNumber As New Dictionary(Of BoundBreakpoint, Integer)
 
-  Friend Sub New(engine As BribeVio.BribeVio)
+  Friend Sub New(engine As BribeVio)
     _Engine = engine
   End Sub
 

@@ -23,8 +23,8 @@ Friend Class BreakpointResolution
     m_Process = process
   End Sub
 
-  Public Function GetBreakpointType(<Out> ByRef pBPType As UInteger) As Integer Implements IDebugBreakpointResolution2.GetBreakpointType
-    pBPType = enum_BP_TYPE.BPT_CODE
+  Public Function GetBreakpointType(pBPType() As enum_BP_TYPE) As Integer Implements IDebugBreakpointResolution2.GetBreakpointType
+    pBPType(0) = enum_BP_TYPE.BPT_CODE
     Return 0
   End Function
 
@@ -33,7 +33,7 @@ Friend Class BreakpointResolution
   ''' at least one element is required. E_FAIL is returned only when neither location nor program
   ''' was requested.
   ''' </summary>
-  Public Function GetResolutionInfo(dwFields As UInteger, pBPResolutionInfo() As BP_RESOLUTION_INFO) As Integer Implements IDebugBreakpointResolution2.GetResolutionInfo
+  Public Function GetResolutionInfo(dwFields As enum_BPRESI_FIELDS, pBPResolutionInfo() As BP_RESOLUTION_INFO) As Integer Implements IDebugBreakpointResolution2.GetResolutionInfo
     Dim hr As Integer = &H80004005
 
     If (dwFields And enum_BPRESI_FIELDS.BPRESI_BPRESLOCATION) <> 0 Then

@@ -144,7 +144,7 @@ Public Class BribeVio
                 ' kept, so disk use stays near three files of about 2 MB each.
                 target.ArchiveAboveSize = 2 * 1024 * 1024
                 target.MaxArchiveFiles = 2
-                target.ArchiveNumbering = Targets.FileTarget.ArchiveNumberingMode.Rolling
+                target.ArchiveNumbering = Targets.ArchiveNumberingMode.Rolling
                 target.FileName = logFile
                 myConfig.AddTarget("file", target)
                 rule = New Config.LoggingRule("*", NLog.LogLevel.Debug, target)
@@ -198,7 +198,7 @@ Public Class BribeVio
     ''' <param name="celtPrograms">Number of elements in rgpPrograms and rgpProgramNodes.</param>
     ''' <returns>S_OK if the engine is attaching to the program, an error code if it is not.</returns>
     Public Function Attach(rgpPrograms As IDebugProgram2(), rgpProgramNodes As IDebugProgramNode2(), celtPrograms As UInteger, pCallback As IDebugEventCallback2,
-        dwReason As UInteger) As Integer Implements IDebugEngine2.Attach
+        dwReason As enum_ATTACH_REASON) As Integer Implements IDebugEngine2.Attach
         Dim result As Integer = VSConstants.E_FAIL
 
         Utils.Message("ATTACH!")
@@ -435,7 +435,7 @@ Public Class BribeVio
     ''' <param name="ppProcess">Receives the new process.</param>
     ''' <returns>S_OK if the process is successfully launched, an error code if it fails.</returns>
     Public Function LaunchSuspended(pszServer As String, pPort As IDebugPort2, pszExe As String, pszArgs As String, pszDir As String, bstrEnv As String,
-        pszOptions As String, dwLaunchFlags As UInteger, hStdInput As UInteger, hStdOutput As UInteger, hStdError As UInteger,
+        pszOptions As String, dwLaunchFlags As enum_LAUNCH_FLAGS, hStdInput As UInteger, hStdOutput As UInteger, hStdError As UInteger,
         pCallback As IDebugEventCallback2, ByRef ppProcess As IDebugProcess2) As Integer Implements IDebugEngineLaunch2.LaunchSuspended
 
         Dim result As Integer = VSConstants.E_FAIL
@@ -450,7 +450,7 @@ Public Class BribeVio
         Dim targetPort As Port = CType(pPort, Port)
         ' Nothing starts remotely here; the remote program is started in Attach with reason 1
         ' through _Debugger.Run.
-        Me.Process = New DebugProcess(targetPort, pszExe, pszDir, pszArgs, bstrEnv, _host, _user)
+        Me.Process = New DebugProcess(targetPort, pszExe, pszDir, pszArgs, bstrEnv, _user, _host)
         ppProcess = Me.Process
         ' Always reports success once the process object exists.
         result = VSConstants.S_OK

@@ -15,7 +15,7 @@ Public Class ContainerProperty
     Friend Sub New(ByVal engine As BribeVio, ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal pFullName As String, ByVal pName As String, ByVal pValue As String, ByVal pType As String, ByVal attrib As UInt64, ByVal bIsReadOnly As Boolean, ByVal parent As DebugProperty, ByVal numOfChildren As Integer)
         MyBase.New(engine, threadNum, frameNum, pFullName, pName, pValue, pType, attrib, bIsReadOnly, parent, numOfChildren)
     End Sub
-    Public Overrides Function EnumChildren(ByVal dwFields As UInt32, ByVal dwRadix As UInt32, ByRef guidFilter As Guid, ByVal dwAttribFilter As UInt64, ByVal pszNameFilter As String, ByVal dwTimeout As UInt32, ByRef ppEnum As Microsoft.VisualStudio.Debugger.Interop.IEnumDebugPropertyInfo2) As Integer
+    Public Overrides Function EnumChildren(ByVal dwFields As enum_DEBUGPROP_INFO_FLAGS, ByVal dwRadix As UInt32, ByRef guidFilter As Guid, ByVal dwAttribFilter As enum_DBG_ATTRIB_FLAGS, ByVal pszNameFilter As String, ByVal dwTimeout As UInt32, ByRef ppEnum As Microsoft.VisualStudio.Debugger.Interop.IEnumDebugPropertyInfo2) As Integer
         Dim result As Integer = VSConstants.S_FALSE
         ppEnum = Nothing
         If _Childerns.Count > 0 Then

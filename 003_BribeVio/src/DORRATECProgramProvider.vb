@@ -9,17 +9,17 @@ Imports System.Runtime.InteropServices
 Public Class DORRATECProgramProvider
   Implements IDebugProgramProvider2
 
-  Public Function GetProviderProcessData(Flags As UInteger, pPort As IDebugDefaultPort2, ProcessId As AD_PROCESS_ID, EngineFilter As CONST_GUID_ARRAY, pProcess() As PROVIDER_PROCESS_DATA) As Integer Implements IDebugProgramProvider2.GetProviderProcessData
+  Public Function GetProviderProcessData(Flags As enum_PROVIDER_FLAGS, pPort As IDebugDefaultPort2, ProcessId As AD_PROCESS_ID, EngineFilter As CONST_GUID_ARRAY, pProcess() As PROVIDER_PROCESS_DATA) As Integer Implements IDebugProgramProvider2.GetProviderProcessData
     Return &H80004001
   End Function
 
-  Public Function GetProviderProgramNode(Flags As UInteger, pPort As IDebugDefaultPort2, ProcessId As AD_PROCESS_ID, ByRef guidEngine As Guid, programId As ULong, <Out()> ByRef ppProgramNode As IDebugProgramNode2) As Integer Implements IDebugProgramProvider2.GetProviderProgramNode
+  Public Function GetProviderProgramNode(Flags As enum_PROVIDER_FLAGS, pPort As IDebugDefaultPort2, ProcessId As AD_PROCESS_ID, ByRef guidEngine As Guid, programId As ULong, <Out()> ByRef ppProgramNode As IDebugProgramNode2) As Integer Implements IDebugProgramProvider2.GetProviderProgramNode
     ' The out parameter is set to Nothing so it is defined on the E_NOTIMPL return.
     ppProgramNode = Nothing
     Return &H80004001
   End Function
 
-  Public Function WatchForProviderEvents(Flags As UInteger, pPort As IDebugDefaultPort2, ProcessId As AD_PROCESS_ID, EngineFilter As CONST_GUID_ARRAY, ByRef guidLaunchingEngine As Guid, pEventCallback As IDebugPortNotify2) As Integer Implements IDebugProgramProvider2.WatchForProviderEvents
+  Public Function WatchForProviderEvents(Flags As enum_PROVIDER_FLAGS, pPort As IDebugDefaultPort2, ProcessId As AD_PROCESS_ID, EngineFilter As CONST_GUID_ARRAY, ByRef guidLaunchingEngine As Guid, pEventCallback As IDebugPortNotify2) As Integer Implements IDebugProgramProvider2.WatchForProviderEvents
     Return &H80004001
   End Function
 

@@ -15,13 +15,13 @@ Class DebugDocumentContext
     Private _BegPosition As TEXT_POSITION
     Private _EndPosition As TEXT_POSITION
     Private _Title As String
-    Private _memAddress As BribeVio.MemoryAddress
+    Private _memAddress As MemoryAddress
 
-    Friend Property _MemoryAddress() As BribeVio.MemoryAddress
+    Friend Property _MemoryAddress() As MemoryAddress
         Get
             Return _memAddress
         End Get
-        Private Set(ByVal value As BribeVio.MemoryAddress)
+        Private Set(ByVal value As MemoryAddress)
             _memAddress = value
         End Set
     End Property
@@ -47,10 +47,11 @@ Class DebugDocumentContext
             _EndPosition.dwColumn = 0
         End If
 
-        _MemoryAddress = New BribeVio.MemoryAddress(address)
+        _MemoryAddress = New MemoryAddress(address)
+        _MemoryAddress.SetDebugConext(Me)
     End Sub
 
-    Public Function Compare(ByVal cMode As UInteger, ByVal rgpDocContextSet() As IDebugDocumentContext2, ByVal dwDocContextSetLen As UInteger, ByRef pdwDocContext As UInteger) As Integer Implements IDebugDocumentContext2.Compare
+    Public Function Compare(ByVal cMode As enum_DOCCONTEXT_COMPARE, ByVal rgpDocContextSet() As IDebugDocumentContext2, ByVal dwDocContextSetLen As UInteger, ByRef pdwDocContext As UInteger) As Integer Implements IDebugDocumentContext2.Compare
         dwDocContextSetLen = 0
         ' Outputs are cleared before reporting that comparison is not supported.
         pdwDocContext = 0
@@ -61,13 +62,13 @@ Class DebugDocumentContext
         ppEnumCodeCxts = Nothing
         Try
             ' The only code context is the address given at construction.
-            Dim codeContexts(0) As BribeVio.MemoryAddress
+            Dim codeContexts(0) As MemoryAddress
             codeContexts(0) = _MemoryAddress
-            ppEnumCodeCxts = New BribeVio.EnumCodeContext(codeContexts)
+            ppEnumCodeCxts = New EnumCodeContext(codeContexts)
             Return S_OK
         Catch ex As Exception
             'trace error
-            Return BribeVio.Utils.UnexpectedException(ex)
+            Return Utils.UnexpectedException(ex)
 
         End Try
     End Function
@@ -84,7 +85,7 @@ Class DebugDocumentContext
         Return E_NOTIMPL
     End Function
 
-    Public Function GetName(ByVal gnType As UInteger, ByRef pbstrFileName As String) As Integer Implements IDebugDocumentContext2.GetName
+    Public Function GetName(ByVal gnType As enum_GETNAME_TYPE, ByRef pbstrFileName As String) As Integer Implements IDebugDocumentContext2.GetName
         Dim hr = E_FAIL
         pbstrFileName = Nothing
         Select Case gnType

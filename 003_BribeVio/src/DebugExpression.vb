@@ -14,10 +14,10 @@ Class DebugExpression
     Private Const E_FAIL As Integer = -2147467259
     Private Const E_NOTIMPL As Integer = -2147467263
 
-    Private _debugProperty As BribeVio.VariableContainerProperty
-    Private _engine As BribeVio.BribeVio
+    Private _debugProperty As VariableContainerProperty
+    Private _engine As BribeVio
 #Region "Constructor and destructor"
-    Friend Sub New(ByVal engine As BribeVio.BribeVio, ByVal debugProperty As BribeVio.VariableContainerProperty)
+    Friend Sub New(ByVal engine As BribeVio, ByVal debugProperty As VariableContainerProperty)
         _engine = engine
         _debugProperty = debugProperty
 
@@ -29,7 +29,7 @@ Class DebugExpression
     ''' Asynchronous evaluation function
     ''' </summary>
     ''' <remarks>Not supported</remarks>
-    Function EvaluateAsync(ByVal dwFlags As UInteger, ByVal pExprCallback As IDebugEventCallback2) As Integer Implements IDebugExpression2.EvaluateAsync
+    Function EvaluateAsync(ByVal dwFlags As enum_EVALFLAGS, ByVal pExprCallback As IDebugEventCallback2) As Integer Implements IDebugExpression2.EvaluateAsync
         ' Only synchronous evaluation is offered.
         Return E_NOTIMPL
     End Function
@@ -45,7 +45,7 @@ Class DebugExpression
     ''' to refresh the variable
     ''' </summary>
     ''' <returns>ppResult contains the updated value of the variable</returns>
-    Function EvaluateSync(ByVal dwFlags As UInteger, ByVal dwTimeout As UInteger, ByVal pExprCallback As IDebugEventCallback2, ByRef ppResult As IDebugProperty2) As Integer Implements IDebugExpression2.EvaluateSync
+    Function EvaluateSync(ByVal dwFlags As enum_EVALFLAGS, ByVal dwTimeout As UInteger, ByVal pExprCallback As IDebugEventCallback2, ByRef ppResult As IDebugProperty2) As Integer Implements IDebugExpression2.EvaluateSync
         Dim hrResult As Integer = E_FAIL
 
         ' Cleared first so every failed path returns Nothing with E_FAIL.
@@ -60,15 +60,15 @@ Class DebugExpression
         Dim newCode As String
         Dim nuOffChildern As Integer
         Dim errorCode As String
-        If _engine._Debugger.GetRuntimeValue(_debugProperty._ThreadNum, _debugProperty._FrameNum, value, newValue, newTypeName, _
+        ' EvaluateExpression gives the name, value and type in this order.
+        If _engine._Debugger.EvaluateExpression(_debugProperty._ThreadNum, _debugProperty._FrameNum, value, newValue, newTypeName, _
                                                  newCode, nuOffChildern, errorCode) Then
 
             ' On success the existing property is updated in place and returned itself, so holders
             ' of it see the new value, type and child count.
             _debugProperty._VariableInformation.FullName = newValue
-            _debugProperty._VariableInformation.VariableValue = newValue
-            _debugProperty._VariableInformation.VariableType = newTypeName
-            _debugProperty._VariableInformation.VariableCode = newCode
+            _debugProperty._VariableInformation.Value = newTypeName
+            _debugProperty._VariableInformation.Type = newCode
             _debugProperty._NumOfChildern = nuOffChildern
             ppResult = _debugProperty
             hrResult = S_OK

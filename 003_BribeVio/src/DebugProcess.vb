@@ -95,7 +95,7 @@ Public Class DebugProcess
 
 #Region "IDebugProcess2 interface"
 
-    Public Function GetInfo(ByVal Fields As UInteger, ByVal pProcessInfo() As PROCESS_INFO) As Integer Implements IDebugProcess2.GetInfo
+    Public Function GetInfo(ByVal Fields As enum_PROCESS_INFO_FIELDS, ByVal pProcessInfo() As PROCESS_INFO) As Integer Implements IDebugProcess2.GetInfo
         ' Fields is cleared first because the caller reads only members whose flag is set. Each
         ' block fills its member and then ORs in its flag. Asking for PIF_TITLE Or PIF_FLAGS
         ' returns exactly those two flags.
@@ -142,7 +142,7 @@ Public Class DebugProcess
         Return VSConstants.S_OK
     End Function
 
-    Public Function GetName(ByVal gnType As UInteger, ByRef pbstrName As String) As Integer Implements IDebugProcess2.GetName
+    Public Function GetName(ByVal gnType As enum_GETNAME_TYPE, ByRef pbstrName As String) As Integer Implements IDebugProcess2.GetName
         pbstrName = _Exec
         Return VSConstants.S_OK
     End Function
@@ -211,7 +211,7 @@ Public Class DebugProcess
 
     Public Function CauseBreak() As Integer Implements IDebugProcess2.CauseBreak, IDebugProgram2.CauseBreak, IDebugProgram3.CauseBreak
         ' Throws NullReferenceException while Engine is still Nothing.
-        Engine._Debugger.[Break]()
+        Engine._Debugger.Interrupt()
         Return VSConstants.S_OK
     End Function
 
@@ -231,7 +231,7 @@ Public Class DebugProcess
 
     Public Function ExecuteOnThread(ByVal t As IDebugThread2) As Integer Implements IDebugProgram3.ExecuteOnThread
         ' The thread argument is ignored; the whole program resumes, as in Continue.
-        Engine._Debugger.Execute()
+        Engine._Debugger.[Continue]()
         Return VSConstants.S_OK
     End Function
 
@@ -239,7 +239,7 @@ Public Class DebugProcess
     ' t is the thread to step
     ' u_kind is the kind of step to take.
     ' u_step is the unit of the step.
-    Public Function [Step](ByVal t As IDebugThread2, ByVal u_kind As UInteger, ByVal u_step As UInteger) As Integer Implements IDebugProgram2.[Step], IDebugProgram3.[Step]
+    Public Function [Step](ByVal t As IDebugThread2, ByVal u_kind As enum_STEPKIND, ByVal u_step As enum_STEPUNIT) As Integer Implements IDebugProgram2.[Step], IDebugProgram3.[Step]
         ' CType throws InvalidCastException if t is not a DebugThread.
         Dim frame As DebugThread = CType(t, DebugThread)
         Dim unit As enum_STEPUNIT = CType(u_step, enum_STEPUNIT)
@@ -254,7 +254,7 @@ Public Class DebugProcess
         End If
         Select Case kind
             Case enum_STEPKIND.STEP_INTO
-                Engine._Debugger.StepInto()
+                Engine._Debugger.StepIn()
             Case enum_STEPKIND.STEP_OVER
                 Engine._Debugger.StepOver()
             Case enum_STEPKIND.STEP_OUT
@@ -262,7 +262,7 @@ Public Class DebugProcess
             Case Else
                 ' The message box is modal and blocks this call until dismissed. Nothing reaches
                 ' the backend and S_FALSE is returned.
-                Windows.Forms.MessageBox.Show(ConfigKeys.MessageStepKind_Unknown, kind.ToString)
+                System.Windows.Forms.MessageBox.Show(ConfigKeys.MessageStepKind_Unknown, kind.ToString)
                 Return VSConstants.S_FALSE
         End Select
         Return VSConstants.S_OK
@@ -271,7 +271,7 @@ Public Class DebugProcess
 
 
     Public Function [Continue](ByVal t As IDebugThread2) As Integer Implements IDebugProgram2.[Continue], IDebugProgram3.[Continue]
-        Engine._Debugger.Execute()
+        Engine._Debugger.[Continue]()
         Return VSConstants.S_OK
     End Function
 #End Region
@@ -311,7 +311,7 @@ Public Class DebugProcess
         Return VSConstants.E_NOTIMPL
     End Function
 
-    Public Function GetDisassemblyStream(ByVal dwScope As UInteger, ByVal pCodeContext As IDebugCodeContext2, ByRef ppDisassemblyStream As IDebugDisassemblyStream2) As Integer Implements IDebugProgram2.GetDisassemblyStream, IDebugProgram3.GetDisassemblyStream
+    Public Function GetDisassemblyStream(ByVal dwScope As enum_DISASSEMBLY_STREAM_SCOPE, ByVal pCodeContext As IDebugCodeContext2, ByRef ppDisassemblyStream As IDebugDisassemblyStream2) As Integer Implements IDebugProgram2.GetDisassemblyStream, IDebugProgram3.GetDisassemblyStream
         ' pCodeContext must be a MemoryAddress or CType throws; dwScope is not used.
         ppDisassemblyStream = New DisassemblyStream(CType(pCodeContext, MemoryAddress), Engine)
         Return VSConstants.S_OK
@@ -332,7 +332,7 @@ Public Class DebugProcess
         Return VSConstants.S_OK
     End Function
 
-    Public Function WriteDump(ByVal DUMPTYPE As UInteger, ByVal pszDumpUrl As String) As Integer Implements IDebugProgram2.WriteDump, IDebugProgram3.WriteDump
+    Public Function WriteDump(ByVal DUMPTYPE As enum_DUMPTYPE, ByVal pszDumpUrl As String) As Integer Implements IDebugProgram2.WriteDump, IDebugProgram3.WriteDump
         Return VSConstants.E_NOTIMPL
     End Function
 #End Region
@@ -362,7 +362,7 @@ Public Class DebugProcess
         Return VSConstants.S_OK
     End Function
 
-    Public Function GetHostName(ByVal host_name_type As UInteger, ByRef process_name As String) As Integer Implements IDebugProgramNode2.GetHostName
+    Public Function GetHostName(ByVal host_name_type As enum_GETHOSTNAME_TYPE, ByRef process_name As String) As Integer Implements IDebugProgramNode2.GetHostName
         process_name = ConfigKeys.Host_Name
         Return VSConstants.S_OK
     End Function

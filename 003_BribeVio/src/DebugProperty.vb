@@ -68,7 +68,7 @@ Public Class DebugProperty
     ''' Children come from VariableInfo.Child. dwAttribFilter and pszNameFilter are not applied.
     ''' With no children this returns S_FALSE and a Nothing enumerator.
     ''' </summary>
-    Public Overridable Function EnumChildren(ByVal dwFields As UInt32, ByVal dwRadix As UInt32, ByRef guidFilter As Guid, ByVal dwAttribFilter As UInt64, ByVal pszNameFilter As String, ByVal dwTimeout As UInt32, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer Implements IDebugProperty2.EnumChildren
+    Public Overridable Function EnumChildren(ByVal dwFields As enum_DEBUGPROP_INFO_FLAGS, ByVal dwRadix As UInt32, ByRef guidFilter As Guid, ByVal dwAttribFilter As enum_DBG_ATTRIB_FLAGS, ByVal pszNameFilter As String, ByVal dwTimeout As UInt32, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer Implements IDebugProperty2.EnumChildren
         ppEnum = Nothing
         If _VariableInformation.Child.Count > 0 Then
 
@@ -152,7 +152,7 @@ Public Class DebugProperty
         Return result
     End Function
 
-    Public Overridable Function GetPropertyInfo(ByVal dwFields As UInt32, ByVal dwRadix As UInt32, ByVal dwTimeout As UInt32, ByVal rgpArgs() As IDebugReference2, ByVal dwArgCount As UInt32, ByVal pPropertyInfo() As DEBUG_PROPERTY_INFO) As Integer Implements IDebugProperty2.GetPropertyInfo
+    Public Overridable Function GetPropertyInfo(ByVal dwFields As enum_DEBUGPROP_INFO_FLAGS, ByVal dwRadix As UInt32, ByVal dwTimeout As UInt32, ByVal rgpArgs() As IDebugReference2, ByVal dwArgCount As UInt32, ByVal pPropertyInfo() As DEBUG_PROPERTY_INFO) As Integer Implements IDebugProperty2.GetPropertyInfo
         Dim result As Integer = VSConstants.E_FAIL
         pPropertyInfo(0) = New DEBUG_PROPERTY_INFO
         ' The argument array is not used. Only the first element of pPropertyInfo is filled.
@@ -186,7 +186,7 @@ Public Class DebugProperty
             ' The cached Value is overwritten before SetValue is sent. It is not restored if
             ' SetValue returns False.
             _VariableInformation.Value = pszValue
-            If _Engine._Debugger.SetValue(_VariableInformation.FullName, _VariableInformation.Value) Then
+            If _Engine._Debugger.SetVariable(_VariableInformation.FullName, _VariableInformation.Value) Then
                 result = VSConstants.S_OK
             Else
                 result = VSConstants.E_FAIL

@@ -61,7 +61,7 @@ Public Class DebugStackFrame
         Return result
     End Function
 
-    Public Function GetInfo(ByVal dwFieldSpec As UInt32, ByVal nRadix As UInt32, ByVal pFrameInfo() As FRAMEINFO) As Integer Implements IDebugStackFrame2.GetInfo
+    Public Function GetInfo(ByVal dwFieldSpec As enum_FRAMEINFO_FLAGS, ByVal nRadix As UInt32, ByVal pFrameInfo() As FRAMEINFO) As Integer Implements IDebugStackFrame2.GetInfo
         ' Only the first element of the caller's array is filled.
         SetFrameInfo(dwFieldSpec, pFrameInfo(0))
         Return VSConstants.S_OK
@@ -95,7 +95,7 @@ Public Class DebugStackFrame
     ''' StackFrameProperty is built on each call from the current _Locals and _Parameters, so the
     ''' result reflects the lists as they are at call time.
     ''' </summary>
-    Public Function EnumProperties(ByVal dwFields As UInt32, ByVal nRadix As UInt32, ByRef guidFilter As Guid, ByVal dwTimeout As UInt32, ByRef pcelt As UInt32, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer Implements IDebugStackFrame2.EnumProperties
+    Public Function EnumProperties(ByVal dwFields As enum_DEBUGPROP_INFO_FLAGS, ByVal nRadix As UInt32, ByRef guidFilter As Guid, ByVal dwTimeout As UInt32, ByRef pcelt As UInt32, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer Implements IDebugStackFrame2.EnumProperties
         Dim result As Integer = VSConstants.E_FAIL
         pcelt = 0
         ppEnum = Nothing
@@ -127,7 +127,7 @@ Public Class DebugStackFrame
         Return VSConstants.S_OK
     End Function
 
-    Public Function GetName(ByRef pbstrName As String) As Integer Implements IDebugStackFrame2.GetName
+    Public Function GetName(ByRef pbstrName As String) As Integer Implements IDebugStackFrame2.GetName, IDebugExpressionContext2.GetName
         pbstrName = FunctionName
         Return VSConstants.S_OK
     End Function
@@ -143,7 +143,7 @@ Public Class DebugStackFrame
     ''' the full name and the display name of a property with no value or type, not read-only and
     ''' with zero children. Evaluating it is left to DebugExpression.
     ''' </summary>
-    Public Function ParseText(ByVal pszCode As String, ByVal dwFlags As UInt32, ByVal nRadix As UInt32, ByRef ppExpr As IDebugExpression2, ByRef pbstrError As String, ByRef pichError As UInt32) As Integer Implements IDebugExpressionContext2.ParseText
+    Public Function ParseText(ByVal pszCode As String, ByVal dwFlags As enum_PARSEFLAGS, ByVal nRadix As UInt32, ByRef ppExpr As IDebugExpression2, ByRef pbstrError As String, ByRef pichError As UInt32) As Integer Implements IDebugExpressionContext2.ParseText
         Dim result As Integer = VSConstants.E_FAIL
         ppExpr = Nothing
         pbstrError = ""

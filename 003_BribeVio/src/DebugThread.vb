@@ -51,7 +51,7 @@ Public Class DebugThread : Implements IDebugThread2
 #End Region
 
 #Region "IDebugThread2 interface"
-    Public Function EnumFrameInfo(ByVal dwFieldSpec As UInteger, ByVal nRadix As UInteger, ByRef ppEnum As Microsoft.VisualStudio.Debugger.Interop.IEnumDebugFrameInfo2) As Integer Implements Microsoft.VisualStudio.Debugger.Interop.IDebugThread2.EnumFrameInfo
+    Public Function EnumFrameInfo(ByVal dwFieldSpec As enum_FRAMEINFO_FLAGS, ByVal nRadix As UInteger, ByRef ppEnum As Microsoft.VisualStudio.Debugger.Interop.IEnumDebugFrameInfo2) As Integer Implements Microsoft.VisualStudio.Debugger.Interop.IDebugThread2.EnumFrameInfo
         ' Frames are looked up by ThreadNumber, not ID; dwFieldSpec and nRadix are not used.
         Dim list As EnumStackFrames = New EnumStackFrames(Process, Me.ThreadNumber)
         ppEnum = list
@@ -100,7 +100,7 @@ Public Class DebugThread : Implements IDebugThread2
         Return VSConstants.E_NOTIMPL
     End Function
 
-    Public Function GetThreadProperties(ByVal dwFields As UInteger, ByVal ptp() As Microsoft.VisualStudio.Debugger.Interop.THREADPROPERTIES) As Integer Implements Microsoft.VisualStudio.Debugger.Interop.IDebugThread2.GetThreadProperties
+    Public Function GetThreadProperties(ByVal dwFields As enum_THREADPROPERTY_FIELDS, ByVal ptp() As Microsoft.VisualStudio.Debugger.Interop.THREADPROPERTIES) As Integer Implements Microsoft.VisualStudio.Debugger.Interop.IDebugThread2.GetThreadProperties
         Try
             ' A new struct starts with dwFields at 0, so only requested flags end up set.
             Dim props As New THREADPROPERTIES()
@@ -117,7 +117,7 @@ Public Class DebugThread : Implements IDebugThread2
 
             If (dwFields And enum_THREADPROPERTY_FIELDS.TPF_STATE) <> 0 Then
                 ' State is always reported as running.
-                props.dwThreadState = enum_THREADSTATE.TS_RUNNING
+                props.dwThreadState = enum_THREADSTATE.THREADSTATE_RUNNING
                 props.dwFields = props.dwFields Or enum_THREADPROPERTY_FIELDS.TPF_STATE
             End If
 
@@ -135,7 +135,7 @@ Public Class DebugThread : Implements IDebugThread2
                 Dim frame As DebugStackFrame
                 ' Index 0 is the top frame, whose function name serves as the location. This needs
                 ' Process.Engine to be assigned.
-                Process.Engine._Debugger.GetFrameAt(Me, 0, frame)
+                Process.Engine._Debugger.GetStackFrame(Me, 0, frame)
                 props.bstrLocation = frame.FunctionName
                 props.dwFields = props.dwFields Or enum_THREADPROPERTY_FIELDS.TPF_LOCATION
             End If

@@ -152,12 +152,12 @@ Friend Class GdbSession
       If _ctrcPid = 0 Then
          'When no PID known, break execution in using GDB client
          cmd = ConfigKeys.Break
-         ShellHelper.ExecuteCommand(_ControlChannel, cmd, response)
+         BashShellUtill.SendCommand(_ControlChannel, cmd, response)
 
          Dim responeSplited As String() = response.Split(ControlChars.Lf)
          For Each control As String In responeSplited
             Dim bragcSplitedRegEx As String = ConfigKeys.break_from_gdbbragsplit_lineRegEx
-            Dim match As Match = Regex.Match(control, bragcSplitedRegEx)
+            Dim match As Match = System.Text.RegularExpressions.Regex.Match(control, bragcSplitedRegEx)
 
             If match.Success Then
                Dim controlCPid As String = match.Groups(2).Value.ToString()
@@ -168,7 +168,7 @@ Friend Class GdbSession
                   ' Ctrc2 is followed by the pid parsed from that matching line. Only the first
                   ' match is signalled.
                   cmd = ConfigKeys.Ctrc2 & convTargetPID
-                  ShellHelper.ExecuteCommand(_ControlChannel, cmd, response)
+                  BashShellUtill.SendCommand(_ControlChannel, cmd, response)
                   Exit For
                End If
             End If
@@ -176,7 +176,7 @@ Friend Class GdbSession
       Else
          'When PID known, break execution by sending -INT signal from Linux
          cmd = "kill -2 " & _ctrcPid
-         ShellHelper.ExecuteCommand(_ControlChannel, cmd, response)
+         BashShellUtill.SendCommand(_ControlChannel, cmd, response)
       End If
 
       Return True
@@ -223,7 +223,7 @@ Friend Class GdbSession
          SendSyncCommand(cmd, response)
 
          Dim regEx As String = ConfigKeys.FoundFrameLineRegEx
-         Dim match As Match = Regex.Match(response, regEx)
+         Dim match As Match = System.Text.RegularExpressions.Regex.Match(response, regEx)
 
          If match.Success Then
             frame = New DebugStackFrame(thisProcess.Engine, thread, frameNum)
@@ -310,7 +310,7 @@ Friend Class GdbSession
    Friend Overrides Function SetVariable(ByVal variable As String, ByVal val As String) As Boolean
       Dim rc As Boolean = False
 
-      Dim varToEval As String = Regex.Replace(variable, ConfigKeys.ReplaceFullNameRegEx, ".")
+      Dim varToEval As String = System.Text.RegularExpressions.Regex.Replace(variable, ConfigKeys.ReplaceFullNameRegEx, ".")
 
       Dim evalName As String
       Dim evalNumOfChildren As Integer
@@ -336,7 +336,7 @@ Friend Class GdbSession
       Return rc
    End Function
 
-   Friend Overrides Sub GetChildren(ByVal engine As BribeVio.BribeVio, ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal fullName As String, ByVal parent As DebugProperty, ByRef tmpChildrenList As List(Of DebugProperty))
+   Friend Overrides Sub GetChildren(ByVal engine As BribeVio, ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal fullName As String, ByVal parent As DebugProperty, ByRef tmpChildrenList As List(Of DebugProperty))
       tmpChildrenList = New List(Of DebugProperty)
 
       If SelectFrame(threadNum, frameNum) = False Then
@@ -357,7 +357,7 @@ Friend Class GdbSession
    End Sub
 
 
-   Private Sub GetChildrenByEval(ByVal _engine As BribeVio.BribeVio, ByVal _threadNum As Integer, ByVal _frameNum As Integer, ByVal _parent As DebugProperty, ByVal _evalName As String, ByVal _name As String, ByRef _varList As List(Of DebugProperty), ByVal _evalFlags As UInt64)
+   Private Sub GetChildrenByEval(ByVal _engine As BribeVio, ByVal _threadNum As Integer, ByVal _frameNum As Integer, ByVal _parent As DebugProperty, ByVal _evalName As String, ByVal _name As String, ByRef _varList As List(Of DebugProperty), ByVal _evalFlags As UInt64)
       Dim varCommand As String
 
       Dim evalName As String = _evalName
@@ -395,7 +395,7 @@ Friend Class GdbSession
       '}
       '------------------
       Dim basicInfoRegEx As String = ConfigKeys.BasicInfoRegEx
-      Dim match As Match = Regex.Match(response, basicInfoRegEx)
+      Dim match As Match = System.Text.RegularExpressions.Regex.Match(response, basicInfoRegEx)
       Dim par As Integer = 0
       Dim br As Integer = 0
       par = response.IndexOf(ConfigKeys.OpenBracket, 0)
@@ -414,9 +414,9 @@ Friend Class GdbSession
 
    End Sub
 
-   Private Sub GetChildrenSingleLayer(ByVal _engine As BribeVio.BribeVio, ByVal _threadNum As Integer, ByVal _frameNum As Integer, ByVal _parent As DebugProperty, ByVal _evalName As String, ByVal _name As String, ByVal _response As String, ByRef _varsList As List(Of DebugProperty), ByVal _evalFlags As UInt64)
+   Private Sub GetChildrenSingleLayer(ByVal _engine As BribeVio, ByVal _threadNum As Integer, ByVal _frameNum As Integer, ByVal _parent As DebugProperty, ByVal _evalName As String, ByVal _name As String, ByVal _response As String, ByRef _varsList As List(Of DebugProperty), ByVal _evalFlags As UInt64)
       Dim childInfoRegEx As String = ConfigKeys.ChildInfoRegEx
-      Dim match As Match = Regex.Match(_response, childInfoRegEx)
+      Dim match As Match = System.Text.RegularExpressions.Regex.Match(_response, childInfoRegEx)
 
       If match.Success = False OrElse match.Groups(1).Success = False Then
          Return
@@ -483,6 +483,14 @@ Friend Class GdbSession
       SelectFrame(_ActiveThread, 0)
       Dim cmd As String = ConfigKeys.StepOutCommand
 
+      SendAsyncCommand(cmd)
+
+   End Sub
+
+   'this method steps one machine instruction
+   Friend Overrides Sub StepInstruction()
+
+      Dim cmd As String = ConfigKeys.StepInstructionCommand
       SendAsyncCommand(cmd)
 
    End Sub
@@ -616,7 +624,7 @@ Friend Class GdbSession
       SendSyncCommand(cmd, response)
 
       Dim regEx As String = ConfigKeys.InsertedBreakpointRegEx
-      Dim match As Match = Regex.Match(response, regEx)
+      Dim match As Match = System.Text.RegularExpressions.Regex.Match(response, regEx)
       If match.Success Then
          Dim num As String = match.Groups(1).Value
          breakpointNumber = Convert.ToInt32(num)
@@ -659,7 +667,7 @@ Friend Class GdbSession
          SendSyncCommand(cmd, response)
 
          Dim regEx As String = ConfigKeys.FoundExpressionRegEx
-         Dim match As Match = Regex.Match(response, regEx)
+         Dim match As Match = System.Text.RegularExpressions.Regex.Match(response, regEx)
 
          If match.Success Then
             name = expression
@@ -686,7 +694,7 @@ Friend Class GdbSession
       SendSyncCommand(cmd, respose)
 
       Dim regEx As String = ConfigKeys.GetMemroyRegEx
-      Dim match As Match = Regex.Match(respose, regEx)
+      Dim match As Match = System.Text.RegularExpressions.Regex.Match(respose, regEx)
 
 
       If match.Success Then
@@ -694,7 +702,7 @@ Friend Class GdbSession
          Dim content As String = match.Groups(2).Value
 
 
-         Dim memory As MatchCollection = Regex.Matches(content, ConfigKeys.MemroyRegEx)
+         Dim memory As MatchCollection = System.Text.RegularExpressions.Regex.Matches(content, ConfigKeys.MemroyRegEx)
 
          Dim i As UInteger = 0
 
@@ -744,7 +752,7 @@ Friend Class GdbSession
 
          Dim regEx As String = ConfigKeys.FrameRegEx & "|" & ConfigKeys.FoundAtRegEx
 
-         Dim match As MatchCollection = Regex.Matches(response, regEx)
+         Dim match As MatchCollection = System.Text.RegularExpressions.Regex.Matches(response, regEx)
 
          If match.Count > 0 Then
             For Each m As Match In match
@@ -823,7 +831,7 @@ Friend Class GdbSession
       Dim result As Boolean = False
 
       Dim realDirectory As String
-      ShellHelper.SwitchToControlChannel(_OutputChannel, realDirectory)
+      BashShellUtill.GetTTY(_OutputChannel, realDirectory)
       Dim consolePrompt As String = _CommandChannel.GetPrompt()
       Dim switchPrompt As String = String.Format(ConfigKeys.PromptFormat, consolePrompt)
       _CommandChannel.SetPrompt(switchPrompt)
@@ -884,7 +892,7 @@ Friend Class GdbSession
    Friend Overridable Function IsPromptResponse(ByVal response As String) As Boolean
       Dim found As Boolean = False
 
-      If Regex.IsMatch(response, ConfigKeys.PromptRegEx) Then
+      If System.Text.RegularExpressions.Regex.IsMatch(response, ConfigKeys.PromptRegEx) Then
          found = True
       End If
 
@@ -896,7 +904,7 @@ Friend Class GdbSession
       Dim found As Boolean = False
 
       Dim regEx As String = ConfigKeys.DataInfoSimpleResponse
-      If Regex.IsMatch(response, regEx) Then
+      If System.Text.RegularExpressions.Regex.IsMatch(response, regEx) Then
          found = True
       End If
 
@@ -913,7 +921,7 @@ Friend Class GdbSession
       ' clearing it. The result is False when no line matched.
       Dim resArr As String() = response.Split(ControlChars.Lf)
       For Each s As String In resArr
-         Dim match As Match = Regex.Match(s, regEx)
+         Dim match As Match = System.Text.RegularExpressions.Regex.Match(s, regEx)
          If match.Success Then
             found.Add(match)
             rc = True
@@ -981,7 +989,7 @@ Friend Class GdbSession
       SendSyncCommand(cmd, response)
 
       Dim localVarRegEx As String = ConfigKeys.LocalVarRegEx
-      Dim localVarMatchCollection As MatchCollection = Regex.Matches(response, localVarRegEx)
+      Dim localVarMatchCollection As MatchCollection = System.Text.RegularExpressions.Regex.Matches(response, localVarRegEx)
       'Scan for "symbolName" Match
       For i As Integer = 0 To localVarMatchCollection.Count - 1 Step 1
          Dim variableName As String = localVarMatchCollection.Item(i).Groups(1).Value
@@ -1022,7 +1030,7 @@ Friend Class GdbSession
       Dim regExStr As String = ConfigKeys.GetParamListRegEx
       'get the first parameter
       'str = "symbol = (IFC &) @0x8069f88, *_Parent = "
-      Dim localVarMatchCollection As MatchCollection = Regex.Matches(response, regExStr)
+      Dim localVarMatchCollection As MatchCollection = System.Text.RegularExpressions.Regex.Matches(response, regExStr)
 
       For i As Integer = 0 To localVarMatchCollection.Count - 1 Step 1
          Dim variableName As String = localVarMatchCollection.Item(i).Groups(1).Value
@@ -1124,7 +1132,7 @@ Friend Class GdbSession
                Logger.Debug(ConfigKeys.AsyncThredReaderLine & line)
 
                Dim regEx As String = ConfigKeys.ThreadCreateRegEx
-               Dim match As Match = Regex.Match(line, regEx)
+               Dim match As Match = System.Text.RegularExpressions.Regex.Match(line, regEx)
 
                If match.Success Then
                   Dim gid As String = match.Groups(1).Value.ToString()
@@ -1136,7 +1144,7 @@ Friend Class GdbSession
                End If
 
                regEx = ConfigKeys.ThreadExitRegEx
-               match = Regex.Match(line, regEx)
+               match = System.Text.RegularExpressions.Regex.Match(line, regEx)
 
                If match.Success Then
                   Dim gid As String = match.Groups(1).Value.ToString()
@@ -1150,11 +1158,11 @@ Friend Class GdbSession
                End If
 
                regEx = ConfigKeys.AsyncMonitor
-               If Regex.IsMatch(line, regEx) Then
+               If System.Text.RegularExpressions.Regex.IsMatch(line, regEx) Then
 
                   regEx = ConfigKeys.ThreadIDSwitchRegEx
 
-                  match = Regex.Match(line, regEx)
+                  match = System.Text.RegularExpressions.Regex.Match(line, regEx)
 
                   If match.Success Then
                      Dim tid As String = match.Groups(1).Value.ToString
@@ -1187,16 +1195,17 @@ Friend Class GdbSession
 
                regEx = "^\^running\r"
 
-               match = Regex.Match(line, regEx)
+               match = System.Text.RegularExpressions.Regex.Match(line, regEx)
 
-               If match.Success Then
+               ' A break asked for before this record was read stays an internal break.
+               If match.Success AndAlso _State <> GdbState.INTERNAL_BREAK Then
                   Logger.Debug("AsyncThreadReader _State = enum_GDBState.RUNNING")
                   _State = GdbState.RUNNING
                End If
 
                regEx = "^\^error"
 
-               match = Regex.Match(line, regEx)
+               match = System.Text.RegularExpressions.Regex.Match(line, regEx)
 
                If match.Success Then
                   Logger.Info("AsyncThreadReader Error")
@@ -1207,7 +1216,7 @@ Friend Class GdbSession
 
                regEx = "^\^exit"
 
-               match = Regex.Match(line, regEx)
+               match = System.Text.RegularExpressions.Regex.Match(line, regEx)
 
                If match.Success Then
                   ' Clearing _Alive also ends the outer loop, so no later async command is served.
@@ -1222,7 +1231,7 @@ Friend Class GdbSession
                'When we see (gdb) we know that all messages have been processed
                regEx = "^\(gdb\)"
 
-               match = Regex.Match(line, regEx)
+               match = System.Text.RegularExpressions.Regex.Match(line, regEx)
 
                If match.Success Then
                   If (control) Then
@@ -1288,7 +1297,7 @@ Friend Class GdbSession
       SendSyncCommand(cmd, response)
 
       Dim regEx As String = ConfigKeys.VariableAttributesRegEx
-      Dim match As Match = Regex.Match(response, regEx)
+      Dim match As Match = System.Text.RegularExpressions.Regex.Match(response, regEx)
 
       If match.Success Then
          evalName = match.Groups(1).Value
@@ -1312,7 +1321,7 @@ Friend Class GdbSession
       SendSyncCommand(cmd, response)
 
       Dim regEx As String = ConfigKeys.DeleteVariableRegEx
-      Dim match As Match = Regex.Match(response, regEx)
+      Dim match As Match = System.Text.RegularExpressions.Regex.Match(response, regEx)
 
       If match.Success Then
          rc = True
@@ -1335,7 +1344,7 @@ Friend Class GdbSession
          ' Group 1 is "*" for GDB's current thread or a space. Group 2 is GDB's thread number, and
          ' group 3 is the kernel LWP id.
          Dim regEx As String = "^~""(?<1>[\*\s]) (?<2>\d*) Thread .* \(LWP (?<3>\d+)\)"
-         Dim match As Match = Regex.Match(line, regEx)
+         Dim match As Match = System.Text.RegularExpressions.Regex.Match(line, regEx)
          If match.Success Then
             Dim tid As UInt32 = UInt32.Parse(match.Groups(2).Value)
             thisProcess.AddThread(tid, match.Groups(3).Value)

@@ -64,9 +64,9 @@ Friend Class PendingBreakpoint
     Utils.RequireOk(_Request.GetRequestInfo(enum_BPREQI_FIELDS.BPREQI_ALLFIELDS, bpRequestInfo))
     _BreakpointRequestInfo = bpRequestInfo(0)
 
-    Dim locationType As UInteger
+    Dim locationType(0) As enum_BP_LOCATION_TYPE
     Utils.RequireOk(_Request.GetLocationType(locationType))
-    _LocationType = CType(locationType, enum_BP_LOCATION_TYPE)
+    _LocationType = locationType(0)
   End Sub
 
   ''' <summary>
@@ -178,7 +178,7 @@ Friend Class PendingBreakpoint
   ''' Returns 0 even when there is no error breakpoint, leaving ppEnum as Nothing. bpErrorType is
   ''' not used.
   ''' </summary>
-  Public Function EnumErrorBreakpoints(bpErrorType As UInteger, <Out> ByRef ppEnum As IEnumDebugErrorBreakpoints2) As Integer Implements IDebugPendingBreakpoint2.EnumErrorBreakpoints
+  Public Function EnumErrorBreakpoints(bpErrorType As enum_BP_ERROR_TYPE, <Out> ByRef ppEnum As IEnumDebugErrorBreakpoints2) As Integer Implements IDebugPendingBreakpoint2.EnumErrorBreakpoints
     Dim hr As Integer = 0
 
     ppEnum = Nothing
@@ -247,9 +247,9 @@ Friend Class PendingBreakpoint
       If fVirtualize <> 0 Then
         ' The structure field is passed ByRef, so the flag change lands in _PendingBreakpointState
         ' itself.
-        [Set](_PendingBreakpointState.Flags, enum_PENDING_BP_FLAGS.PBPF_VIRTUALIZED)
+        [Set](_PendingBreakpointState.Flags, enum_PENDING_BP_STATE_FLAGS.PBPSF_VIRTUALIZED)
       Else
-        UnSet(_PendingBreakpointState.Flags, enum_PENDING_BP_FLAGS.PBPF_VIRTUALIZED)
+        UnSet(_PendingBreakpointState.Flags, enum_PENDING_BP_STATE_FLAGS.PBPSF_VIRTUALIZED)
       End If
     End If
 

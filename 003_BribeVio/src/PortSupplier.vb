@@ -102,8 +102,8 @@ Public Class PortSupplier
     Return &H80004001
   End Function
 
-  Public Function GetDescription(<Out> ByRef pdwFlags As UInteger, <Out> ByRef pbstrText As String) As Integer Implements IDebugPortSupplierDescription2.GetDescription
-    pdwFlags = 0
+  Public Function GetDescription(pdwFlags() As enum_PORT_SUPPLIER_DESCRIPTION_FLAGS, <Out> ByRef pbstrText As String) As Integer Implements IDebugPortSupplierDescription2.GetDescription
+    pdwFlags(0) = 0
     pbstrText = "VSBrige for Linux SSH"
 
     Return 0

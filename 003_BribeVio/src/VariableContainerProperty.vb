@@ -30,7 +30,7 @@ Public Class VariableContainerProperty
     ''' <summary>
     ''' Enumerate all childerns
     ''' </summary>
-    Public Overrides Function EnumChildren(ByVal dwFields As UInteger, ByVal dwRadix As UInteger, ByRef guidFilter As Guid, ByVal dwAttribFilter As UInt64, ByVal pszNameFilter As String, ByVal dwTimeout As UInteger, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer
+    Public Overrides Function EnumChildren(ByVal dwFields As enum_DEBUGPROP_INFO_FLAGS, ByVal dwRadix As UInteger, ByRef guidFilter As Guid, ByVal dwAttribFilter As enum_DBG_ATTRIB_FLAGS, ByVal pszNameFilter As String, ByVal dwTimeout As UInteger, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer
         ' Returned on every path, even when no children exist and ppEnum stays Nothing.
         Const EnumOK As Integer = 1
 
@@ -39,7 +39,7 @@ Public Class VariableContainerProperty
         ' A variable that has no children is asked again on each enumeration, since an empty cache
         ' looks unfetched.
         If _Childerns.Count = 0 Then
-            _Engine._Debugger.GetChildrens(_Engine, _ThreadNum, _FrameNum, _VariableInformation.FullName, _Parent, lst)
+            _Engine._Debugger.GetChildren(_Engine, _ThreadNum, _FrameNum, _VariableInformation.FullName, _Parent, lst)
             For Each item As DebugProperty In lst
                 Me.AddChild(item)
             Next

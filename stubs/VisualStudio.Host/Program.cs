@@ -13,6 +13,7 @@ using GarriRex.Glue.GlueToVSPackage.UI;
 using Microsoft.VisualStudio;
 using Microsoft.VisualStudio.Package;
 using Microsoft.VisualStudio.Package.Automation;
+using Microsoft.VisualStudio.Debugger.Interop;
 using Microsoft.VisualStudio.Shell.Interop;
 using Microsoft.Win32;
 
@@ -26,6 +27,8 @@ namespace VisualStudio.Host
         private readonly Debugger _debugger = new Debugger();
         private GlueProjectPackage _package;
         private ProjectNode _project;
+        private DebugSession _session;
+        private Form _ui;
 
         private Program()
         {
@@ -33,6 +36,7 @@ namespace VisualStudio.Host
             _services.Add(_projectTypes, typeof(SVsRegisterProjectTypes), typeof(IVsRegisterProjectTypes));
             _services.Add(_debugger, typeof(SVsShellDebugger), typeof(IVsDebugger));
             OAFileItem.Opening += (file, view) => Console.WriteLine("[vs] open {0} in view {1}", file, view);
+            _debugger.Launch = info => Session().Launch(info);
         }
 
         [STAThread]
@@ -40,7 +44,7 @@ namespace VisualStudio.Host
         {
             Register();
             var program = new Program();
-            var ui = new Form();
+            var ui = program._ui = new Form();
             IntPtr handle = ui.Handle;
             var reader = new Thread(() =>
             {
@@ -61,7 +65,8 @@ namespace VisualStudio.Host
         private static readonly string[] Commands =
         {
             "load", "solution <folder>", "targets", "open <project file>", "run", "debug", "close",
-            "update new|none", "quit"
+            "update new|none", "break <file>:<line> [condition]", "enable|disable|delete <n>", "continue",
+            "step into|over|out|instruction", "pause", "where", "terminate", "quit"
         };
 
         private static bool Prompt()
@@ -111,6 +116,15 @@ namespace VisualStudio.Host
                     case "debug": Launch(0); break;
                     case "close": Close(); break;
                     case "update": Update(argument); break;
+                    case "break": Break(argument); break;
+                    case "enable": _session.Enable(int.Parse(argument), true); break;
+                    case "disable": _session.Enable(int.Parse(argument), false); break;
+                    case "delete": Console.WriteLine("[vs] Delete -> " + _session.GetBreakpoint(int.Parse(argument)).Pending.Delete()); break;
+                    case "continue": _session.Continue(); break;
+                    case "step": _session.Step(StepKinds[argument], argument == "instruction" ? enum_STEPUNIT.STEP_INSTRUCTION : enum_STEPUNIT.STEP_LINE); break;
+                    case "pause": Console.WriteLine("[vs] CauseBreak -> " + _session.Program.CauseBreak()); break;
+                    case "where": ShowStop(); break;
+                    case "terminate": Console.WriteLine("[vs] TerminateProcess -> " + ((IDebugEngineLaunch2)_session.Engine).TerminateProcess((IDebugProcess2)_session.Program)); break;
                     default: Console.WriteLine("unknown command; commands: " + string.Join(", ", Commands)); break;
                 }
             }
@@ -163,6 +177,40 @@ namespace VisualStudio.Host
         {
             Console.WriteLine("[vs] Close -> " + _project.Close());
             _project = null;
+        }
+
+        private static readonly Dictionary<string, enum_STEPKIND> StepKinds = new Dictionary<string, enum_STEPKIND>
+        {
+            { "into", enum_STEPKIND.STEP_INTO }, { "over", enum_STEPKIND.STEP_OVER },
+            { "out", enum_STEPKIND.STEP_OUT }, { "instruction", enum_STEPKIND.STEP_INTO }
+        };
+
+        /// <summary>"break Z:\src\main.c:12 i>2": a breakpoint at a Windows path and line, with an optional condition.</summary>
+        private void Break(string argument)
+        {
+            string[] parts = argument.Split(new[] { ' ' }, 2);
+            int colon = parts[0].LastIndexOf(':');
+            Session().AddBreakpoint(parts[0].Substring(0, colon), uint.Parse(parts[0].Substring(colon + 1)), parts.Length > 1 ? parts[1] : null);
+        }
+
+        /// <summary>The session that the next launch uses, with the breakpoints set so far.</summary>
+        private DebugSession Session()
+        {
+            if (_session == null || _session.ExitCode != null)
+            {
+                _session = new DebugSession();
+                // The engine's reader finishes the stop record before the stack is asked for.
+                _session.Stopping += () => _ui.BeginInvoke(new Action(() => { Thread.Sleep(200); ShowStop(); }));
+            }
+            return _session;
+        }
+
+        private void ShowStop()
+        {
+            if (_session.Thread != null && _session.ExitCode == null)
+            {
+                Console.WriteLine("[vs] stopped at " + DebugSession.Where(_session.TopFrame()));
+            }
         }
 
         private void Update(string kind)

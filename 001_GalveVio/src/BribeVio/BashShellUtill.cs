@@ -77,7 +77,7 @@ namespace BribeVio
             return res;
         }
 
-        internal static bool GetTTY(IDorratecShell shell, out string tty)
+        public static bool GetTTY(IDorratecShell shell, out string tty)
         {
             bool succeeded = false;
             string cmd = "tty";
