@@ -9,9 +9,10 @@ VSB_PASSWORD=${VSB_PASSWORD:-vsbtest-Pass1}
 export DEBIAN_FRONTEND=noninteractive
 if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v sshd >/dev/null \
     || ! command -v gdb >/dev/null || ! command -v gcc >/dev/null || ! command -v xdotool >/dev/null \
-    || ! command -v import >/dev/null; then
+    || ! command -v import >/dev/null || [ ! -e /usr/lib/gcc/x86_64-linux-gnu/12/32/libgcc.a ]; then
     apt-get update -qq
-    apt-get install -y -qq mono-complete xvfb xdotool imagemagick openssh-server gdb gcc >/dev/null
+    # gcc-multilib: the debug engine keeps addresses in 32 bits, so programs are built with -m32.
+    apt-get install -y -qq mono-complete xvfb xdotool imagemagick openssh-server gdb gcc gcc-multilib >/dev/null
 fi
 
 id "$VSB_USER" >/dev/null 2>&1 || useradd -m -s /bin/bash "$VSB_USER"

@@ -145,7 +145,10 @@ namespace VisualStudio.Host
             if (frame.m_pFrame != null && frame.m_pFrame.GetDocumentContext(out document) == VSConstants.S_OK)
             {
                 document.GetName(enum_GETNAME_TYPE.GN_FILENAME, out file);
-                document.GetStatementRange(begin, new TEXT_POSITION[1]);
+                if (file != null)
+                {
+                    document.GetStatementRange(begin, new TEXT_POSITION[1]);
+                }
             }
             // Lines are 0-based here; Visual Studio shows them from 1.
             return string.Format("{0} in {1}:{2}", frame.m_bstrFuncName, file, begin[0].dwLine + 1);
