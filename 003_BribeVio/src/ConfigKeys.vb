@@ -18,10 +18,12 @@ Friend NotInheritable Class ConfigKeys
 #Region "GUIDs"
     Public Const EngineId As String = "27C72795-9DDC-457D-A145-8E92C9FDE158"
     Public Const ProgramId As String = "102914BB-A06F-4BF8-A9CA-B93867D55E92"
-    Public Const DocumentId As String = "4E1B8E0E-5D0A-4E6B-9C1F-2A4B1B6E8F01"
-    Public Const ExpressionId As String = "4E1B8E0E-5D0A-4E6B-9C1F-2A4B1B6E8F02"
-    Public Const ThreadId As String = "4E1B8E0E-5D0A-4E6B-9C1F-2A4B1B6E8F03"
-    Public Const StackId As String = "4E1B8E0E-5D0A-4E6B-9C1F-2A4B1B6E8F04"
+    ' The filters the debugger's windows ask a frame's properties with: arguments, registers,
+    ' locals, and locals with arguments.
+    Public Const DocumentId As String = "804BCCEA-0475-4AE7-8A46-1862688AB863"
+    Public Const ExpressionId As String = "223AE797-BD09-4F28-8241-2763BDC5F713"
+    Public Const ThreadId As String = "B200F725-E725-4C53-B36A-1EC27AEF12EF"
+    Public Const StackId As String = "E74721BB-10C0-40F5-807F-920D37F95419"
     Public Const CppLanguageId As String = "3A12D0B7-C26C-11D0-B442-00A0244A1DD2"
     ' The interface id of IDebugBreakEvent2.
     Public Const PROGRAM_BREAK As String = "C7405D1D-E24B-44E0-B707-D8A5A4E1641B"

@@ -455,7 +455,7 @@ Friend Class GdbSession
 
       ' The child's full name is the parent path plus its own name, for example "a.b" plus "c"
       ' gives "a.b.c".
-      Dim dbgProperty As New VariableContainerProperty(_engine, _threadNum, _frameNum, _name & "." & varName, varName, varType, varValue, _evalFlags, False, _parent, numOfChildren)
+      Dim dbgProperty As New VariableContainerProperty(_engine, _threadNum, _frameNum, _name & "." & varName, varName, varValue, varType, _evalFlags, False, _parent, numOfChildren)
       _varsList.Add(dbgProperty)
 
    End Sub
@@ -713,7 +713,7 @@ Friend Class GdbSession
             End If
 
             Dim value As Integer = Integer.Parse(m.Groups(1).Value, System.Globalization.NumberStyles.AllowHexSpecifier)
-            rgbMemory(i) = 0
+            rgbMemory(i) = CByte(value)
 
             i += 1UI
          Next
@@ -1343,7 +1343,7 @@ Friend Class GdbSession
       For Each line As String In lines
          ' Group 1 is "*" for GDB's current thread or a space. Group 2 is GDB's thread number, and
          ' group 3 is the kernel LWP id.
-         Dim regEx As String = "^~""(?<1>[\*\s]) (?<2>\d*) Thread .* \(LWP (?<3>\d+)\)"
+         Dim regEx As String = "^~""(?<1>[\*\s]) (?<2>\d+)\s+Thread .* \(LWP (?<3>\d+)\)"
          Dim match As Match = System.Text.RegularExpressions.Regex.Match(line, regEx)
          If match.Success Then
             Dim tid As UInt32 = UInt32.Parse(match.Groups(2).Value)

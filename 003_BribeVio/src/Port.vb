@@ -25,6 +25,11 @@ Public Class Port
     End Sub
 
     Public ReadOnly Property Guid As Guid
+    Friend ReadOnly Property Name As String
+        Get
+            Return _name
+        End Get
+    End Property
     Friend ReadOnly Property User As String
     Friend ReadOnly Property Host As String
 

@@ -59,7 +59,9 @@ Public Class PortSupplier
     targetPool.GetActiveTargets(activeTargets)
 
     For Each activeTarget In activeTargets
-      _Ports.Add(New Port(Me, activeTarget))
+      If Not _Ports.Exists(Function(p) p.Name = activeTarget) Then
+        _Ports.Add(New Port(Me, activeTarget))
+      End If
     Next
 
     ' The enumerator is given _Ports itself rather than a copy, so ports added later are visible
@@ -128,11 +130,17 @@ Public Class EnumPorts
     _PortList = ports
   End Sub
 
-  Public Function [Next](celt As UInteger, rgelt() As IDebugPort2, ByRef pceltFetched As UInteger) As Integer Implements IEnumDebugPorts2.Next
-    rgelt(0) = _PortList(0)
-    pceltFetched = 1
+  Private _CurrentIndex As Integer
 
-    Return 0
+  Public Function [Next](celt As UInteger, rgelt() As IDebugPort2, ByRef pceltFetched As UInteger) As Integer Implements IEnumDebugPorts2.Next
+    pceltFetched = 0
+    While pceltFetched < celt AndAlso _CurrentIndex < _PortList.Count
+      rgelt(CInt(pceltFetched)) = _PortList(_CurrentIndex)
+      pceltFetched += 1UI
+      _CurrentIndex += 1
+    End While
+
+    Return If(pceltFetched = celt, 0, 1)
   End Function
 
   Public Function Skip(celt As UInteger) As Integer Implements IEnumDebugPorts2.Skip
@@ -149,7 +157,7 @@ Public Class EnumPorts
   End Function
 
   Public Function GetCount(<Out> ByRef pcelt As UInteger) As Integer Implements IEnumDebugPorts2.GetCount
-    pcelt = 1
+    pcelt = CUInt(_PortList.Count)
     Return 0
   End Function
 End Class

@@ -39,6 +39,7 @@ namespace VisualStudio.Host
         /// <summary>Creates a class of the loaded extension by its COM class GUID.</summary>
         public static object CreateByClassId(string classId)
         {
+            System.Reflection.Assembly.Load("BribeVio");
             Guid clsid = new Guid(classId);
             Type type = AppDomain.CurrentDomain.GetAssemblies().SelectMany(LoadableTypes)
                 .First(t => t.IsClass && !t.IsAbstract && t.GetCustomAttributes(typeof(GuidAttribute), false).Length > 0 && t.GUID == clsid);
@@ -60,10 +61,8 @@ namespace VisualStudio.Host
         /// <summary>Does what Visual Studio's debugger does with a launch target.</summary>
         public int Launch(VsDebugTargetInfo info)
         {
-            System.Reflection.Assembly.Load("BribeVio");
-            var supplier = (IDebugPortSupplier2)CreateByClassId(GuidList.PortSupplierClass);
             IDebugPort2 port;
-            ErrorHandler.ThrowOnFailure(supplier.AddPort(new PortRequest { Name = info.bstrPortName }, out port));
+            ErrorHandler.ThrowOnFailure(PortSupplier.AddPort(new PortRequest { Name = info.bstrPortName }, out port));
             Engine = (IDebugEngine2)CreateByClassId(GuidList.EngineClass);
             var launcher = (IDebugEngineLaunch2)Engine;
             IDebugProcess2 process;
@@ -152,6 +151,143 @@ namespace VisualStudio.Host
             }
             // Lines are 0-based here; Visual Studio shows them from 1.
             return string.Format("{0} in {1}:{2}", frame.m_bstrFuncName, file, begin[0].dwLine + 1);
+        }
+
+        private static readonly Guid LocalsPlusArgs = new Guid("E74721BB-10C0-40F5-807F-920D37F95419");
+        private IDebugPortSupplier2 _supplier;
+
+        public IDebugPortSupplier2 PortSupplier
+        {
+            get { return _supplier ?? (_supplier = (IDebugPortSupplier2)CreateByClassId(GuidList.PortSupplierClass)); }
+        }
+
+        public List<FRAMEINFO> Frames()
+        {
+            IEnumDebugFrameInfo2 frames;
+            ErrorHandler.ThrowOnFailure(Thread.EnumFrameInfo(enum_FRAMEINFO_FLAGS.FIF_FUNCNAME | enum_FRAMEINFO_FLAGS.FIF_FRAME, 10, out frames));
+            uint count;
+            frames.GetCount(out count);
+            var all = new FRAMEINFO[count];
+            uint fetched = 0;
+            frames.Next(count, all, ref fetched);
+            return all.Take((int)fetched).ToList();
+        }
+
+        public List<DEBUG_PROPERTY_INFO> Locals(int frame)
+        {
+            Guid filter = LocalsPlusArgs;
+            uint count;
+            IEnumDebugPropertyInfo2 properties;
+            ErrorHandler.ThrowOnFailure(Frames()[frame].m_pFrame.EnumProperties(enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_ALL, 10, ref filter, 0, out count, out properties));
+            return Read(properties);
+        }
+
+        public static List<DEBUG_PROPERTY_INFO> Children(IDebugProperty2 property)
+        {
+            Guid filter = Guid.Empty;
+            IEnumDebugPropertyInfo2 properties;
+            property.EnumChildren(enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_ALL, 10, ref filter, enum_DBG_ATTRIB_FLAGS.DBG_ATTRIB_ALL, null, 0, out properties);
+            return Read(properties);
+        }
+
+        private static List<DEBUG_PROPERTY_INFO> Read(IEnumDebugPropertyInfo2 properties)
+        {
+            if (properties == null)
+            {
+                return new List<DEBUG_PROPERTY_INFO>();
+            }
+            uint count;
+            properties.GetCount(out count);
+            var all = new DEBUG_PROPERTY_INFO[count];
+            uint fetched;
+            properties.Next(count, all, out fetched);
+            return all.Take((int)fetched).ToList();
+        }
+
+        /// <summary>Evaluates an expression in the top frame, as the watch window does.</summary>
+        public IDebugProperty2 Evaluate(string expression)
+        {
+            IDebugExpressionContext2 context;
+            ErrorHandler.ThrowOnFailure(Frames()[0].m_pFrame.GetExpressionContext(out context));
+            IDebugExpression2 parsed;
+            string error;
+            uint position;
+            ErrorHandler.ThrowOnFailure(context.ParseText(expression, enum_PARSEFLAGS.PARSE_EXPRESSION, 10, out parsed, out error, out position));
+            IDebugProperty2 result;
+            ErrorHandler.ThrowOnFailure(parsed.EvaluateSync(enum_EVALFLAGS.EVAL_RETURNVALUE, 0, null, out result));
+            return result;
+        }
+
+        public static DEBUG_PROPERTY_INFO Info(IDebugProperty2 property)
+        {
+            var info = new DEBUG_PROPERTY_INFO[1];
+            property.GetPropertyInfo(enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_ALL, 10, 0, null, 0, info);
+            return info[0];
+        }
+
+        public byte[] Memory(string expression, uint count)
+        {
+            IDebugMemoryContext2 start;
+            ErrorHandler.ThrowOnFailure(Evaluate(expression).GetMemoryContext(out start));
+            IDebugMemoryBytes2 memory;
+            ErrorHandler.ThrowOnFailure(Program.GetMemoryBytes(out memory));
+            var bytes = new byte[count];
+            uint read, unreadable = 0;
+            ErrorHandler.ThrowOnFailure(memory.ReadAt(start, count, bytes, out read, ref unreadable));
+            return bytes.Take((int)read).ToArray();
+        }
+
+        public DisassemblyData[] Disassemble(string expression, uint count)
+        {
+            IDebugMemoryContext2 start;
+            ErrorHandler.ThrowOnFailure(Evaluate(expression).GetMemoryContext(out start));
+            IDebugDisassemblyStream2 stream;
+            ErrorHandler.ThrowOnFailure(Program.GetDisassemblyStream(enum_DISASSEMBLY_STREAM_SCOPE.DSS_FUNCTION, (IDebugCodeContext2)start, out stream));
+            var lines = new DisassemblyData[count];
+            uint read;
+            stream.Read(count, enum_DISASSEMBLY_STREAM_FIELDS.DSF_ALL, out read, lines);
+            return lines.Take((int)read).ToArray();
+        }
+
+        public List<IDebugPort2> Ports()
+        {
+            IEnumDebugPorts2 ports;
+            ErrorHandler.ThrowOnFailure(PortSupplier.EnumPorts(out ports));
+            uint count;
+            ports.GetCount(out count);
+            var all = new IDebugPort2[count];
+            uint fetched = 0;
+            ports.Next(count, all, ref fetched);
+            return all.Take((int)fetched).ToList();
+        }
+
+        public IDebugPort2 Port(string name)
+        {
+            return Ports().First(p => { string n; p.GetPortName(out n); return n == name; });
+        }
+
+        public List<IDebugProcess2> Processes(string port)
+        {
+            IEnumDebugProcesses2 processes;
+            ErrorHandler.ThrowOnFailure(Port(port).EnumProcesses(out processes));
+            uint count;
+            processes.GetCount(out count);
+            var all = new IDebugProcess2[count];
+            uint fetched = 0;
+            processes.Next(count, all, ref fetched);
+            return all.Take((int)fetched).ToList();
+        }
+
+        /// <summary>Attaches the engine to a running process of the port, as Debug > Attach to Process does.</summary>
+        public int Attach(string port, uint pid)
+        {
+            IDebugProcess2 process;
+            ErrorHandler.ThrowOnFailure(Port(port).GetProcess(new AD_PROCESS_ID { ProcessIdType = (uint)enum_AD_PROCESS_ID.AD_PROCESS_ID_SYSTEM, dwProcessId = pid }, out process));
+            Engine = (IDebugEngine2)CreateByClassId(GuidList.EngineClass);
+            Program = (IDebugProgram2)process;
+            int hr = Engine.Attach(new[] { Program }, new[] { (IDebugProgramNode2)process }, 1, this, enum_ATTACH_REASON.ATTACH_REASON_USER);
+            Console.WriteLine("[vs] Attach -> " + hr);
+            return hr;
         }
 
         public int Event(IDebugEngine2 pEngine, IDebugProcess2 pProcess, IDebugProgram2 pProgram, IDebugThread2 pThread, IDebugEvent2 pEvent, ref Guid riidEvent, uint dwAttrib)

@@ -28,6 +28,7 @@ namespace VisualStudio.Host
         private GlueProjectPackage _package;
         private ProjectNode _project;
         private DebugSession _session;
+        private int _localsFrame;
         private Form _ui;
 
         private Program()
@@ -66,7 +67,9 @@ namespace VisualStudio.Host
         {
             "load", "solution <folder>", "targets", "open <project file>", "run", "debug", "close",
             "update new|none", "break <file>:<line> [condition]", "enable|disable|delete <n>", "continue",
-            "step into|over|out|instruction", "pause", "where", "terminate", "quit"
+            "step into|over|out|instruction", "pause", "where", "terminate", "threads", "bt", "locals [frame]",
+            "expand <name>", "print <expression>", "set <name> <value>", "memory <expression> <count>",
+            "disasm <expression> <count>", "ports", "processes <port>", "attach <port> <pid>", "quit"
         };
 
         private static bool Prompt()
@@ -124,6 +127,17 @@ namespace VisualStudio.Host
                     case "step": _session.Step(StepKinds[argument], argument == "instruction" ? enum_STEPUNIT.STEP_INSTRUCTION : enum_STEPUNIT.STEP_LINE); break;
                     case "pause": Console.WriteLine("[vs] CauseBreak -> " + _session.Program.CauseBreak()); break;
                     case "where": ShowStop(); break;
+                    case "threads": Threads(); break;
+                    case "bt": _session.Frames().ForEach(f => Console.WriteLine("[vs]   " + DebugSession.Where(f))); break;
+                    case "locals": Show(_session.Locals(_localsFrame = argument == null ? 0 : int.Parse(argument))); break;
+                    case "expand": Expand(argument); break;
+                    case "print": Show(new List<DEBUG_PROPERTY_INFO> { DebugSession.Info(_session.Evaluate(argument)) }); break;
+                    case "set": SetValue(argument); break;
+                    case "memory": Console.WriteLine("[vs]   " + BitConverter.ToString(_session.Memory(argument.Split(' ')[0], uint.Parse(argument.Split(' ')[1])))); break;
+                    case "disasm": Disassemble(argument); break;
+                    case "ports": Session().Ports().ForEach(p => { string n; p.GetPortName(out n); Console.WriteLine("[vs]   port " + n); }); break;
+                    case "processes": Processes(argument); break;
+                    case "attach": Session().Attach(argument.Split(' ')[0], uint.Parse(argument.Split(' ')[1])); break;
                     case "terminate": Console.WriteLine("[vs] TerminateProcess -> " + ((IDebugEngineLaunch2)_session.Engine).TerminateProcess((IDebugProcess2)_session.Program)); break;
                     default: Console.WriteLine("unknown command; commands: " + string.Join(", ", Commands)); break;
                 }
@@ -203,6 +217,78 @@ namespace VisualStudio.Host
                 _session.Stopping += () => _ui.BeginInvoke(new Action(() => { Thread.Sleep(200); ShowStop(); }));
             }
             return _session;
+        }
+
+        private void Threads()
+        {
+            IEnumDebugThreads2 threads;
+            _session.Program.EnumThreads(out threads);
+            var one = new IDebugThread2[1];
+            uint fetched = 0;
+            while (threads.Next(1, one, ref fetched) == VSConstants.S_OK && fetched == 1)
+            {
+                var properties = new THREADPROPERTIES[1];
+                int hr = one[0].GetThreadProperties(enum_THREADPROPERTY_FIELDS.TPF_ID | enum_THREADPROPERTY_FIELDS.TPF_NAME, properties);
+                string location = null;
+                try
+                {
+                    var where = new THREADPROPERTIES[1];
+                    one[0].GetThreadProperties(enum_THREADPROPERTY_FIELDS.TPF_LOCATION, where);
+                    location = where[0].bstrLocation;
+                }
+                catch (Exception e)
+                {
+                    location = "(no location: " + e.GetType().Name + ")";
+                }
+                Console.WriteLine("[vs]   thread {0} {1} at {2}", properties[0].dwThreadId, properties[0].bstrName, location);
+            }
+        }
+
+        private static void Show(List<DEBUG_PROPERTY_INFO> properties)
+        {
+            foreach (DEBUG_PROPERTY_INFO p in properties)
+            {
+                Console.WriteLine("[vs]   {0} = {1} ({2})", p.bstrName, p.bstrValue, p.bstrType);
+            }
+        }
+
+        /// <summary>"expand s.origin": the children of a local of the frame last listed, or of a child of it.</summary>
+        private void Expand(string name)
+        {
+            string[] path = name.Split('.');
+            DEBUG_PROPERTY_INFO current = _session.Locals(_localsFrame).First(p => p.bstrName == path[0]);
+            foreach (string part in path.Skip(1))
+            {
+                current = DebugSession.Children(current.pProperty).First(p => p.bstrName == part);
+            }
+            Show(DebugSession.Children(current.pProperty));
+        }
+
+        private void SetValue(string argument)
+        {
+            string[] parts = argument.Split(new[] { ' ' }, 2);
+            Console.WriteLine("[vs] SetValueAsString -> " + _session.Evaluate(parts[0]).SetValueAsString(parts[1], 10, 0));
+        }
+
+        private void Disassemble(string argument)
+        {
+            string[] parts = argument.Split(' ');
+            foreach (DisassemblyData line in _session.Disassemble(parts[0], uint.Parse(parts[1])))
+            {
+                Console.WriteLine("[vs]   {0} <+{1}> {2}", line.bstrAddress, line.bstrAddressOffset, line.bstrOpcode);
+            }
+        }
+
+        private void Processes(string port)
+        {
+            foreach (IDebugProcess2 process in Session().Processes(port))
+            {
+                var id = new AD_PROCESS_ID[1];
+                process.GetPhysicalProcessId(id);
+                string name;
+                process.GetName(enum_GETNAME_TYPE.GN_FILENAME, out name);
+                Console.WriteLine("[vs]   {0} {1}", id[0].dwProcessId, name);
+            }
         }
 
         private void ShowStop()

@@ -9,7 +9,8 @@ Public Module Remote
     Public ReadOnly Password As String = If(Environment.GetEnvironmentVariable("VSB_PASSWORD"), "vsbtest-Pass1")
     Public Const WindowsDir As String = "Z:\demo"
 
-    ' Two functions, a loop, a struct and a second thread; a copy named "spin" loops for ever.
+    ' Two functions, a loop, a struct and a second thread; a copy named "spin", or one given an
+    ' argument, loops for ever.
     Private ReadOnly Source As String() = {
         "#include <stdio.h>",
         "#include <string.h>",
@@ -37,7 +38,7 @@ Public Module Remote
         "    sleep(1);",
         "    pthread_create(&thread, NULL, worker, &count);",
         "    pthread_join(thread, NULL);",
-        "    while (strstr(argv[0], ""spin"")) total = square(total % 7);",
+        "    while (argc > 1 || strstr(argv[0], ""spin"")) total = square(total % 7);",
         "    for (i = 0; i < 3; i++) {",
         "        total += square(i + s.sides);",
         "    }",
