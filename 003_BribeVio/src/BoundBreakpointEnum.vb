@@ -60,7 +60,7 @@ Friend Class BoundBreakpointEnum
   End Function
 
   Public Function Skip(celt As UInteger) As Integer Implements IEnumDebugBoundBreakpoints2.Skip
-    _CurrentIndex = celt
+    _CurrentIndex += celt
 
     Return 0
   End Function

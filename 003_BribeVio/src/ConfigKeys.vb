@@ -121,7 +121,8 @@ Friend NotInheritable Class ConfigKeys
     Public Const BasicInfoRegEx As String = "\^done,numchild=""(\d+)"""
     Public Const OpenBracket As String = "child={"
     Public Const Comma As String = ",child={"
-    Public Const ChildInfoRegEx As String = "name=""(?<1>[^""]*)"",exp=""(?<2>[^""]*)"",numchild=""(?<3>\d+)"",(?:value=""(?<5>(?:[^""\\]|\\.)*)"",)?type=""(?<4>[^""]*)"""
+    ' A struct member has no value and a C++ object's public/private layer has no type.
+    Public Const ChildInfoRegEx As String = "name=""(?<1>[^""]*)"",exp=""(?<2>[^""]*)"",numchild=""(?<3>\d+)""(?:,value=""(?<5>(?:[^""\\]|\\.)*)"")?(?:,type=""(?<4>[^""]*)"")?"
     Public Const ReplaceFullNameRegEx As String = "\.(?:public|private|protected)\."
     Public Const FoundExpressionRegEx As String = "\^done,value=""((?:[^""\\]|\\.)*)"""
     Public Const GetMemroyRegEx As String = "memory=\[\{addr=""(0x[0-9a-fA-F]+)"",data=\[([^\]]*)\]"

@@ -25,13 +25,14 @@ Public Class EnumProcess
     pceltFetched = 0
 
     Dim i As UInteger = 0
-    While i < celt
+    While i < celt AndAlso _CurrentIndex + i < _ProcessList.Count
       rgelt(i) = _ProcessList(CInt(_CurrentIndex + i))
       pceltFetched += 1UI
       i += 1UI
     End While
+    _CurrentIndex += i
 
-    Return 0
+    Return If(i = celt, 0, 1)
   End Function
 
   ''' <summary>

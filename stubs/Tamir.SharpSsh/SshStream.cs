@@ -17,6 +17,7 @@ namespace Tamir.SharpSsh
         private ShellStream _Shell;
         private readonly Decoder _Decoder = Encoding.Default.GetDecoder();
         private readonly StringBuilder _Pending = new StringBuilder();
+        private bool _Disposed;
 
         public SshStream(string host, string user, string password)
         {
@@ -94,6 +95,10 @@ namespace Tamir.SharpSsh
 
         public void Close()
         {
+            if (_Disposed)
+            {
+                return;
+            }
             if (_Shell != null)
             {
                 _Shell.Close();
@@ -101,9 +106,11 @@ namespace Tamir.SharpSsh
             _Client.Disconnect();
         }
 
+        /// <summary>May be called more than once.</summary>
         public void Dispose()
         {
             Close();
+            _Disposed = true;
             _Client.Dispose();
         }
     }

@@ -81,6 +81,120 @@ Public Class EngineRuleTests
         Assert.Equal({"IDebugThreadCreateEvent2", "IDebugBreakEvent2"}, _session.Events)
     End Sub
 
+    <Fact>
+    Public Sub FramesAreReadWithTheirSourceOrTheirLibrary()
+        Dim thread As New DebugThread(_engine.Process, 1, 1)
+        _shell.Replies.Enqueue("^done")
+        _shell.Replies.Enqueue("^done")
+        _shell.Replies.Enqueue("^done,frame={level=""1"",addr=""0x565562a0"",func=""main"",file=""a.c"",fullname=""/home/u/src/lib/a.c"",line=""33"",arch=""i386""}")
+        Dim frame As DebugStackFrame = Nothing
+        Assert.True(_engine._Debugger.GetStackFrame(thread, 1, frame))
+        Assert.Equal("main ( ) at a.c:33 Address = 0x565562a0", frame.FunctionName)
+        Assert.Equal(&H565562A0UI, frame.AddrMin)
+        Dim name As String = Nothing
+        frame._DebugContext.GetName(enum_GETNAME_TYPE.GN_FILENAME, name)
+        Assert.Equal("Z:\Src\lib\a.c", name)
+
+        _shell.Replies.Enqueue("^done")
+        _shell.Replies.Enqueue("^done,frame={level=""2"",addr=""0xf7c21519"",func=""__libc_start_call_main"",from=""/lib32/libc.so.6"",arch=""i386""}")
+        Assert.True(_engine._Debugger.GetStackFrame(thread, 2, frame))
+        Assert.Equal("__libc_start_call_main ( ) at /lib32/libc.so.6 Address = 0xf7c21519", frame.FunctionName)
+        Assert.Null(frame.DocumentName)
+    End Sub
+
+    <Fact>
+    Public Sub ChildrenAreListedThroughTheUnnamedLayersOfAnObject()
+        _shell.Replies.Enqueue("^done")
+        _shell.Replies.Enqueue("^done,name=""var1"",numchild=""2"",value=""{...}"",type=""Shape"",thread-id=""1"",has_more=""0""")
+        _shell.Replies.Enqueue("^done,numchild=""2"",children=[child={name=""var1.public"",exp=""public"",numchild=""1"",value="""",thread-id=""1""},child={name=""var1.private"",exp=""private"",numchild=""1"",value="""",thread-id=""1""}],has_more=""0""")
+        _shell.Replies.Enqueue("^done")
+        _shell.Replies.Enqueue("^done,numchild=""1"",children=[child={name=""var1.public.sides"",exp=""sides"",numchild=""0"",value=""4"",type=""int"",thread-id=""1""}],has_more=""0""")
+        _shell.Replies.Enqueue("^done")
+        _shell.Replies.Enqueue("^done,numchild=""1"",children=[child={name=""var1.private.origin"",exp=""origin"",numchild=""2"",type=""Point"",thread-id=""1""}],has_more=""0""")
+        Dim children As List(Of DebugProperty) = Nothing
+        _engine._Debugger.GetChildren(_engine, 1, 0, "s", Nothing, children)
+        Assert.Equal({"s.public.sides=4:int", "s.private.origin=:Point"}, children.Select(Function(c) c._VariableInformation.FullName & "=" & c._VariableInformation.Value & ":" & c._VariableInformation.Type))
+        Assert.Equal("-var-list-children --simple-values var1.private", _shell.Sent(_shell.Sent.Count - 2))
+        Assert.Equal("-var-delete var1", _shell.Sent.Last())
+    End Sub
+
+    <Fact>
+    Public Sub MemoryIsReadByteByByteAndTheRestCountsAsUnreadable()
+        _shell.Replies.Enqueue("^done,addr=""0x56559020"",nr-bytes=""3"",memory=[{addr=""0x56559020"",data=[""0x29"",""0x00"",""0xff""]}]")
+        Dim bytes(3) As Byte
+        Dim read, unreadable As UInteger
+        Assert.True(_engine._Debugger.ReadMemory(&H56559020UL, 4, bytes, read, unreadable))
+        Assert.Equal("-data-read-memory 1448448032 x 1 1 4", _shell.Sent.Last())
+        Assert.Equal({CByte(&H29), CByte(0), CByte(&HFF), CByte(0)}, bytes)
+        Assert.Equal(3UI, read)
+        Assert.Equal(1UI, unreadable)
+    End Sub
+
+    <Fact>
+    Public Sub EnumeratorsHandOutAndSkipByCount()
+        Dim infos(2) As DEBUG_PROPERTY_INFO
+        infos(2).bstrName = "c"
+        Dim properties As New EnumProperty(infos, 3)
+        Dim fetched As UInteger
+        Dim three(2) As DEBUG_PROPERTY_INFO
+        Assert.Equal(VSConstants.S_OK, properties.Skip(1))
+        Assert.Equal(VSConstants.S_FALSE, properties.Next(3, three, fetched))
+        Assert.Equal(2UI, fetched)
+        Assert.Equal("c", three(1).bstrName)
+
+        Dim bounds As New List(Of BoundBreakpoint)
+        For i As Integer = 1 To 3
+            bounds.Add(New BoundBreakpoint(_engine, Nothing, Nothing))
+        Next
+        Dim boundEnum As New BoundBreakpointEnum(bounds)
+        Dim one(0) As IDebugBoundBreakpoint2
+        boundEnum.Skip(1)
+        boundEnum.Skip(1)
+        Assert.Equal(0, boundEnum.Next(1, one, fetched))
+        Assert.Same(bounds(2), one(0))
+
+        Dim processes As New EnumProcess(New List(Of DebugProcess) From {_engine.Process, _engine.Process})
+        Dim programs(2) As IDebugProcess2
+        Assert.Equal(1, processes.Next(3, programs, fetched))
+        Assert.Equal(2UI, fetched)
+        Assert.Equal(1, processes.Next(1, programs, fetched))
+        Assert.Equal(0UI, fetched)
+    End Sub
+
+    <Fact>
+    Public Sub PortsAreOnePerActiveTarget()
+        Dim pool As TargetsPool = TargetsPool.GetInstance()
+        pool.AddTarget("LOCALHOST", "CYGWIN", "", 1)
+        Dim until As Date = Date.Now.AddSeconds(20)
+        While pool.GetAvalability("LOCALHOST", "CYGWIN") = 0 AndAlso Date.Now < until
+            Thread.Sleep(50)
+        End While
+        Dim targets As List(Of String) = Nothing
+        pool.GetActiveTargets(targets)
+        Dim supplier As New PortSupplier()
+        Dim count As UInteger
+        For Each round As Integer In {1, 2}
+            Dim ports As IEnumDebugPorts2 = Nothing
+            supplier.EnumPorts(ports)
+            ports.GetCount(count)
+            Assert.Equal(CUInt(targets.Count), count)
+        Next
+        Dim all(CInt(count) - 1) As IDebugPort2
+        Dim fetched As UInteger
+        Dim ports2 As IEnumDebugPorts2 = Nothing
+        supplier.EnumPorts(ports2)
+        ports2.Next(count, all, fetched)
+        Dim names = all.Select(Function(p) Name(p)).ToList()
+        Assert.Contains("CYGWIN@LOCALHOST", names)
+        pool.RemoveTarget("LOCALHOST", "CYGWIN")
+    End Sub
+
+    Private Shared Function Name(ByVal port As IDebugPort2) As String
+        Dim text As String = Nothing
+        port.GetPortName(text)
+        Return text
+    End Function
+
     <Theory>
     <InlineData("*stopped,reason=""exited-normally""", 252UI)>
     <InlineData("^error,msg=""The program is not being run.""", 253UI)>
