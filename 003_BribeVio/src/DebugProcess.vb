@@ -423,7 +423,7 @@ Public Class DebugProcess
         _threads.Add(CInt(threadNum), thread)
         ' Moves the counter past an explicit number so automatic numbering continues above it:
         ' number 5 with counter 2 sets it to 6.
-        If threadNum > _threadcount Then
+        If threadNum >= _threadcount Then
             _threadcount = CInt(threadNum) + 1
         End If
         Engine.EngineCallback.ThreadCreated(thread)

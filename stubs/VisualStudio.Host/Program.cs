@@ -65,7 +65,7 @@ namespace VisualStudio.Host
 
         private static readonly string[] Commands =
         {
-            "load", "solution <folder>", "targets", "open <project file>", "run", "debug", "close",
+            "load", "solution <folder>", "targets", "new <destination folder>", "open <project file>", "run", "debug", "close",
             "update new|none", "break <file>:<line> [condition]", "enable|disable|delete <n>", "continue",
             "step into|over|out|instruction", "pause", "where", "terminate", "threads", "bt", "locals [frame]",
             "expand <name>", "print <expression>", "set <name> <value>", "memory <expression> <count>",
@@ -114,6 +114,7 @@ namespace VisualStudio.Host
                     case "load": Load(); break;
                     case "solution": OpenSolution(argument); break;
                     case "targets": new TargetSettingsDialog().ShowDialog(); break;
+                    case "new": New(argument); break;
                     case "open": Open(argument); break;
                     case "run": Launch((uint)__VSDBGLAUNCHFLAGS.DBGLAUNCH_NoDebug); break;
                     case "debug": Launch(0); break;
@@ -161,6 +162,33 @@ namespace VisualStudio.Host
             {
                 Console.WriteLine("[vs] OnAfterOpenSolution -> " + listener.OnAfterOpenSolution(null, 0));
             }
+        }
+
+        /// <summary>
+        /// What the template engine does for File > New Project: runs the template's wizard, writes
+        /// the project file from the package's template with every $...$ replaced, and opens it.
+        /// </summary>
+        private void New(string destination)
+        {
+            destination = Path.GetFullPath(destination);
+            var replacements = new Dictionary<string, string> { { "$destinationdirectory$", destination } };
+            new VSBridgeProjectWizard.RemoteBuildWizard().RunStarted(null, replacements, Microsoft.VisualStudio.TemplateWizard.WizardRunKind.AsNewProject, null);
+            foreach (var pair in replacements)
+            {
+                Console.WriteLine("[vs]   {0} = {1}", pair.Key, pair.Key == "$WizardTargetPWD$" ? "***" : pair.Value);
+            }
+            destination = replacements["$destinationdirectory$"];
+            string template = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "RemoteProject.vsbproj"));
+            string text = System.Text.RegularExpressions.Regex.Replace(template, @"\$\w+\$", m =>
+            {
+                string value;
+                return replacements.TryGetValue(m.Value, out value) ? System.Security.SecurityElement.Escape(value) : "";
+            });
+            Directory.CreateDirectory(destination);
+            string file = Path.Combine(destination, Path.GetFileName(destination.TrimEnd('/')) + ".vsbproj");
+            File.WriteAllText(file, text);
+            Console.WriteLine("[vs] wrote " + file);
+            Open(file);
         }
 
         private void Open(string file)
