@@ -1264,6 +1264,13 @@ Friend Class GdbSession
    ''' saved for Go. A nested Breaks would overwrite it.
    ''' </summary>
    Private Sub Breaks()
+      ' Until ^running is read, a run command may not have started the program yet, and GDB
+      ' drops an interrupt that comes then; so the interrupt waits for it.
+      Dim waited As Integer = 0
+      While _State = GdbState.ASYNC_CMD AndAlso waited < 50
+         Thread.Sleep(100)
+         waited += 1
+      End While
       _SaveState = _State
       If _State = GdbState.RUNNING OrElse _State = GdbState.ASYNC_CMD Then
          _State = GdbState.INTERNAL_BREAK
