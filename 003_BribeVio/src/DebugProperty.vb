@@ -183,8 +183,8 @@ Public Class DebugProperty
         Dim result As Integer = VSConstantsExtra.E_SETVALUE_VALUE_IS_READONLY
         ' Only an item without the IsReadOnly bit may be changed.
         If ((_VariableInformation.Attributes And DebugFlags.IsReadOnly) <> DebugFlags.IsReadOnly) Then
-            ' The cached Value is overwritten before SetValue is sent. It is not restored if
-            ' SetValue returns False.
+            ' The cached Value is overwritten before SetVariable is sent. It is not restored if
+            ' SetVariable returns False.
             _VariableInformation.Value = pszValue
             If _Engine._Debugger.SetVariable(_VariableInformation.FullName, _VariableInformation.Value) Then
                 result = VSConstants.S_OK

@@ -50,8 +50,8 @@ Public Class PortSupplier
   End Function
 
   ''' <summary>
-  ''' Each call appends one new Port per active target name to _Ports. Existing entries are not
-  ''' checked, so repeated calls add more ports for the same target.
+  ''' Each call adds a Port for each active target name that has none yet, so there is one port
+  ''' per active target.
   ''' </summary>
   Public Function EnumPorts(<Out> ByRef ppEnum As IEnumDebugPorts2) As Integer Implements IDebugPortSupplier2.EnumPorts
     Dim activeTargets As List(Of String)
