@@ -35,7 +35,7 @@ sleep 1
 # The registration an installer makes: the data folder, and Cygwin's root (here the local root).
 mkdir -p /var/lib/vsbridge
 csharp -e 'var k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Renlatix");
-k.SetValue("DataDir", "/var/lib/vsbridge");
+k.SetValue("DataDir", "/var/lib/vsbridge/");
 Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\Cygwin\setup").SetValue("rootdir", "/");'
 
 echo "export VSB_HOST=$VSB_HOST VSB_USER=$VSB_USER VSB_PASSWORD=$VSB_PASSWORD"

@@ -194,7 +194,9 @@ Public Class DebugProcess
     End Function
 
     Public Function EnumThreads(ByRef e As IEnumDebugThreads2) As Integer Implements IDebugProcess2.EnumThreads, IDebugProgram2.EnumThreads, IDebugProgram3.EnumThreads
-        e = New EnumThreads(_threads)
+        SyncLock _threads
+            e = New EnumThreads(_threads)
+        End SyncLock
         Return VSConstants.S_OK
     End Function
 
@@ -382,7 +384,10 @@ Public Class DebugProcess
         ' The first thread gets backend id 1 under number 0. Calling this twice throws
         ' ArgumentException on the duplicate key.
         Dim t As DebugThread = New DebugThread(Me, 1, 0)
-        _threads.Add(0, t)
+        ' The engine's reader adds and removes threads on its own thread, so the list is locked.
+        SyncLock _threads
+            _threads.Add(0, t)
+        End SyncLock
         ' ThreadCreated goes out before ProgramContinued so the continue event names a thread
         ' already announced.
         Engine.EngineCallback.ThreadCreated(t)
@@ -397,9 +402,10 @@ Public Class DebugProcess
         ' unknown number sends no event and returns False.
         Dim num As Integer = Convert.ToInt32(threadNum)
         Dim result As Boolean = False
-        If _threads.ContainsKey(num) Then
+        Dim thread As DebugThread = Nothing
+        If GetThread(num, thread) Then
             Dim bev As BreakEvent = New BreakEvent()
-            Engine.EngineCallback.Send(bev, ConfigKeys.PROGRAM_BREAK, Me, _threads(num))
+            Engine.EngineCallback.Send(bev, ConfigKeys.PROGRAM_BREAK, Me, thread)
             result = True
         End If
         Return result
@@ -409,9 +415,12 @@ Public Class DebugProcess
         Dim id As UInteger = Convert.ToUInt32(pid)
         ' The number comes from the counter: the first call after start gets 1 and leaves the
         ' counter at 2.
-        Dim thread As DebugThread = New DebugThread(Me, id, _threadcount)
-        _threads.Add(_threadcount, thread)
-        _threadcount += 1
+        Dim thread As DebugThread
+        SyncLock _threads
+            thread = New DebugThread(Me, id, _threadcount)
+            _threads.Add(_threadcount, thread)
+            _threadcount += 1
+        End SyncLock
         Engine.EngineCallback.ThreadCreated(thread)
         Return True
     End Function
@@ -419,13 +428,15 @@ Public Class DebugProcess
     Friend Function AddThread(ByVal threadNum As UInteger, ByVal pid As String) As Boolean
         Dim id As UInteger = Convert.ToUInt32(pid)
         Dim thread As DebugThread = New DebugThread(Me, id, CInt(threadNum))
-        ' Add throws ArgumentException if this number is already in use.
-        _threads.Add(CInt(threadNum), thread)
-        ' Moves the counter past an explicit number so automatic numbering continues above it:
-        ' number 5 with counter 2 sets it to 6.
-        If threadNum >= _threadcount Then
-            _threadcount = CInt(threadNum) + 1
-        End If
+        SyncLock _threads
+            ' Add throws ArgumentException if this number is already in use.
+            _threads.Add(CInt(threadNum), thread)
+            ' Moves the counter past an explicit number so automatic numbering continues above it:
+            ' number 5 with counter 2 sets it to 6.
+            If threadNum >= _threadcount Then
+                _threadcount = CInt(threadNum) + 1
+            End If
+        End SyncLock
         Engine.EngineCallback.ThreadCreated(thread)
         Return True
     End Function
@@ -434,17 +445,19 @@ Public Class DebugProcess
         Dim result As Boolean = False
         ' Matches on the backend id, not the dictionary key.
         Dim id As Integer = Convert.ToInt32(pid)
-        For Each kvp As KeyValuePair(Of Integer, DebugThread) In _threads
-            If kvp.Value.ID = id Then
-                ' The event is sent while the thread is still listed.
-                Engine.EngineCallback.ThreadDestroyed(kvp.Value)
-                ' Removing invalidates the enumerator. The Exit For right after keeps the next
-                ' MoveNext from throwing InvalidOperationException.
-                _threads.Remove(kvp.Key)
-                result = True
-                Exit For
-            End If
-        Next
+        SyncLock _threads
+            For Each kvp As KeyValuePair(Of Integer, DebugThread) In _threads
+                If kvp.Value.ID = id Then
+                    ' The event is sent while the thread is still listed.
+                    Engine.EngineCallback.ThreadDestroyed(kvp.Value)
+                    ' Removing invalidates the enumerator. The Exit For right after keeps the next
+                    ' MoveNext from throwing InvalidOperationException.
+                    _threads.Remove(kvp.Key)
+                    result = True
+                    Exit For
+                End If
+            Next
+        End SyncLock
         Return result
     End Function
 
@@ -454,10 +467,12 @@ Public Class DebugProcess
     Public Function GetThread(ByVal threadNum As Integer, ByRef thread As DebugThread) As Boolean
         Dim result As Boolean = False
         thread = Nothing
-        If _threads.ContainsKey(threadNum) Then
-            thread = _threads(threadNum)
-            result = True
-        End If
+        SyncLock _threads
+            If _threads.ContainsKey(threadNum) Then
+                thread = _threads(threadNum)
+                result = True
+            End If
+        End SyncLock
         Return result
     End Function
 #End Region

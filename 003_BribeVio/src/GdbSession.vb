@@ -1105,6 +1105,8 @@ Friend Class GdbSession
          ' Only async commands wake this loop. Synchronous replies are read by SendSyncCommand on
          ' the caller's thread.
          _StartCommand.WaitOne()
+         ' Consumed on waking, so a command sent while this one is read wakes the loop again.
+         _StartCommand.Reset()
 
          ' Cached frames belong to the last stop. Once the target runs again they are stale.
          _uniqueStrackFrame.Clear()
@@ -1235,9 +1237,11 @@ Friend Class GdbSession
 
                If match.Success Then
                   If (control) Then
-                     _CommandFinished.Set()
+                     ' The state is set first: a thread waiting for the finish may send the next
+                     ' command at once, and that command's state must not be overwritten.
                      Logger.Debug("AsyncThreadReader _State = enum_GDBState.PROMPT")
                      _State = GdbState.PROMPT
+                     _CommandFinished.Set()
 
 
                      Exit For
@@ -1253,8 +1257,6 @@ Friend Class GdbSession
             End If
          End While
 
-         ' Re-arms the wait so the outer loop sleeps until the next SendAsyncCommand.
-         _StartCommand.Reset()
       End While
    End Sub
 

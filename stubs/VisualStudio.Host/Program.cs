@@ -86,7 +86,8 @@ namespace VisualStudio.Host
             {
                 string dataDir = Path.Combine(Path.GetTempPath(), "vsbridge");
                 Directory.CreateDirectory(dataDir);
-                renlatix.SetValue("DataDir", dataDir);
+                // The engine adds its log folder's name to this without a separator.
+                renlatix.SetValue("DataDir", dataDir + Path.DirectorySeparatorChar);
             }
             if (renlatix.GetValue("LogLevel") == null)
             {
