@@ -33,12 +33,6 @@ Public Class Port
     Friend ReadOnly Property User As String
     Friend ReadOnly Property Host As String
 
-    Friend ReadOnly Property ProgramNodes As List(Of IDebugProgramNode2)
-        Get
-            Return _nodes
-        End Get
-    End Property
-
     ''' <summary>The target's processes of the port's user, read through a pooled shell.</summary>
     Friend Function ListProcesses() As List(Of DebugProcess)
         Dim processes As New List(Of DebugProcess)

@@ -13,7 +13,7 @@ namespace GalveVio.Tests
     {
         private static T Field<T>(object owner, string name)
         {
-            return (T)owner.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(owner);
+            return SettingsTests.Field<T>(owner, name);
         }
 
         private static void SetStep(UserInputForm form, int step)

@@ -9,10 +9,7 @@ namespace Microsoft.VisualStudio.Package.Automation
     {
         public OAProject(ProjectNode project)
         {
-            Project = project;
         }
-
-        public ProjectNode Project { get; private set; }
 
         public virtual CodeModel CodeModel
         {
@@ -27,11 +24,9 @@ namespace Microsoft.VisualStudio.Package.Automation
 
         public OAFileItem(OAProject project, FileNode node)
         {
-            Project = project;
             Node = node;
         }
 
-        public OAProject Project { get; private set; }
         public FileNode Node { get; private set; }
 
         public virtual FileCodeModel FileCodeModel

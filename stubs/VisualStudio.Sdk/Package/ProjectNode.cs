@@ -20,8 +20,6 @@ namespace Microsoft.VisualStudio.Package
             _item = item;
         }
 
-        public string ItemName { get { return _item.Name.LocalName; } }
-
         public string GetMetadata(string name)
         {
             if (name == "Include")
