@@ -69,6 +69,7 @@ Friend NotInheritable Class ConfigKeys
     Public Const CD As String = "-environment-cd "
     Public Const FileGDBExec As String = "-file-exec-and-symbols "
     Public Const RunCommand As String = "-exec-run"
+    Public Const ExecArguments As String = "-exec-arguments "
     Public Const ExitCommand As String = "-gdb-exit"
     Public Const ContinueCommand As String = "-exec-continue"
     Public Const ResumeCommand As String = "-exec-continue"

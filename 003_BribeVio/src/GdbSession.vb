@@ -107,7 +107,14 @@ Friend Class GdbSession
       End If
 
 
-      Dim cmd As String = ConfigKeys.RunCommand
+      Dim cmd As String
+      Dim response As String
+      If Not String.IsNullOrEmpty(_GDBArgs) Then
+         cmd = ConfigKeys.ExecArguments & _GDBArgs
+         SendSyncCommand(cmd, response)
+      End If
+
+      cmd = ConfigKeys.RunCommand
       rc = SendAsyncCommand(cmd)
       If rc = False Then
          MessageBox.Show("Run Failed: Send information to support")

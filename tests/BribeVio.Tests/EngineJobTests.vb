@@ -40,10 +40,12 @@ Public Class EngineJobTests
     End Sub
 
     <Fact>
-    Public Sub PauseBreaksIntoARunningLoopAndTerminateEndsIt()
+    Public Sub PauseBreaksIntoAProgramGivenArgumentsAndTerminateEndsIt()
         Dim folder As String = BuildProgram()
         Dim session As New DebugSession()
-        Launch(session, Target(folder, "spin"))
+        Dim info As VsDebugTargetInfo = Target(folder, "demo")
+        info.bstrArg = "ask extra"
+        Launch(session, info)
         Thread.Sleep(2000)
         Assert.Equal(VSConstants.S_OK, session.Program.CauseBreak())
         ' The loop spends its time in main, square and libc, so any of them may be on top.
@@ -51,6 +53,7 @@ Public Class EngineJobTests
         Dim threadId As UInteger
         session.Thread.GetThreadId(threadId)
         Assert.Equal(1UI, threadId)
+        Assert.Contains(session.Frames(), Function(f) DebugSession.Where(f).StartsWith("main (argc = 3"))
         Assert.Equal(VSConstants.S_OK, CType(session.Engine, IDebugEngineLaunch2).TerminateProcess(CType(session.Program, IDebugProcess2)))
         Assert.NotNull(session.ExitCode)
     End Sub

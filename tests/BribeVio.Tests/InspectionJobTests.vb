@@ -1,4 +1,5 @@
-Imports System.Reflection
+Imports System.IO
+Imports System.Runtime.InteropServices
 Imports GalveVio.VSBridgePackage
 
 Public Class InspectionJobTests
@@ -51,10 +52,19 @@ Public Class InspectionJobTests
         Assert.True(shell.Connect())
         Dim response As String = Nothing
         Assert.True(BashShellUtill.SendCommand(shell, "(nohup " & folder & "/demo loop > /dev/null 2>&1 &)", response))
-        Dim provider = If(ProjectInfoProvider.GetInstance(), CType(Activator.CreateInstance(GetType(ProjectInfoProvider), True), ProjectInfoProvider))
-        GetType(ProjectInfoProvider).GetMethod("RegisterProject", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(provider,
-            {folder & "/demo", New ProjectDebugInformation With {.WindowsNetworkDrive = Remote.WindowsDir, .UnixNetworkDrive = folder}})
-        TargetsPool.GetInstance().AddTarget(Remote.Host, Remote.User, Remote.Password, 3)
+        ' The package loaded and the program's project opened, as Visual Studio does it; no debug before the attach.
+        Dim services As New Services()
+        Dim projectTypes As New ProjectTypes()
+        services.Add(New Solution(), GetType(SVsSolution))
+        services.Add(projectTypes, GetType(SVsRegisterProjectTypes))
+        CType(New GlueProjectPackage(), IVsPackage).SetSite(services)
+        Dim file As String = Path.Combine(Path.GetTempPath(), "attach-" & Guid.NewGuid().ToString("N") & ".vsbproj")
+        IO.File.WriteAllText(file, String.Format("<Project><PropertyGroup><RemoteTarget>{0}@{1}</RemoteTarget><TargetPassword>{2}</TargetPassword>" &
+            "<Command>{3}/demo</Command><WindowsSrcDir>{4}</WindowsSrcDir><UnixSrcDir>{3}</UnixSrcDir></PropertyGroup></Project>", Remote.User, Remote.Host, Remote.Password, folder, Remote.WindowsDir))
+        Dim pointer As IntPtr
+        Assert.Equal(VSConstants.S_OK, projectTypes.Factories(New Guid(GuidList.guidGlueProjectFactoryGuid)).CreateProject(file, Path.GetTempPath(), "attach",
+            CUInt(__VSCREATEPROJFLAGS.CPF_OPENFILE), VSConstants.IID_IUnknown, pointer, 0))
+        Dim project = CType(Marshal.GetObjectForIUnknown(pointer), GlueProjectNode)
         Dim until As Date = Date.Now.AddSeconds(30)
         While TargetsPool.GetInstance().GetAvalability(Remote.Host, Remote.User) < 3 AndAlso Date.Now < until
             Thread.Sleep(50)
@@ -81,5 +91,6 @@ Public Class InspectionJobTests
         CType(session.Engine, IDebugEngineLaunch2).TerminateProcess(CType(session.Program, IDebugProcess2))
         BashShellUtill.SendCommand(shell, "kill -9 " & pid, response)
         shell.Close()
+        project.Close()
     End Sub
 End Class

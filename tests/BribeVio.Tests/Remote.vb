@@ -9,8 +9,7 @@ Public Module Remote
     Public ReadOnly Password As String = If(Environment.GetEnvironmentVariable("VSB_PASSWORD"), "vsbtest-Pass1")
     Public Const WindowsDir As String = "Z:\demo"
 
-    ' Two functions, a loop, a struct and a second thread; a copy named "spin", or one given an
-    ' argument, loops for ever.
+    ' Two functions, a loop, a struct and a second thread; given an argument, it loops for ever.
     Private ReadOnly Source As String() = {
         "#include <stdio.h>",
         "#include <string.h>",
@@ -38,7 +37,7 @@ Public Module Remote
         "    sleep(1);",
         "    pthread_create(&thread, NULL, worker, &count);",
         "    pthread_join(thread, NULL);",
-        "    while (argc > 1 || strstr(argv[0], ""spin"")) total = square(total % 7);",
+        "    while (argc > 1) total = square(total % 7);",
         "    for (i = 0; i < 3; i++) {",
         "        total += square(i + s.sides);",
         "    }",
@@ -54,7 +53,7 @@ Public Module Remote
         Dim shell As New DORRATECSshShell(Host, User, Password)
         Assert.True(shell.Connect())
         Dim response As String = Nothing
-        Assert.True(BashShellUtill.SendCommand(shell, String.Format("mkdir -p {0} && echo {1} | base64 -d > {0}/demo.c && gcc -m32 -g -O0 -pthread -o {0}/demo {0}/demo.c && cp {0}/demo {0}/spin", folder, encoded), response), response)
+        Assert.True(BashShellUtill.SendCommand(shell, String.Format("mkdir -p {0} && echo {1} | base64 -d > {0}/demo.c && gcc -m32 -g -O0 -pthread -o {0}/demo {0}/demo.c", folder, encoded), response), response)
         shell.Close()
         Return folder
     End Function

@@ -145,9 +145,12 @@ namespace GalveVio.Tests
         }
 
         [Fact]
-        public void DebugLaunchRegistersTheMappingAndHandsTheOptions()
+        public void OpenProjectHoldsTheMappingAndDebugLaunchHandsTheOptions()
         {
             GlueProjectNode project = _vs.Open("/home/prog", "-v", "/home/src");
+            ProjectDebugInformation mapping;
+            Assert.True(ProjectInfoProvider.GetInstance().GetProjectProperties("/home/prog", out mapping));
+            Assert.Equal("/home/src", mapping.UnixNetworkDrive);
             VsDebugTargetInfo launched = new VsDebugTargetInfo();
             _vs.Debugger.Launch = info => { launched = info; return VSConstants.S_OK; };
             Assert.Equal(VSConstants.S_OK, LoadedPackage.Launch(project, 0));
@@ -155,10 +158,8 @@ namespace GalveVio.Tests
             Assert.Equal(new Guid(GuidList.Engine), launched.clsidCustom);
             Assert.Equal(_vs.Key, launched.bstrPortName);
             Assert.Equal("user=" + Target.User + ";host=" + Target.Host + @";dospath=Z:\src;unixpath=/home/src;programname=/home/prog;consoleid=0", launched.bstrOptions);
-            ProjectDebugInformation mapping;
-            Assert.True(ProjectInfoProvider.GetInstance().GetProjectProperties("/home/prog", out mapping));
-            Assert.Equal("/home/src", mapping.UnixNetworkDrive);
             project.Close();
+            Assert.False(ProjectInfoProvider.GetInstance().GetProjectProperties("/home/prog", out mapping));
         }
 
         [Fact]

@@ -27,14 +27,6 @@ namespace GalveVio.VSBridgePackage
                     DORRATECConsoleWindowProvider.Instance.getConsoleWindow(0), project.RemoteTarget).Execute();
             }
 
-            ProjectInfoProvider provider = ProjectInfoProvider.GetInstance();
-            provider.ReleaseProject(project.Command);
-            provider.RegisterProject(project.Command, new ProjectDebugInformation
-            {
-                WindowsNetworkDrive = project.WindowsSrcDir,
-                UnixNetworkDrive = project.UnixSrcDir
-            });
-
             var info = new VsDebugTargetInfo();
             info.cbSize = (uint)Marshal.SizeOf(info);
             info.dlo = DEBUG_LAUNCH_OPERATION.DLO_CreateProcess;

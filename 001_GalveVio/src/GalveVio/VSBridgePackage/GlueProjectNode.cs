@@ -5,7 +5,8 @@ namespace GalveVio.VSBridgePackage
 {
     /// <summary>
     /// A remote project: its target (user@host), the command it runs there, and the Windows and
-    /// Unix folders of its sources. Its target is pooled while it is open.
+    /// Unix folders of its sources. Its target is pooled, and its drive mapping registered, while it
+    /// is open.
     /// </summary>
     public class GlueProjectNode : ProjectNode
     {
@@ -36,6 +37,14 @@ namespace GalveVio.VSBridgePackage
                     ? stored : new TargetSettings(target, GetProjectProperty("TargetPassword"), 30);
                 TargetSettingsCollection.Instance.AddTargetToTargetsPool(this, RemoteTarget);
             }
+            // The engine maps the program's Unix paths through this, for a launch or an attach.
+            ProjectInfoProvider provider = ProjectInfoProvider.GetInstance();
+            provider.ReleaseProject(Command);
+            provider.RegisterProject(Command, new ProjectDebugInformation
+            {
+                WindowsNetworkDrive = WindowsSrcDir,
+                UnixNetworkDrive = UnixSrcDir
+            });
         }
 
         public override object GetAutomationObject()
@@ -56,6 +65,7 @@ namespace GalveVio.VSBridgePackage
         public override int Close()
         {
             TargetSettingsCollection.Instance.RemoveProjectTargets(this);
+            ProjectInfoProvider.GetInstance().ReleaseProject(Command);
             return base.Close();
         }
     }
