@@ -9,7 +9,9 @@ namespace GalveVio.CommunicationCenter
 {
     /// <summary>
     /// DORRATEC compliant local shell: the bash of the Cygwin installation that the registry
-    /// names, answering the same prompt protocol as DORRATECSshShell.
+    /// names, answering the same prompt protocol as DORRATECSshShell. Like a remote shell it runs
+    /// on a terminal of its own (through that installation's script), in a session of its own, so
+    /// that tty names it and the caller's terminal is left alone.
     /// </summary>
     public class DORRATECCygwinShell : IDorratecShell
     {
@@ -29,13 +31,16 @@ namespace GalveVio.CommunicationCenter
             {
                 string rootDir = (string)Registry.LocalMachine.OpenSubKey(_CygwinSetupKey).GetValue("rootdir");
                 string bash = Path.Combine(rootDir, "bin", "bash");
-                // Standard error joins standard output, so prompts and output keep their order.
-                var info = new ProcessStartInfo(bash, "-c \"exec " + bash + " --noediting -i 2>&1\"")
+                // The terminal does not echo what is sent, as DORRATECSshShell sets its own, and is
+                // dumb, as the SSH stand-in asks for.
+                var info = new ProcessStartInfo(Path.Combine(rootDir, "bin", "script"),
+                    "-qfc \"stty -echo; exec " + bash + " -i\" /dev/null")
                 {
                     UseShellExecute = false,
                     RedirectStandardInput = true,
                     RedirectStandardOutput = true,
                 };
+                info.EnvironmentVariables["TERM"] = "dumb";
                 _Bash = Process.Start(info);
                 _Output = _Bash.StandardOutput.BaseStream;
                 Send("PS1=" + _MagicPrompt + ";PROMPT_COMMAND=\"\";PS2=\">\";echo clear");
@@ -129,7 +134,7 @@ namespace GalveVio.CommunicationCenter
                 int numBytes = _Output.Read(buffer, 0, buffer.Length);
                 if (numBytes > 0)
                 {
-                    response = Encoding.Default.GetString(buffer, 0, numBytes).Replace("\n", "\r\n");
+                    response = Encoding.Default.GetString(buffer, 0, numBytes);
                 }
                 return numBytes;
             }

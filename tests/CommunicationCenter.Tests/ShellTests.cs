@@ -29,6 +29,9 @@ namespace GalveVio.Tests
             string response;
             Assert.True(shell.PromptReceive(out response));
             Assert.Equal("42\r\nM1A2G3I4C", response);
+            string tty;
+            Assert.True(BribeVio.BashShellUtill.GetTTY(shell, out tty));
+            Assert.StartsWith("/dev/pts/", tty);
             Assert.Equal("CYGWIN@LOCALHOST", shell.GetGroupKey());
             shell.Close();
         }
