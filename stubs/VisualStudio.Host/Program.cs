@@ -65,7 +65,7 @@ namespace VisualStudio.Host
 
         private static readonly string[] Commands =
         {
-            "load", "solution <folder>", "targets", "new <destination folder>", "open <project file>", "run", "debug", "close",
+            "load", "solution <folder>", "targets", "new <destination folder>", "open <project file>", "edit <file>", "run", "debug", "close",
             "update new|none", "break <file>:<line> [condition]", "enable|disable|delete <n>", "continue",
             "step into|over|out|instruction", "pause", "where", "terminate", "threads", "bt", "locals [frame]",
             "expand <name>", "print <expression>", "set <name> <value>", "memory <expression> <count>",
@@ -117,6 +117,11 @@ namespace VisualStudio.Host
                     case "targets": new TargetSettingsDialog().ShowDialog(); break;
                     case "new": New(argument); break;
                     case "open": Open(argument); break;
+                    case "edit":
+                        // What automation's ProjectItem.Open does for a file of the open project.
+                        ((OAFileItem)_project.Files.Single(f => f.ItemNode.GetMetadata("Include") == argument).GetAutomationObject())
+                            .Open(EnvDTE.Constants.vsViewKindPrimary);
+                        break;
                     case "run": Launch((uint)__VSDBGLAUNCHFLAGS.DBGLAUNCH_NoDebug); break;
                     case "debug": Launch(0); break;
                     case "close": Close(); break;
