@@ -31,8 +31,9 @@ namespace GalveVio.CommunicationCenter
             {
                 string rootDir = (string)Registry.LocalMachine.OpenSubKey(_CygwinSetupKey).GetValue("rootdir");
                 string bash = Path.Combine(rootDir, "bin", "bash");
-                // The terminal does not echo what is sent, as DORRATECSshShell sets its own, and is
-                // dumb, as the SSH stand-in asks for.
+                // As DORRATECSshShell's remote bash: a dumb terminal that does not echo what is
+                // sent, and line editing on, so that a program reading this terminal, not the
+                // waiting bash, gets the lines typed in the console window.
                 var info = new ProcessStartInfo(Path.Combine(rootDir, "bin", "script"),
                     "-qfc \"stty -echo; exec " + bash + " -i\" /dev/null")
                 {
