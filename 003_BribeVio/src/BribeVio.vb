@@ -82,7 +82,10 @@ Public Class BribeVio
         Dim myKey As String = Nothing
         If top IsNot Nothing Then
             top = top.OpenSubKey("Software\Renlatix")
+        End If
+        If top IsNot Nothing Then
             myKey = DirectCast(top.GetValue("DataDir"), String)
+            top.Close()
         End If
 
         NlogUtils.Debug.Assert(myKey IsNot Nothing, "Can't Resolve Value ""Software\Renlatix\DataDir""")
@@ -92,9 +95,8 @@ Public Class BribeVio
     Private Function GetLogLevel() As Integer
         Dim top As RegistryKey
         top = Registry.LocalMachine
-        ' The key is opened writable because a missing LogLevel is written back, so this needs
-        ' write access to the HKLM key.
-        top = top.OpenSubKey("Software\Renlatix", True)
+        ' The key is only read here; a missing LogLevel is written back where the key may be written.
+        top = top.OpenSubKey("Software\Renlatix")
 
         Dim myKey As Integer = 0
         If top IsNot Nothing Then
@@ -105,10 +107,17 @@ Public Class BribeVio
             ' Software\Renlatix key itself is absent, 0 is returned and no file logging is set
             ' up.
             myKey = If(myValue IsNot Nothing, Convert.ToInt32(myValue), Integer.MinValue)
+            top.Close()
             If myKey = Integer.MinValue Then        'para forzar el log
                 myKey = 255
-                top.CreateSubKey("LogLevel", RegistryKeyPermissionCheck.ReadWriteSubTree)
-                top.SetValue("LogLevel", myKey)
+                Try
+                    Using writable As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Renlatix", True)
+                        writable.CreateSubKey("LogLevel", RegistryKeyPermissionCheck.ReadWriteSubTree).Close()
+                        writable.SetValue("LogLevel", myKey)
+                    End Using
+                Catch ex As Exception When TypeOf ex Is Security.SecurityException OrElse TypeOf ex Is UnauthorizedAccessException
+                    ' Without write access the level is used for this run only.
+                End Try
             End If
         End If
 
@@ -172,8 +181,7 @@ Public Class BribeVio
     ' 
     Public Sub New()
         ' GetDataDirectory runs through InitializeLogger before any logging check. If the
-        ' Software\Renlatix key is missing, GetValue is called on Nothing and the exception
-        ' leaves the constructor.
+        ' Software\Renlatix key is missing, the data folder is Nothing and file logging stays off.
         _targetsPool = TargetsPool.GetInstance()
         _BreakpointManager = New BreakpointManager(Me)
         InitializeLogger()

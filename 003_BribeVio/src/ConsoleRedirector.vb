@@ -32,12 +32,14 @@ Class ConsoleRedirector
     End Sub
     Friend Sub [Stop]()
         ' Stop only clears the flag and frees the window; each loop ends when it next checks
-        ' _Alive.
+        ' _Alive. Both pumps may call it at once, so the window is freed under a lock.
         _Alive = False
-        If _consoleWindow IsNot Nothing Then
-            _consoleWindow.Free()
-            _consoleWindow = Nothing
-        End If
+        SyncLock Me
+            If _consoleWindow IsNot Nothing Then
+                _consoleWindow.Free()
+                _consoleWindow = Nothing
+            End If
+        End SyncLock
     End Sub
     '///////////////////////////////////////////////////////////////////
     'Read from Tool Windows and write to console
@@ -86,8 +88,8 @@ Class ConsoleRedirector
                 If _Consolehell.NonPromptReceive(output) <> -1 Then
                     If output IsNot Nothing AndAlso output <> String.Empty Then
                         output = System.Text.RegularExpressions.Regex.Replace(output, pattern, vbCrLf & ">")
-                        ' ASCIIEncoding turns characters above 127 into "?".
-                        Dim enc As System.Text.ASCIIEncoding = New System.Text.ASCIIEncoding()
+                        ' Encoded as the window decodes it, with the system default encoding.
+                        Dim enc As System.Text.Encoding = System.Text.Encoding.Default
                         _consoleWindow.Write(enc.GetBytes(output))
                     End If
                 Else

@@ -183,10 +183,9 @@ Public Class DebugProperty
         Dim result As Integer = VSConstantsExtra.E_SETVALUE_VALUE_IS_READONLY
         ' Only an item without the IsReadOnly bit may be changed.
         If ((_VariableInformation.Attributes And DebugFlags.IsReadOnly) <> DebugFlags.IsReadOnly) Then
-            ' The cached Value is overwritten before SetVariable is sent. It is not restored if
-            ' SetVariable returns False.
-            _VariableInformation.Value = pszValue
-            If _Engine._Debugger.SetVariable(_VariableInformation.FullName, _VariableInformation.Value) Then
+            ' The cached Value takes the new text only once the debugger has accepted it.
+            If _Engine._Debugger.SetVariable(_VariableInformation.FullName, pszValue) Then
+                _VariableInformation.Value = pszValue
                 result = VSConstants.S_OK
             Else
                 result = VSConstants.E_FAIL
@@ -201,7 +200,7 @@ Public Class DebugProperty
     Public Function ConstructDebugPropertyInfo(ByVal dwFields As UInt32, ByRef debugPropertyInfo As DEBUG_PROPERTY_INFO) As Boolean
         debugPropertyInfo = New DEBUG_PROPERTY_INFO()
         If (dwFields And enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_FULLNAME) <> 0 Then
-            debugPropertyInfo.bstrFullName = _VariableInformation.Name
+            debugPropertyInfo.bstrFullName = _VariableInformation.FullName
             debugPropertyInfo.dwFields = debugPropertyInfo.dwFields Or enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_FULLNAME
         End If
 

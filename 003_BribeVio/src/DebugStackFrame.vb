@@ -83,7 +83,7 @@ Public Class DebugStackFrame
     End Function
 
     Public Function GetDebugProperty(ByRef ppProperty As IDebugProperty2) As Integer Implements IDebugStackFrame2.GetDebugProperty
-        Dim result As Integer = VSConstants.E_FAIL
+        Dim result As Integer = VSConstants.S_OK
         Dim v As New StackFrameProperty(m_engine, _DebugContext, m_thread.ThreadNumber, _FrameNumber)
         v.UpdateVariables(_Locals, _Parameters)
         ppProperty = (v)

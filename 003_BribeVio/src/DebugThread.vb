@@ -134,10 +134,11 @@ Public Class DebugThread : Implements IDebugThread2
             If (dwFields And enum_THREADPROPERTY_FIELDS.TPF_LOCATION) <> 0 Then
                 Dim frame As DebugStackFrame
                 ' Index 0 is the top frame, whose function name serves as the location. This needs
-                ' Process.Engine to be assigned.
-                Process.Engine._Debugger.GetStackFrame(Me, 0, frame)
-                props.bstrLocation = frame.FunctionName
-                props.dwFields = props.dwFields Or enum_THREADPROPERTY_FIELDS.TPF_LOCATION
+                ' Process.Engine to be assigned. A thread without a readable frame has no location.
+                If Process.Engine._Debugger.GetStackFrame(Me, 0, frame) Then
+                    props.bstrLocation = frame.FunctionName
+                    props.dwFields = props.dwFields Or enum_THREADPROPERTY_FIELDS.TPF_LOCATION
+                End If
             End If
 
             ' Written only when every requested field succeeded. On ComponentException ptp(0) is

@@ -36,14 +36,14 @@ Public Class EnumProcess
   End Function
 
   ''' <summary>
-  ''' Moving past Count resets the cursor to 0 and returns 1 (S_FALSE). Landing exactly on Count
-  ''' is accepted. With 3 processes and the cursor at 2, Skip 2 gives 4, so the cursor resets.
+  ''' Moving past Count leaves the cursor at the end and returns 1 (S_FALSE). Landing exactly on
+  ''' Count is accepted. With 3 processes and the cursor at 2, Skip 2 stops at 3.
   ''' </summary>
   Public Function Skip(ByVal celt As UInteger) As Integer Implements IEnumDebugProcesses2.Skip
     Dim hr As Integer = 0
     _CurrentIndex += celt
     If _CurrentIndex > _ProcessList.Count Then
-      _CurrentIndex = 0
+      _CurrentIndex = CUInt(_ProcessList.Count)
       hr = 1
     End If
     Return hr

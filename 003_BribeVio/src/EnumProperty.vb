@@ -60,7 +60,7 @@ Public Class EnumProperty
         Dim result As Integer = VSConstants.S_OK
         _CurrentIndex += CInt(celt)
         If (_CurrentIndex > _CountOfIndex) Then
-            _CurrentIndex = 0
+            _CurrentIndex = _CountOfIndex
             result = VSConstants.S_FALSE
         End If
         Return result

@@ -135,12 +135,10 @@ Friend Class GdbSession
 
    ''' <summary>
    ''' GDB must be back at its prompt before it will read the exit command, so a running target is
-   ''' interrupted first.
+   ''' interrupted first, as an internal break that the IDE does not see, and its stop is awaited.
    ''' </summary>
    Friend Overrides Function Terminate() As Boolean
-      If _State = GdbState.RUNNING OrElse _State = GdbState.ASYNC_CMD Then
-         Interrupt()
-      End If
+      Breaks()
 
       Dim cmd As String = ConfigKeys.ExitCommand
       SendAsyncCommand(cmd)
@@ -304,9 +302,8 @@ Friend Class GdbSession
 
             'Unique the data 
             _uniqueStrackFrame.AddFrame(threadNum, frameNum, frame)
+            rc = True
          End If
-
-         rc = True
 
       End If
 
@@ -1135,9 +1132,10 @@ Friend Class GdbSession
             ' can still match.
             lastChunk &= chunk
 
-            'Split lines according to Lf, leaving Cr as the last character in each line
+            'Split lines according to Lf, leaving Cr as the last character in each line. The text
+            'after the last Lf is not a whole line yet, so it waits for the next pass.
             Dim lines As String() = lastChunk.Split(ControlChars.Lf)
-            For Each line As String In lines
+            For Each line As String In lines.Take(lines.Length - 1)
                Logger.Debug(ConfigKeys.AsyncThredReaderLine & line)
 
                Dim regEx As String = ConfigKeys.ThreadCreateRegEx
@@ -1255,12 +1253,12 @@ Friend Class GdbSession
                   End If
                End If
             Next
-            ' Complete lines are dropped so they are not scanned again. The text from the last Lf
-            ' onward stays as the start of the next pass.
+            ' Complete lines are dropped so they are not scanned again. The text after the last Lf
+            ' stays as the start of the next pass.
             Dim lastCrLocBeforeFind As Integer = lastChunk.LastIndexOf(ControlChars.Lf)
             If lastCrLocBeforeFind <> -1 Then
-               'Cut last chunk up to the Cr of the previous line
-               lastChunk = lastChunk.Remove(0, lastCrLocBeforeFind)
+               'Cut last chunk up to and including the Lf of the previous line
+               lastChunk = lastChunk.Remove(0, lastCrLocBeforeFind + 1)
             End If
          End While
 

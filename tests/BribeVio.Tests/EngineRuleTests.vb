@@ -36,6 +36,26 @@ Public Class EngineRuleTests
     End Sub
 
     <Fact>
+    Public Sub AnEngineIsMadeWhereTheProductKeyIsMissing()
+        Dim saved As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Renlatix")
+        Dim values = saved.GetValueNames().ToDictionary(Function(n) n, Function(n) saved.GetValue(n))
+        saved.Close()
+        Dim folder As String = Environment.CurrentDirectory
+        Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Renlatix")
+        Try
+            Environment.CurrentDirectory = IO.Path.GetTempPath()
+            Assert.NotNull(New BribeVio())
+        Finally
+            Environment.CurrentDirectory = folder
+            Dim key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Renlatix")
+            For Each pair In values
+                key.SetValue(pair.Key, pair.Value)
+            Next
+            key.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BreakpointPathsMapToUnixAndBoundBreakpointsEnableOnlyOnChange()
         _shell.Replies.Enqueue("^done,bkpt={number=""7"",type=""breakpoint""}")
         Dim bound As BoundBreakpoint = Nothing
@@ -94,12 +114,19 @@ Public Class EngineRuleTests
         Dim name As String = Nothing
         frame._DebugContext.GetName(enum_GETNAME_TYPE.GN_FILENAME, name)
         Assert.Equal("Z:\Src\lib\a.c", name)
+        Dim frameProperty As IDebugProperty2 = Nothing
+        Assert.Equal(VSConstants.S_OK, frame.GetDebugProperty(frameProperty))
+        Assert.NotNull(frameProperty)
 
         _shell.Replies.Enqueue("^done")
         _shell.Replies.Enqueue("^done,frame={level=""2"",addr=""0xf7c21519"",func=""__libc_start_call_main"",from=""/lib32/libc.so.6"",arch=""i386""}")
         Assert.True(_engine._Debugger.GetStackFrame(thread, 2, frame))
         Assert.Equal("__libc_start_call_main ( ) at /lib32/libc.so.6 Address = 0xf7c21519", frame.FunctionName)
         Assert.Null(frame.DocumentName)
+
+        _shell.Replies.Enqueue("^done")
+        _shell.Replies.Enqueue("^error,msg=""No frame selected.""")
+        Assert.False(_engine._Debugger.GetStackFrame(thread, 3, frame))
     End Sub
 
     <Fact>
@@ -114,6 +141,10 @@ Public Class EngineRuleTests
         Dim children As List(Of DebugProperty) = Nothing
         _engine._Debugger.GetChildren(_engine, 1, 0, "s", Nothing, children)
         Assert.Equal({"s.public.sides=4:int", "s.private.origin=:Point"}, children.Select(Function(c) c._VariableInformation.FullName & "=" & c._VariableInformation.Value & ":" & c._VariableInformation.Type))
+        Dim info(0) As DEBUG_PROPERTY_INFO
+        children(0).GetPropertyInfo(enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_FULLNAME Or enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_NAME, 10, 0, Nothing, 0, info)
+        Assert.Equal("s.public.sides", info(0).bstrFullName)
+        Assert.Equal("sides", info(0).bstrName)
         Assert.Equal("-var-list-children --simple-values var1.private", _shell.Sent(_shell.Sent.Count - 2))
         Assert.Equal("-var-delete var1", _shell.Sent.Last())
     End Sub
