@@ -82,7 +82,8 @@ namespace GalveVio.CommunicationCenter
 					}
 				} while (clear && resp != null);
 
-                success = true;
+                // Ready only once the marker was read; a failed read leaves the shell unconnected.
+                success = !clear;
             }
             catch(Exception e)
             {
@@ -184,10 +185,8 @@ namespace GalveVio.CommunicationCenter
                 numBytes = _SSH.Read(buffer, 0, 1024);
 				if (numBytes > 0)
 				{
-                    // Decodes the whole 1024-byte buffer, then appends only the first numBytes
-                    // characters. This matches bytes only for single-byte encodings.
-                    responseBuilder.Append(Encoding.Default.GetString(buffer),
-                        0, numBytes);
+                    // Decodes only the numBytes bytes read.
+                    responseBuilder.Append(Encoding.Default.GetString(buffer, 0, numBytes));
                     response = responseBuilder.ToString();
 				}
 			}

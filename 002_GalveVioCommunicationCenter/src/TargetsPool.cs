@@ -36,25 +36,30 @@ namespace GalveVio.CommunicationCenter
         private Dictionary<string, List<DORRATECSshFtp> > _ActiveDorratecFtp =
             new Dictionary<string, List<DORRATECSshFtp> >();
         /// <summary>
-        /// Lazily created singleton; GetInstance takes no lock, so two first calls racing on
-        /// different threads could each build a pool and start a thread.
+        /// Lazily created singleton; GetInstance builds it under _InstanceLock, so two first calls
+        /// on different threads share one pool and one thread.
         /// </summary>
         private static TargetsPool _This; 
+        private static readonly object _InstanceLock = new object();
 
         private TargetsPool()
         {
-            // The connect thread starts in the constructor and is not a background thread, so it
-            // keeps running until _Run turns false.
+            // The connect thread starts in the constructor. It is a background thread, so it does
+            // not keep the process alive when the application shuts down.
             _OpenShellsThread = new Thread(OpenShells);
             _OpenShellsThread.Name = "OpenShellsThread";
+            _OpenShellsThread.IsBackground = true;
             _OpenShellsThread.Start();
         }
 
         public static TargetsPool GetInstance()
         {
-            if (_This == null)
+            lock (_InstanceLock)
             {
-                _This = new TargetsPool();
+                if (_This == null)
+                {
+                    _This = new TargetsPool();
+                }
             }
             return _This;
         }
@@ -119,9 +124,13 @@ namespace GalveVio.CommunicationCenter
             {
                 if (_ActiveShellPool.ContainsKey(shell.GetGroupKey()))
                 {
-                    // Only the passed shell is discarded, but the whole group for its key is
-                    // removed; the other pooled shells in that group are dropped without Discard.
+                    // The whole group for its key is removed, so the passed shell and the other
+                    // pooled shells in that group are all discarded.
                     shell.Discard();
+                    foreach (IDorratecShell pooled in _ActiveShellPool[shell.GetGroupKey()])
+                    {
+                        pooled.Discard();
+                    }
                     _ActiveShellPool.Remove(shell.GetGroupKey());
                 }
             }
@@ -204,7 +213,7 @@ namespace GalveVio.CommunicationCenter
         }
 
         /// <summary>
-        /// timeout is not used. The test shell is connected but never closed or discarded.
+        /// timeout is not used. The test shell is closed once the connection has been tried.
         /// </summary>
         public bool TestSshTarget(string host, string usr, string password, int timeout)
         {
@@ -215,6 +224,7 @@ namespace GalveVio.CommunicationCenter
             {
                 res = true;
             }
+            dorratecShell.Close();
             return res;
         }
 
@@ -269,16 +279,19 @@ namespace GalveVio.CommunicationCenter
         }
 
         /// <summary>
-        /// Reads the pool without lock(this), unlike the other readers. Returns true when at least
+        /// Reads the pool under lock(this), like the other readers. Returns true when at least
         /// one target key exists, even if its shell list is empty.
         /// </summary>
         public bool GetActiveTargets(out List<string> targetList)
         {
             bool returnStatus = false;
             targetList = new List<string>();
-            foreach (KeyValuePair<string, List<IDorratecShell>> kvp in _ActiveShellPool)
+            lock (this)
             {
-                targetList.Add(kvp.Key);
+                foreach (KeyValuePair<string, List<IDorratecShell>> kvp in _ActiveShellPool)
+                {
+                    targetList.Add(kvp.Key);
+                }
             }
             if (targetList.Count() > 0)
             {
@@ -289,22 +302,26 @@ namespace GalveVio.CommunicationCenter
 
         /// <summary>
         /// Reuses an idle sftp connection for user@host if one exists; otherwise opens a new one,
-        /// and the result of Connect is not checked. The sftp dictionary has no lock.
+        /// and the result of Connect is not checked. The sftp dictionary is guarded by locking it,
+        /// as connections also come back from SshSyncFS's worker thread.
         /// </summary>
         public IDorratecFtp ObtainSftpTarget(string host, string user, string password)
         {
             DORRATECSshFtp dorratecSftp = null;
             string id = user + "@" + host;
-            if (_ActiveDorratecFtp.ContainsKey(id) &&
-                _ActiveDorratecFtp[id].Count > 0)
+            lock (_ActiveDorratecFtp)
             {
-                dorratecSftp = _ActiveDorratecFtp[id].First();
-                _ActiveDorratecFtp[id].Remove(dorratecSftp);
-            }
-            else
-            {
-                dorratecSftp = new DORRATECSshFtp(host, user, password);
-                dorratecSftp.Connect();
+                if (_ActiveDorratecFtp.ContainsKey(id) &&
+                    _ActiveDorratecFtp[id].Count > 0)
+                {
+                    dorratecSftp = _ActiveDorratecFtp[id].First();
+                    _ActiveDorratecFtp[id].Remove(dorratecSftp);
+                }
+                else
+                {
+                    dorratecSftp = new DORRATECSshFtp(host, user, password);
+                    dorratecSftp.Connect();
+                }
             }
             return dorratecSftp;
         }
@@ -320,12 +337,15 @@ namespace GalveVio.CommunicationCenter
                 DORRATECSshFtp sftp = (DORRATECSshFtp)dorratecFtp;
 
                 string id = sftp.User + "@" + sftp.Host;
-                if (!_ActiveDorratecFtp.ContainsKey(id))
+                lock (_ActiveDorratecFtp)
                 {
-                    _ActiveDorratecFtp[id] = new List<DORRATECSshFtp>();
+                    if (!_ActiveDorratecFtp.ContainsKey(id))
+                    {
+                        _ActiveDorratecFtp[id] = new List<DORRATECSshFtp>();
 
+                    }
+                    _ActiveDorratecFtp[id].Add(sftp);
                 }
-                _ActiveDorratecFtp[id].Add(sftp);
             }
             else
             {
@@ -335,11 +355,14 @@ namespace GalveVio.CommunicationCenter
 
         internal void OpenShells()
         {
-            try
+            while (_Run)
             {
-                while (_Run)
+                try
                 {
                     _NewConnectinsEvent.WaitOne();
+                    // Consumed on waking, so targets added while the queue is served wake the
+                    // loop again.
+                    _NewConnectinsEvent.Reset();
                     // Count is read outside _QueueLock; the Dequeue under the lock is safe only
                     // because this thread is the only consumer.
                     while (_Wait4ConnectQueue.Count > 0)
@@ -370,13 +393,13 @@ namespace GalveVio.CommunicationCenter
                             nextShell.Discard();
                         }
                     }
-                    // A Set that lands between the emptiness check and this Reset is lost; those
-                    // shells wait until the next AddTarget.
-                    _NewConnectinsEvent.Reset();
                 }
-            }
-            catch (Exception)
-            {
+                catch (Exception)
+                {
+                    // A shell whose Connect or Discard threw is dropped; the rest of the queue is
+                    // served on the next pass.
+                    _NewConnectinsEvent.Set();
+                }
             }
         }
     }

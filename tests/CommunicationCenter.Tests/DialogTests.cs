@@ -17,6 +17,7 @@ namespace GalveVio.Tests
             public FileDialog() : base(Target.Host, Target.User, Target.Password) { }
             public ListView List { get { return _lstFileSystemNodes; } }
             public TreeView Tree { get { return _treeView; } }
+            public Button NewFolder { get { return (Button)Controls.Find("_btnNewFolder", true)[0]; } }
             public void Select() { _btnAction.PerformClick(); }
             public string[] Names { get { return List.Items.Cast<ListViewItem>().Select(i => i.Text).ToArray(); } }
         }
@@ -45,9 +46,9 @@ namespace GalveVio.Tests
             return folder;
         }
 
-        private static object Call(object dialog, string method)
+        private static object Call(object dialog, string method, params object[] arguments)
         {
-            return typeof(UnixBrowserDialog).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(dialog, null);
+            return typeof(UnixBrowserDialog).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(dialog, arguments);
         }
 
         [Fact]
@@ -59,6 +60,10 @@ namespace GalveVio.Tests
                 dialog.Show();
                 Wait.Until(() => dialog.List.Items.Count == 3);
                 Assert.Equal(new[] { "ydir", "zdir", "afile.txt" }, dialog.Names);
+                Assert.Equal("2", dialog.List.Items[2].SubItems[1].Text);
+                dialog.Tree.Focus();
+                dialog.List.Focus();
+                Assert.False(dialog.NewFolder.Enabled);
                 dialog.List.Items[2].Selected = true;
                 dialog.Select();
                 Assert.Equal(DialogResult.OK, dialog.DialogResult);
@@ -110,6 +115,27 @@ namespace GalveVio.Tests
                 Wait.Until(() => dialog.Tree.SelectedNode.Text != folderNode.Text && !(bool)Call(dialog, "CanGoForward"));
                 Assert.Equal(2, history.Count);
                 Assert.Equal(Home, history.Last());
+            }
+        }
+
+        [Fact]
+        public void OneFolderIsListedAtATimeAndATypedPathMayEndWithASlash()
+        {
+            string folder = MakeRemoteFolder();
+            using (var dialog = new FileDialog())
+            {
+                dialog.Show();
+                Wait.Until(() => dialog.List.Items.Count == 3);
+                Call(dialog, "GotoPath", folder + "/");
+                Assert.Equal(3, dialog.List.Items.Count);
+
+                TreeNode[] children = dialog.Tree.SelectedNode.Nodes.Cast<TreeNode>().ToArray();
+                children[0].Expand();
+                children[1].Expand();
+                Assert.Equal("*", children[1].Nodes[0].Text);
+                Call(dialog, "GotoPath", folder + "/zdir");
+                Call(dialog, "GotoPath", folder + "/ydir");
+                Wait.Until(() => dialog.Tree.SelectedNode.Text == "zdir" && dialog.List.Items.Count == 0);
             }
         }
 

@@ -29,6 +29,13 @@ namespace GalveVio.Tests
 
             _Pool.RemoveUsedTarget();
             Assert.False(shell.PromptReceive(out response));
+            IDorratecShell other = _Pool.ObtainTarget(Target.Host, Target.User);
+            Wait.Until(() => _Pool.GetAvalability(Target.Host, Target.User) == 2);
+            var pooled = ((Dictionary<string, List<IDorratecShell>>)typeof(TargetsPool).GetField("_ActiveShellPool", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(_Pool))[other.GetGroupKey()].ToArray();
+            _Pool.RemoveTarget(other);
+            Assert.All(pooled, s => Assert.False(s.Send("echo still") && s.PromptReceive(out response)));
+            _Pool.AddTarget(Target.Host, Target.User, Target.Password, 1);
+            Wait.Until(() => _Pool.GetAvalability(Target.Host, Target.User) == 1);
             _Pool.RemoveTarget(Target.Host, Target.User);
             Assert.Equal(0, _Pool.GetAvalability(Target.Host, Target.User));
             Assert.Null(_Pool.ObtainTarget(Target.Host, Target.User));

@@ -96,6 +96,8 @@ namespace GalveVio.Tests
             Wait.Until(() => Names(ftp, remote).Contains("t.txt"));
             Assert.DoesNotContain("s.txt", Names(ftp, remote));
             sync.Stop();
+            var worker = (System.Threading.Thread)typeof(SshSyncFS).GetField("_SyncFilesThread", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(sync);
+            Assert.True(worker.Join(10000));
             TargetsPool.GetInstance().ReleaseSftpTarget(ftp);
         }
     }

@@ -54,12 +54,13 @@ namespace GalveVio.CommunicationCenter.SyncFs
         }
 
         /// <summary>
-        /// Only clears the flag; a thread waiting on the event stays blocked until the next
-        /// Enqueue, and the sftp connection is not released.
+        /// Clears the flag and wakes the worker, which ends and hands the sftp connection back to
+        /// the pool; requests still queued are dropped.
         /// </summary>
         public void Stop()
         {
             _Run = false;
+            _RequestWating.Set();
         }
 
         public void Enqueue(string src, string dest, OperationType type)
@@ -89,6 +90,9 @@ namespace GalveVio.CommunicationCenter.SyncFs
             while (_Run)
             {
                 _RequestWating.WaitOne();
+                // Consumed on waking, so a request queued while the others are served wakes the
+                // loop again.
+                _RequestWating.Reset();
                 // Count is read outside the lock; this is safe only because this thread is the
                 // only one that dequeues.
                 while (_Run && _SyncRequests.Count > 0)
@@ -124,10 +128,8 @@ namespace GalveVio.CommunicationCenter.SyncFs
                         }
                     }
                 }
-                // Requests added between the empty check and this Reset wait until the next
-                // Enqueue.
-                _RequestWating.Reset();
             }
+            TargetsPool.GetInstance().ReleaseSftpTarget(_DorratecFtp);
         }
     }
 }

@@ -101,6 +101,7 @@ namespace GalveVio.CommunicationCenter.UI
             // This is set from the box on every exit, including Cancel, so callers must check the
             // result first.
             folderName = f._textBox.Text;
+            f.Dispose();
             return res;
         }
 

@@ -82,8 +82,9 @@ namespace GalveVio.CommunicationCenter.UI
                 // The key must match an image key in imageList1: "Dir", "File" or "Link".
                 ImageKey = node.FileSystemNodeType.ToString();
                 FileSystemNode = node;
-                SubItems.Add(node.ModifiedDate);
+                // In the order of the columns: Size, Date, Permissions.
                 SubItems.Add(node.Size);
+                SubItems.Add(node.ModifiedDate);
                 SubItems.Add(node.Permissions);
             }
 
@@ -261,6 +262,8 @@ namespace GalveVio.CommunicationCenter.UI
                 string msg = String.Format("Unable to connect with credentials {0}@{1}", _user, _host);
                 MessageBox.Show(msg, "VSBridge", MessageBoxButtons.OK, MessageBoxIcon.Error);
                 DialogResult = DialogResult.Cancel;
+                // The form is not shown, so OnClosed does not hand the connection back.
+                TargetsPool.GetInstance().ReleaseSftpTarget(_sftpConnection);
                 return DialogResult;
             }
             
@@ -273,11 +276,13 @@ namespace GalveVio.CommunicationCenter.UI
 
         /// <summary>
         /// A fully cached path is shown synchronously; otherwise the listing is fetched on _worker
-        /// and shown by its completion handler. Only one fetch can run, so asking for a second
-        /// uncached path during a fetch throws.
+        /// and shown by its completion handler. Only one fetch can run, so a second uncached path
+        /// asked for during a fetch is ignored and the first one is shown.
         /// </summary>
         private void GotoPath(string path)
         {
+            // The cache keys have single slashes and no trailing one, "/" for the root.
+            path = "/" + String.Join("/", path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries));
             if (IsHolePathCached(path))
             {
                 var treeNode = FindNodyByPath(path);
@@ -291,10 +296,6 @@ namespace GalveVio.CommunicationCenter.UI
             else if (!_worker.IsBusy)
             {
                 _worker.RunWorkerAsync(path);
-            }
-            else
-            {
-                throw new Exception("Worker already busy");
             }
         }
 
@@ -454,20 +455,24 @@ namespace GalveVio.CommunicationCenter.UI
         /// </summary>
         private static string GetLastPath()
         {
-            RegistryKey hklm = GetMyRoot(true);
             var lastPath = String.Empty;
 
-            if (hklm.GetValue(BrowserLastPath) != null)
+            using (RegistryKey hklm = GetMyRoot(false))
             {
-                lastPath = (string)hklm.GetValue(BrowserLastPath);
+                if (hklm.GetValue(BrowserLastPath) != null)
+                {
+                    lastPath = (string)hklm.GetValue(BrowserLastPath);
+                }
             }
             return lastPath;
         }
 
         private static void SaveToRegistryCurrentPath(string path)
         {
-            RegistryKey hklm = GetMyRoot(true);
-            hklm.SetValue(BrowserLastPath, Convert.ToString(path));
+            using (RegistryKey hklm = GetMyRoot(true))
+            {
+                hklm.SetValue(BrowserLastPath, Convert.ToString(path));
+            }
         }
 
         /// <summary>
@@ -491,8 +496,9 @@ namespace GalveVio.CommunicationCenter.UI
         #region New Folder
 
         /// <summary>
-        /// The list buttons are enabled while the list has focus and disabled when the tree gets
-        /// focus or the list is refilled, since each of them acts on a list item.
+        /// The list buttons are enabled while the list has focus and an item is selected, and
+        /// disabled when the tree gets focus or the list is refilled, since each of them acts on
+        /// a list item.
         /// </summary>
         private void UpdateListviewButtons(bool isEnabled)
         {
@@ -666,36 +672,40 @@ namespace GalveVio.CommunicationCenter.UI
             var FStree = new List<string>(path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries));
             var cachedKey = string.Empty;
             FStree.Insert(0, "");
-            foreach (var folder in FStree)
+            // Both workers run this; one at a time uses the sftp channel and writes the cache.
+            lock (_sync)
             {
-                cachedKey = String.Concat(cachedKey, '/', folder);
-                cachedKey = cachedKey.Replace("//", "/");
-
-                if (!_cachedFieSystem.ContainsKey(cachedKey))
+                foreach (var folder in FStree)
                 {
-                    if (!_sftpConnection.GetFileList(cachedKey, out ftpList))
+                    cachedKey = String.Concat(cachedKey, '/', folder);
+                    cachedKey = cachedKey.Replace("//", "/");
+
+                    if (!_cachedFieSystem.ContainsKey(cachedKey))
                     {
-                        Console.WriteLine("Failed to get file List");
-                        e.Result = new AsyncResult(path, false);
-                        return;
-                    }
-                    var fileSystemNodes = new List<FileSystemNode>();
-                    foreach (ChannelSftp.LsEntry entry in ftpList)
-                    {
-                        // The "." and ".." entries are dropped so they never appear as folders in
-                        // the tree or list.
-                        if ((string)entry.getFilename() != "." && (string)entry.getFilename() != "..")
+                        if (!_sftpConnection.GetFileList(cachedKey, out ftpList))
                         {
-                            // The filter returns true to exclude an entry; with no filter every
-                            // entry is kept. Cached lists are therefore already filtered.
-                            if (FilterDelegate == null || !FilterDelegate(entry))
+                            Console.WriteLine("Failed to get file List");
+                            e.Result = new AsyncResult(path, false);
+                            return;
+                        }
+                        var fileSystemNodes = new List<FileSystemNode>();
+                        foreach (ChannelSftp.LsEntry entry in ftpList)
+                        {
+                            // The "." and ".." entries are dropped so they never appear as folders in
+                            // the tree or list.
+                            if ((string)entry.getFilename() != "." && (string)entry.getFilename() != "..")
                             {
-                                fileSystemNodes.Add(new FileSystemNode(entry, cachedKey));
+                                // The filter returns true to exclude an entry; with no filter every
+                                // entry is kept. Cached lists are therefore already filtered.
+                                if (FilterDelegate == null || !FilterDelegate(entry))
+                                {
+                                    fileSystemNodes.Add(new FileSystemNode(entry, cachedKey));
+                                }
                             }
                         }
+                        fileSystemNodes.Sort(CompareNodes);
+                        _cachedFieSystem[cachedKey] = fileSystemNodes;
                     }
-                    fileSystemNodes.Sort(CompareNodes);
-                    _cachedFieSystem[cachedKey] = fileSystemNodes;
                 }
             }
 
@@ -816,6 +826,13 @@ namespace GalveVio.CommunicationCenter.UI
         {
             if (e.Node.Nodes.Count == 1 && e.Node.Nodes[0].Text == "*")
             {
+                // One folder is listed at a time; while another loads, this one stays closed with
+                // its placeholder and can be expanded again.
+                if (_workerCollapse.IsBusy)
+                {
+                    e.Cancel = true;
+                    return;
+                }
                 e.Node.Nodes.Clear();
                 var node = ((FileSystemNodeTreeViewNode)e.Node);
                 _workerCollapse.RunWorkerAsync(node.FileSystemNode.FullPath);
@@ -913,6 +930,7 @@ namespace GalveVio.CommunicationCenter.UI
 
         private void _lstFileSystemNodes_ItemSelectionChanged(object sender, ListViewItemSelectionChangedEventArgs e)
         {
+            UpdateListviewButtons(_lstFileSystemNodes.Focused && _lstFileSystemNodes.SelectedItems.Count > 0);
             if (_lstFileSystemNodes.SelectedItems.Count == 1)
             {
                 var item = (FileSystemNodeListViewItem)_lstFileSystemNodes.SelectedItems[0];
@@ -932,7 +950,7 @@ namespace GalveVio.CommunicationCenter.UI
 
         private void _lstFileSystemNodes_Enter(object sender, EventArgs e)
         {
-            UpdateListviewButtons(true);
+            UpdateListviewButtons(_lstFileSystemNodes.SelectedItems.Count > 0);
         }
 
         private void _treeView_Enter(object sender, EventArgs e)
