@@ -105,6 +105,28 @@ namespace GalveVio.Tests
         }
 
         [Fact]
+        public void AnEmptyFolderLoadsNothingAndADamagedFileIsKept()
+        {
+            var loaded = typeof(TargetSettingsCollection).GetField("_isInitialized", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static);
+            string damaged = Path.Combine(Path.GetTempPath(), "sln-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(damaged);
+            File.WriteAllBytes(Path.Combine(damaged, "targets.eosl"), new byte[] { 1, 2, 3 });
+            try
+            {
+                loaded.SetValue(null, false);
+                Assert.ThrowsAny<Exception>(() => TargetSettingsCollection.SolutionDir = "");
+                TargetSettingsCollection.SolutionDir = damaged;
+                Assert.Equal(0, TargetSettingsCollection.Instance.Count);
+                Assert.Equal(new byte[] { 1, 2, 3 }, File.ReadAllBytes(Path.Combine(damaged, "targets.eosl.bak")));
+            }
+            finally
+            {
+                loaded.SetValue(null, false);
+                TargetSettingsCollection.SolutionDir = _vs.Folder;
+            }
+        }
+
+        [Fact]
         public void ProjectPoolsItsTargetWhileOpen()
         {
             _pool.RemoveTarget(Target.Host, Target.User);
@@ -127,11 +149,11 @@ namespace GalveVio.Tests
         {
             var shell = new DORRATECSshShell(Target.Host, Target.User, Target.Password);
             Assert.True(shell.Connect());
-            string dir = "/home/" + Target.User + "/run-" + Guid.NewGuid().ToString("N");
+            string dir = "/home/" + Target.User + "/run " + Guid.NewGuid().ToString("N");
             string response;
-            Assert.True(BribeVio.BashShellUtill.SendCommand(shell, "mkdir -p " + dir + " && printf '%s\\n' '#include <stdio.h>' " +
+            Assert.True(BribeVio.BashShellUtill.SendCommand(shell, "mkdir -p '" + dir + "' && cd '" + dir + "' && printf '%s\\n' '#include <stdio.h>' " +
                 "'int main(int c, char **v) { char s[64]; printf(\"hi %s\\n\", v[1]); fflush(stdout); " +
-                "if (fgets(s, 64, stdin)) printf(\"got %s\", s); return 0; }' > " + dir + "/main.c && gcc -o " + dir + "/app " + dir + "/main.c", out response), response);
+                "if (fgets(s, 64, stdin)) printf(\"got %s\", s); return 0; }' > main.c && gcc -o app main.c", out response), response);
             shell.Close();
 
             GlueProjectNode project = _vs.Open("./app", "there", dir);
@@ -179,10 +201,18 @@ namespace GalveVio.Tests
             closer.Tick += (s, e) => { foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name.Contains("MessageBox")).ToList()) { refused++; f.Close(); } };
             closer.Start();
             save.PerformClick();
-            closer.Stop();
             Assert.Equal(1, refused);
 
             SettingsTests.Field<TextBox>(edit, "_txtUserName").Text = "other";
+            SettingsTests.Field<TextBox>(edit, "_txtTimeOut").Text = "";
+            Assert.Null(edit.GetTempTarget());
+            save.PerformClick();
+            closer.Stop();
+            Assert.Equal(3, refused);
+            Assert.False(TargetSettingsCollection.Instance.ContainsKey("other@" + Target.Host));
+            Assert.Equal("", edit.Target.UserName);
+
+            SettingsTests.Field<TextBox>(edit, "_txtTimeOut").Text = "30";
             save.PerformClick();
             Assert.True(TargetSettingsCollection.Instance.ContainsKey("other@" + Target.Host));
             string saved = EncDec.DecryptTextFromFile(Path.Combine(_vs.Folder, "targets.eosl"), "ENCRYPTION_KEY_PLACEHOLDER");

@@ -40,6 +40,11 @@ namespace GalveVio.Tests
             Assert.True(BashShellUtill.SendCommand(shell, "pwd", out response));
             Assert.Equal(dir + "\r\n", response);
             Assert.False(BashShellUtill.ChangeDir(shell, dir + "/missing"));
+            string spaced = dir + "/with space";
+            Assert.True(BashShellUtill.CreateDir(shell, spaced));
+            Assert.True(BashShellUtill.ChangeDir(shell, spaced));
+            Assert.True(BashShellUtill.SendCommand(shell, "pwd", out response));
+            Assert.Equal(spaced + "\r\n", response);
             shell.Close();
         }
 

@@ -149,8 +149,9 @@ namespace BribeVio
         public static bool CreateDir(IDorratecShell shell, string path)
         {
             bool ret = false;
-            // "-p" creates missing parents and succeeds if the directory already exists.
-            string cmd = string.Format("mkdir -p {0}", path);
+            // "-p" creates missing parents and succeeds if the directory already exists. The path
+            // goes as one quoted word, spaces and all.
+            string cmd = string.Format("mkdir -p {0}", Quote(path));
             string response;
             ret = SendCommand(shell, cmd, out response);
             if (!ret)
@@ -168,7 +169,7 @@ namespace BribeVio
         {
             bool ret = false;
             // The directory change persists in this shell, so later commands sent on it run there.
-            string cmd = string.Format("cd {0}", dir);
+            string cmd = string.Format("cd {0}", Quote(dir));
             string response;
             ret = SendCommand(shell, cmd, out response);
             if (!ret)
@@ -180,6 +181,15 @@ namespace BribeVio
             }
 
             return ret;
+        }
+
+        /// <summary>
+        /// The text as one bash word in single quotes: "a b" gives 'a b', and a quote inside it
+        /// becomes '\''.
+        /// </summary>
+        public static string Quote(string text)
+        {
+            return "'" + text.Replace("'", @"'\''") + "'";
         }
 
         public static string Combine(string path1, string path2)

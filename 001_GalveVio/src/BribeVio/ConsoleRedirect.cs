@@ -47,12 +47,15 @@ namespace BribeVio
         {
             _Run = false;
 
-            // Either thread can reach Stop, often twice through its catch block. The null check
-            // lets only the first call free the console.
-            if (_Console != null)
+            // Either thread can reach Stop, often twice through its catch block, and both at
+            // once. The null check under the lock lets only the first call free the console.
+            lock (this)
             {
-                _Console.Free();
-                _Console = null;
+                if (_Console != null)
+                {
+                    _Console.Free();
+                    _Console = null;
+                }
             }
         }
 
@@ -65,8 +68,8 @@ namespace BribeVio
                 	byte[] bufIn = _Console.Read();
 
                 	StringBuilder sb = new StringBuilder();
-                    // Input is decoded with the system default code page. Output is encoded as
-                    // ASCII below, so non-ASCII output characters become '?'.
+                    // Input is decoded with the system default code page, and output is encoded
+                    // with it below, as the console decodes it.
                     sb.Append(System.Text.Encoding.Default.GetString(bufIn));
                     string bufStr = sb.ToString();
 
@@ -107,7 +110,7 @@ namespace BribeVio
                         {
                             responseStr = Regex.Replace(responseStr, regex, "\r\n>");
 
-                            ASCIIEncoding encoding = new ASCIIEncoding();
+                            Encoding encoding = Encoding.Default;
                             _Console.Write(encoding.GetBytes(responseStr));
                         }
                     }

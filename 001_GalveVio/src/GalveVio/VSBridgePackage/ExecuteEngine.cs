@@ -75,7 +75,7 @@ namespace GalveVio.VSBridgePackage
             _Console = new ConsoleRedirect(consoleShell, _ConsoleInterface);
 
             // Build Run command
-            String command = "cd " + _WorkingDir;
+            String command = "cd " + BashShellUtill.Quote(_WorkingDir);
 
             string response;
             // SendCommand waits for the prompt, so the cd completes before the run command is

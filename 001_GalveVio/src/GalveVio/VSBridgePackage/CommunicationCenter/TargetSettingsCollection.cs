@@ -43,8 +43,9 @@ namespace GalveVio.VSBridgePackage.CommunicationCenter
         public static string SolutionDir
         {
             get => _solutuonDir;
-            // Only the first assignment takes effect and later ones are ignored, so switching
-            // solutions does not reload the file.
+            // Only the first assignment that loads the file takes effect and later ones are
+            // ignored, so switching solutions does not reload the file. An empty folder, or a
+            // load that throws, leaves the store for the next assignment.
             set
             {
                 if (!_isInitialized)
@@ -54,13 +55,13 @@ namespace GalveVio.VSBridgePackage.CommunicationCenter
                     {
                         _instance = new TargetSettingsCollection();
                     }
-                    _isInitialized = true;
                     if (string.IsNullOrEmpty(SolutionDir))
                     {
                         throw new Exception("[ProjectDir] propt is not allowed to be empty.");
                     }
                     _instance._filePath = SolutionDir + @"\targets.eosl";
                     _instance.LoadTargetsFromFile();
+                    _isInitialized = true;
                     // Fires once, after loading, so handlers must be attached through Instance
                     // before SolutionDir is set.
                     if (_instance.OnInitialized != null)
@@ -265,11 +266,14 @@ namespace GalveVio.VSBridgePackage.CommunicationCenter
                     foreach (TargetSettings target in targets)
                         _dctTargets.Add(target.ToString(), target);
                 }
-                catch (Exception)
+                catch (Exception e)
                 {
                     // Any decryption or XML error, including two stored targets with the same key,
-                    // leaves the collection empty rather than partly loaded.
+                    // leaves the collection empty rather than partly loaded. The unreadable file is
+                    // kept beside it, since the next Save writes over it.
+                    NLog.LogManager.GetCurrentClassLogger().ErrorException("Loading " + _filePath + " failed; kept as " + _filePath + ".bak", e);
                     _dctTargets = new Dictionary<string, TargetSettings>();
+                    File.Copy(_filePath, _filePath + ".bak", true);
                 }
             }
         }

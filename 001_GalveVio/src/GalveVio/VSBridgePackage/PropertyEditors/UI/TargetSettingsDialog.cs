@@ -96,6 +96,9 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             // the stored selection.
             if (!_targetView.Visible)
                 tempTarget = _targetEdit.GetTempTarget();
+            // A bad timeout was already reported by the edit panel; nothing is tested.
+            if (tempTarget == null)
+                return;
 
 
             // This is captured on the UI thread so the worker callback can post back to it.

@@ -241,11 +241,27 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             }
         }
 
+        /// <summary>
+        /// Null when the timeout box holds no whole number; that is reported to the user.
+        /// </summary>
         public TargetSettings GetTempTarget()
         {
-            // Convert.ToInt32 throws FormatException for empty or non-numeric timeout text.
             // MaxLength caps the value at three digits.
-            return new TargetSettings(_txtHostName.Text, _txtUserName.Text, _txtPassword.Text, Convert.ToInt32(_txtTimeOut.Text));
+            int timeOut;
+            if (!ReadTimeOut(out timeOut))
+                return null;
+            return new TargetSettings(_txtHostName.Text, _txtUserName.Text, _txtPassword.Text, timeOut);
+        }
+
+        /// <summary>
+        /// Empty or non-numeric timeout text is shown as an error and gives false.
+        /// </summary>
+        private bool ReadTimeOut(out int timeOut)
+        {
+            if (int.TryParse(_txtTimeOut.Text, out timeOut))
+                return true;
+            MessageBox.Show("TimeOut must be a number", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error);
+            return false;
         }
 
         private void RefreshOkBtnState()
@@ -269,10 +285,15 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
                 return;
             }
 
+            // The timeout is read before anything is written, so a bad one leaves the target as it was.
+            int timeOut;
+            if (!ReadTimeOut(out timeOut))
+                return;
+
             Target.HostNameOrIP = _txtHostName.Text;
             Target.UserName = _txtUserName.Text;
             Target.Password = _txtPassword.Text;
-            Target.TimeOut = Convert.ToInt32(_txtTimeOut.Text);
+            Target.TimeOut = timeOut;
 
             // Update the key if key already exists
             if (!string.IsNullOrEmpty(_editKey))

@@ -123,8 +123,8 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
 
 
         /// <summary>
-        /// This hides Control.Enabled. The setter switches the list and all three buttons one by
-        /// one, and the getter reads the base value.
+        /// This hides Control.Enabled. The setter switches the list and the New button, and Edit
+        /// and Delete only while a target is selected; the getter reads the base value.
         /// </summary>
         public new bool Enabled
         {
@@ -134,7 +134,9 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             }
             set
             {
-                _btnNew.Enabled = _btnEdit.Enabled = _btnDelete.Enabled = _lstBoxTargets.Enabled = value;
+                _btnNew.Enabled = _lstBoxTargets.Enabled = value;
+                // Edit and Delete act on the selected target, so they need one.
+                _btnEdit.Enabled = _btnDelete.Enabled = value && SelectedTarget != null;
             }
         }
 
