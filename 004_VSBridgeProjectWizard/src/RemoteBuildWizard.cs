@@ -99,6 +99,7 @@ namespace VSBridgeProjectWizard
                     replacementsDictionary.Add("$BuildType$", "");                    
                     replacementsDictionary.Add("$BuildDir$", "");
                     replacementsDictionary.Add("$UnixSrcDir$", "");                    
+                    replacementsDictionary.Add("$ShareMode$", "");
                     replacementsDictionary.Add("$BuildCmd$", "");
                     replacementsDictionary.Add("$RebuildCmd$", "");
                     replacementsDictionary.Add("$CleanCmd$", "");
@@ -113,7 +114,10 @@ namespace VSBridgeProjectWizard
                     replacementsDictionary.Add("$CommandArgs$", "");
                     replacementsDictionary.Add("$WorkingDir$", "");                    
                     replacementsDictionary.Add("$DebugMode$", "RemoteGDB");
+                    replacementsDictionary.Add("$WindowsSrcDir$", "");
                 }
+                // The modal form is done with once its values are read.
+                inputForm.Dispose();
 
             }
             catch (Exception ex)

@@ -270,11 +270,12 @@ namespace VSBridgeProjectWizard
             if (!string.IsNullOrEmpty(HostName) && !string.IsNullOrEmpty(UserName))
             {
 
-                GalveVio.CommunicationCenter.UI.SFtpFolderBrowserDialog folderBrowserDialog = new GalveVio.CommunicationCenter.UI.SFtpFolderBrowserDialog(HostName, UserName, Password);
-
-                if (folderBrowserDialog.ShowDialog() == global::System.Windows.Forms.DialogResult.OK)
+                using (GalveVio.CommunicationCenter.UI.SFtpFolderBrowserDialog folderBrowserDialog = new GalveVio.CommunicationCenter.UI.SFtpFolderBrowserDialog(HostName, UserName, Password))
                 {
-                    return folderBrowserDialog.FullPath;
+                    if (folderBrowserDialog.ShowDialog() == global::System.Windows.Forms.DialogResult.OK)
+                    {
+                        return folderBrowserDialog.FullPath;
+                    }
                 }
             }
             else
@@ -291,11 +292,12 @@ namespace VSBridgeProjectWizard
         {
             if (!string.IsNullOrEmpty(HostName) && !string.IsNullOrEmpty(UserName))
             {
-                GalveVio.CommunicationCenter.UI.SftpFileBrowserDialog folderBrowserDialog = new GalveVio.CommunicationCenter.UI.SftpFileBrowserDialog(HostName, UserName, Password);
-
-                if (folderBrowserDialog.ShowDialog() == global::System.Windows.Forms.DialogResult.OK)
+                using (GalveVio.CommunicationCenter.UI.SftpFileBrowserDialog folderBrowserDialog = new GalveVio.CommunicationCenter.UI.SftpFileBrowserDialog(HostName, UserName, Password))
                 {
-                    return folderBrowserDialog.FullPath;
+                    if (folderBrowserDialog.ShowDialog() == global::System.Windows.Forms.DialogResult.OK)
+                    {
+                        return folderBrowserDialog.FullPath;
+                    }
                 }
             }
             else

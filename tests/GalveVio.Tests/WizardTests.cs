@@ -99,7 +99,7 @@ namespace GalveVio.Tests
             Timer timer = WhileShown(form => Field<Button>(form, "_btnCancel").PerformClick());
             new RemoteBuildWizard().RunStarted(null, replacements, WizardRunKind.AsNewProject, null);
             timer.Stop();
-            Assert.Equal(18, replacements.Count);
+            Assert.Equal(20, replacements.Count);
             Assert.Equal("Remote", replacements["$TargetType$"]);
             Assert.Equal("RemoteGDB", replacements["$DebugMode$"]);
             Assert.All(replacements.Where(p => p.Key != "$TargetType$" && p.Key != "$DebugMode$" && p.Key != "$destinationdirectory$"), p => Assert.Equal("", p.Value));
