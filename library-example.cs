@@ -34,4 +34,3 @@ sync.Enqueue(null, folder, SshSyncFS.OperationType.Rmdir);
 while (BribeVio.BashShellUtill.SendCommand(shell, "test -d " + folder, out answer)) Thread.Sleep(100);
 Console.WriteLine("remote folder gone: " + folder);
 sync.Stop();
-Environment.Exit(0);
