@@ -39,11 +39,9 @@ namespace BribeVio
             string WinDir = string.Empty;
             try
             {
-                string tempwindowsNetworkDrive = windowsNetworkDrive;
-                tempwindowsNetworkDrive = tempwindowsNetworkDrive.Replace(@"\", "/");
-                string NetworkDrive = unixNetworkDrive;
+                string windowsDrive = windowsNetworkDrive.Replace(@"\", "/");
 
-                WinDir = Regex.Replace(unixDir, NetworkDrive, tempwindowsNetworkDrive, RegexOptions.IgnoreCase);
+                WinDir = Regex.Replace(unixDir, unixNetworkDrive, windowsDrive, RegexOptions.IgnoreCase);
 
                 WinDir = WinDir.Replace('/', '\\');
             }
@@ -61,13 +59,10 @@ namespace BribeVio
         /// </summary>
         public static string ConvertToUnixDir(string windowsNetworkDrive, string unixNetworkDrive, string winDir)
         {
-            string tempwindowsNetworkDrive = windowsNetworkDrive;
-            tempwindowsNetworkDrive = tempwindowsNetworkDrive.Replace(@"\", "/");
-            string NetworkDrive = unixNetworkDrive;
+            string windowsDrive = windowsNetworkDrive.Replace(@"\", "/");
 
             string tempWinDir = winDir.Replace(@"\", "/");
-            string UnixDir = Regex.Replace(tempWinDir, tempwindowsNetworkDrive, NetworkDrive, RegexOptions.IgnoreCase);
-            return UnixDir;
+            return Regex.Replace(tempWinDir, windowsDrive, unixNetworkDrive, RegexOptions.IgnoreCase);
         }
 
         internal static bool ChangeDir(IntPtr shell, string dir)

@@ -67,11 +67,9 @@ namespace BribeVio
                 {
                 	byte[] bufIn = _Console.Read();
 
-                	StringBuilder sb = new StringBuilder();
                     // Input is decoded with the system default code page, and output is encoded
                     // with it below, as the console decodes it.
-                    sb.Append(System.Text.Encoding.Default.GetString(bufIn));
-                    string bufStr = sb.ToString();
+                    string bufStr = System.Text.Encoding.Default.GetString(bufIn);
 
                     
                     // Typed input is echoed locally, then forwarded. A failed shell write stops
@@ -110,8 +108,7 @@ namespace BribeVio
                         {
                             responseStr = Regex.Replace(responseStr, regex, "\r\n>");
 
-                            Encoding encoding = Encoding.Default;
-                            _Console.Write(encoding.GetBytes(responseStr));
+                            _Console.Write(Encoding.Default.GetBytes(responseStr));
                         }
                     }
                     else

@@ -27,9 +27,9 @@ namespace GalveVio.VSBridgePackage
              
 
         /// <summary>
-        /// Same value as Engine; change both together.
+        /// Engine as a Guid.
         /// </summary>
-        public static readonly Guid guidDORRATECEngine = new Guid("27C72795-9DDC-457D-A145-8E92C9FDE158");
+        public static readonly Guid guidDORRATECEngine = new Guid(Engine);
 
         private static Guid _guidLanguageCpp = new Guid("3a12d0b7-c26c-11d0-b442-00a0244a1dd2");
 

@@ -9,8 +9,8 @@ namespace GalveVio.VSBridgePackage
     [ComVisible(true)]
     public class OAGlueProject : OAProject
     {
-        public OAGlueProject(GlueProjectNode pythonProject)
-            : base(pythonProject)
+        public OAGlueProject(GlueProjectNode project)
+            : base(project)
         {
 
         }

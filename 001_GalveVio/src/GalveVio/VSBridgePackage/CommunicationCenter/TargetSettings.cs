@@ -60,13 +60,13 @@ namespace GalveVio.VSBridgePackage.CommunicationCenter
         /// <summary>
         /// C'TOR
         /// </summary>
-        /// <param name="hotsNameOrIp"></param>
+        /// <param name="hostNameOrIp"></param>
         /// <param name="userName"></param>
         /// <param name="password"></param>
-        public TargetSettings(string hotsNameOrIp, string userName, string password,int iTimeOut)
+        public TargetSettings(string hostNameOrIp, string userName, string password,int iTimeOut)
         {
             // _isDirty stays false, so a newly built instance does not count as changed.
-            _hostNameOrIp = hotsNameOrIp;
+            _hostNameOrIp = hostNameOrIp;
             _userName = userName;
             _password = password;
             _timeOut = iTimeOut;

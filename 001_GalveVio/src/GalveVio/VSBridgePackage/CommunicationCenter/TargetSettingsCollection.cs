@@ -31,7 +31,7 @@ namespace GalveVio.VSBridgePackage.CommunicationCenter
 
         private static TargetSettingsCollection _instance;
         private string _filePath;
-        private static string _solutuonDir;
+        private static string _solutionDir;
         private Dictionary<string, TargetSettings> _dctTargets;
         private Dictionary<GlueProjectNode, List<TargetSettings>> _dctActiveTargets;
 
@@ -42,7 +42,7 @@ namespace GalveVio.VSBridgePackage.CommunicationCenter
 
         public static string SolutionDir
         {
-            get => _solutuonDir;
+            get => _solutionDir;
             // Only the first assignment that loads the file takes effect and later ones are
             // ignored, so switching solutions does not reload the file. An empty folder, or a
             // load that throws, leaves the store for the next assignment.
@@ -50,7 +50,7 @@ namespace GalveVio.VSBridgePackage.CommunicationCenter
             {
                 if (!_isInitialized)
                 {
-                    _solutuonDir = value;
+                    _solutionDir = value;
                     if (_instance == null)
                     {
                         _instance = new TargetSettingsCollection();
@@ -86,12 +86,12 @@ namespace GalveVio.VSBridgePackage.CommunicationCenter
         #region IDictionary implementation
         System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator()
         {
-            return _dctTargets.GetEnumerator() as System.Collections.IEnumerator;
+            return _dctTargets.GetEnumerator();
         }
 
         public IEnumerator<KeyValuePair<string, TargetSettings>> GetEnumerator()
         {
-            return _dctTargets.GetEnumerator() as IEnumerator<KeyValuePair<string, TargetSettings>>;
+            return _dctTargets.GetEnumerator();
         }
 
         /// <summary>

@@ -39,7 +39,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             _targetView.Refresh();
         }
 
-        private delegate bool TestConnetionDelegate(TargetSettings iTestTarget);
+        private delegate bool TestConnectionDelegate(TargetSettings iTestTarget);
         /// <summary>
         /// This runs on a thread-pool thread through BeginInvoke, so it must not touch controls.
         /// </summary>
@@ -74,10 +74,10 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
         /// This runs on the worker thread when the test ends. EndInvoke fetches the result, and the
         /// result is posted back to the UI.
         /// </summary>
-        private void rOnTestConncetionCallBack(IAsyncResult iResult)
+        private void onTestConnectionCallBack(IAsyncResult iResult)
         {
             AsyncResult ar = (AsyncResult)iResult;
-            TestConnetionDelegate del = (TestConnetionDelegate)ar.AsyncDelegate;
+            TestConnectionDelegate del = (TestConnectionDelegate)ar.AsyncDelegate;
             _uiContext.Post(showResult, del.EndInvoke(iResult));
         }
 
@@ -90,7 +90,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
 
         private void _btnTestConnection_Click_1(object sender, EventArgs e)
         {
-            TestConnetionDelegate testCon = new TestConnetionDelegate(testConnection);
+            TestConnectionDelegate testCon = new TestConnectionDelegate(testConnection);
             TargetSettings tempTarget = _selected;
             // While the edit panel is shown, the unsaved values typed there are tested instead of
             // the stored selection.
@@ -107,7 +107,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             // showResult unlocks them.
             _btnTestConnection.Enabled = _targetView.Enabled = _targetEdit.Enabled = false;
 
-            _asyncResult = testCon.BeginInvoke(tempTarget, rOnTestConncetionCallBack, null);
+            _asyncResult = testCon.BeginInvoke(tempTarget, onTestConnectionCallBack, null);
             this.Cursor = Cursors.WaitCursor;
         }
 

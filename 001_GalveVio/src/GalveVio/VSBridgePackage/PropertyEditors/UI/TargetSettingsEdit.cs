@@ -74,7 +74,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             this._txtHostName.Name = "_txtHostName";
             this._txtHostName.Size = new System.Drawing.Size(367, 20);
             this._txtHostName.TabIndex = 1;
-            this._txtHostName.TextChanged += new System.EventHandler(this._txtPassword_TextChanged);
+            this._txtHostName.TextChanged += new System.EventHandler(this._txtRequired_TextChanged);
             // 
             // label3
             // 
@@ -111,7 +111,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             this._txtUserName.Name = "_txtUserName";
             this._txtUserName.Size = new System.Drawing.Size(293, 20);
             this._txtUserName.TabIndex = 7;
-            this._txtUserName.TextChanged += new System.EventHandler(this._txtPassword_TextChanged);
+            this._txtUserName.TextChanged += new System.EventHandler(this._txtRequired_TextChanged);
             // 
             // _txtPassword
             // 
@@ -122,7 +122,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             this._txtPassword.PasswordChar = '*';
             this._txtPassword.Size = new System.Drawing.Size(293, 20);
             this._txtPassword.TabIndex = 8;
-            this._txtPassword.TextChanged += new System.EventHandler(this._txtPassword_TextChanged);
+            this._txtPassword.TextChanged += new System.EventHandler(this._txtRequired_TextChanged);
             // 
             // label2
             // 
@@ -162,7 +162,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             this._btnSave.TabIndex = 14;
             this._btnSave.Text = "OK";
             this._btnSave.UseVisualStyleBackColor = true;
-            this._btnSave.Click += new System.EventHandler(this.button1_Click);
+            this._btnSave.Click += new System.EventHandler(this._btnSave_Click);
             // 
             // TargetSettingsEdit
             // 
@@ -270,7 +270,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
             _btnSave.Enabled = _txtHostName.Text.Length > 0 && _txtPassword.Text.Length > 0 && _txtUserName.Text.Length > 0;
         }
 
-        private void button1_Click(object sender, EventArgs e)
+        private void _btnSave_Click(object sender, EventArgs e)
         {
             var machineName = _txtHostName.Text.Trim();
             var userName = _txtUserName.Text.Trim();
@@ -315,7 +315,7 @@ namespace GalveVio.VSBridgePackage.PropertyEditors.UI
 
         #endregion
 
-        private void _txtPassword_TextChanged(object sender, EventArgs e)
+        private void _txtRequired_TextChanged(object sender, EventArgs e)
         {
             RefreshOkBtnState();
         }
