@@ -23,7 +23,7 @@ namespace GalveVio.CommunicationCenter
         private readonly StringBuilder _Pending = new StringBuilder();
         private string _Prompt = _MagicPrompt + "$";
 
-        #region Communciation Shell Members
+        #region Communication Shell Members
 
         public bool Connect()
         {

@@ -30,7 +30,7 @@ namespace GalveVio.CommunicationCenter
             m_pass = password;
         }
 
-        #region Communciation Shell Members
+        #region Communication Shell Members
 
         public bool Connect()
         {
@@ -61,7 +61,7 @@ namespace GalveVio.CommunicationCenter
 				string resp = string.Empty;
 				// Marker output used to drain all earlier output, such as banners and "promptSet",
 				// before the shell is considered ready.
-				string endOfClear = String.Format("^clear$");
+				string endOfClear = "^clear$";
 				cmd = "echo clear";
 				Send(cmd);
 				bool clear = true;
@@ -156,8 +156,7 @@ namespace GalveVio.CommunicationCenter
 
         public string GetGroupKey()
         {
-            string key = m_user + "@" + m_host;
-            return key;
+            return m_user + "@" + m_host;
         }
 
         public void Discard()

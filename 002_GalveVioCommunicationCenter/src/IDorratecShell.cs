@@ -28,7 +28,7 @@ namespace GalveVio.CommunicationCenter
         bool PromptReceive(out String command);
 
         /// <summary>
-        /// Recevie from remote shell without expecting prompt
+        /// Receive from remote shell without expecting prompt
         /// </summary>
         int NonPromptReceive(out String response);
 
@@ -38,7 +38,7 @@ namespace GalveVio.CommunicationCenter
         void Clear();
 
         /// <summary>
-        /// Return groupIdenifier for targetpool usage
+        /// Return group identifier for targetpool usage
         /// </summary>
         string GetGroupKey();
 

@@ -32,7 +32,7 @@ namespace GalveVio.CommunicationCenter
         /// Starts signalled, so the background thread makes one pass over the queue as soon as it
         /// starts.
         /// </summary>
-        private ManualResetEvent _NewConnectinsEvent = new ManualResetEvent(true);
+        private ManualResetEvent _NewConnectionsEvent = new ManualResetEvent(true);
         private Dictionary<string, List<DORRATECSshFtp> > _ActiveDorratecFtp =
             new Dictionary<string, List<DORRATECSshFtp> >();
         /// <summary>
@@ -97,7 +97,7 @@ namespace GalveVio.CommunicationCenter
             }
             // Set only after every instance is queued, so the connect thread wakes once for the
             // whole batch.
-            _NewConnectinsEvent.Set();
+            _NewConnectionsEvent.Set();
         }
 
         private void AddCygwinTarget(int numInstances)
@@ -109,7 +109,7 @@ namespace GalveVio.CommunicationCenter
                     _Wait4ConnectQueue.Enqueue(new DORRATECCygwinShell());
                 }
             }
-            _NewConnectinsEvent.Set();
+            _NewConnectionsEvent.Set();
         }
 
         /// <summary>
@@ -184,10 +184,9 @@ namespace GalveVio.CommunicationCenter
                         // The refill goes through AddTarget, so a Cygwin shell is refilled as
                         // Cygwin only if its GetHost/GetUser/GetPassword report LOCALHOST, CYGWIN
                         // and an empty string.
-                        IDorratecShell s = shell;
-                        AddTarget(s.GetHost(),
-                            s.GetUser(),
-                            s.GetPassword(),
+                        AddTarget(shell.GetHost(),
+                            shell.GetUser(),
+                            shell.GetPassword(),
                             1);
                     }
                 }
@@ -235,16 +234,16 @@ namespace GalveVio.CommunicationCenter
         /// <param name="user">Target user</param>
         public int GetAvalability(string host, string user)
         {
-            int pendingShells = 0;
+            int availableShells = 0;
             string id = user + "@" + host;
             lock (this)
             {
                 if (_ActiveShellPool.ContainsKey(id))
                 {
-                    pendingShells = _ActiveShellPool[id].Count;
+                    availableShells = _ActiveShellPool[id].Count;
                 }
             }
-            return pendingShells;
+            return availableShells;
         }
 
         /// <summary>
@@ -254,7 +253,7 @@ namespace GalveVio.CommunicationCenter
         /// <param name="user">Target user</param>
         public int GetPendingShells(string host, string user)
         {
-            int numberOfPedingShells = 0;
+            int numberOfPendingShells = 0;
             String shellHost;
             String shellUser;
 
@@ -271,11 +270,11 @@ namespace GalveVio.CommunicationCenter
                         shellUser == user &&
                         shellHost == host)
                     {
-                        ++numberOfPedingShells;
+                        ++numberOfPendingShells;
                     }
                 }
             }
-            return numberOfPedingShells;
+            return numberOfPendingShells;
         }
 
         /// <summary>
@@ -293,7 +292,7 @@ namespace GalveVio.CommunicationCenter
                     targetList.Add(kvp.Key);
                 }
             }
-            if (targetList.Count() > 0)
+            if (targetList.Count > 0)
             {
                 returnStatus = true;
             }
@@ -359,10 +358,10 @@ namespace GalveVio.CommunicationCenter
             {
                 try
                 {
-                    _NewConnectinsEvent.WaitOne();
+                    _NewConnectionsEvent.WaitOne();
                     // Consumed on waking, so targets added while the queue is served wake the
                     // loop again.
-                    _NewConnectinsEvent.Reset();
+                    _NewConnectionsEvent.Reset();
                     // Count is read outside _QueueLock; the Dequeue under the lock is safe only
                     // because this thread is the only consumer.
                     while (_Wait4ConnectQueue.Count > 0)
@@ -398,7 +397,7 @@ namespace GalveVio.CommunicationCenter
                 {
                     // A shell whose Connect or Discard threw is dropped; the rest of the queue is
                     // served on the next pass.
-                    _NewConnectinsEvent.Set();
+                    _NewConnectionsEvent.Set();
                 }
             }
         }

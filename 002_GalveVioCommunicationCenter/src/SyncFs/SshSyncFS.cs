@@ -22,7 +22,7 @@ namespace GalveVio.CommunicationCenter.SyncFs
         private string _User;
         private bool _Run = true;
         private Queue<SyncRequest> _SyncRequests = new Queue<SyncRequest>();
-        private ManualResetEvent _RequestWating = new ManualResetEvent(false);
+        private ManualResetEvent _RequestWaiting = new ManualResetEvent(false);
 
         private class SyncRequest
         {
@@ -60,7 +60,7 @@ namespace GalveVio.CommunicationCenter.SyncFs
         public void Stop()
         {
             _Run = false;
-            _RequestWating.Set();
+            _RequestWaiting.Set();
         }
 
         public void Enqueue(string src, string dest, OperationType type)
@@ -70,7 +70,7 @@ namespace GalveVio.CommunicationCenter.SyncFs
             {
                 _SyncRequests.Enqueue(req);
                 // Set inside the lock so the signal always follows the queued request.
-                _RequestWating.Set(); 
+                _RequestWaiting.Set(); 
             }
         }
 
@@ -89,10 +89,10 @@ namespace GalveVio.CommunicationCenter.SyncFs
             SyncRequest req = null;
             while (_Run)
             {
-                _RequestWating.WaitOne();
+                _RequestWaiting.WaitOne();
                 // Consumed on waking, so a request queued while the others are served wakes the
                 // loop again.
-                _RequestWating.Reset();
+                _RequestWaiting.Reset();
                 // Count is read outside the lock; this is safe only because this thread is the
                 // only one that dequeues.
                 while (_Run && _SyncRequests.Count > 0)

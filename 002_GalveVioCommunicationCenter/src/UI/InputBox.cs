@@ -93,7 +93,7 @@ namespace GalveVio.CommunicationCenter.UI
                 if (!IsValidFolderName(f._textBox.Text) && res != DialogResult.Cancel)
                 {
                     isChecked = true;
-                    var errorMsg = string.Format("A folder name contains invalid characters.");
+                    var errorMsg = "A folder name contains invalid characters.";
                     res = MessageBox.Show(errorMsg, "Invalid folder name", MessageBoxButtons.OKCancel, MessageBoxIcon.Error);
                 }
             } while (isChecked && res == DialogResult.OK);

@@ -26,8 +26,7 @@ namespace GalveVio.CommunicationCenter.UI
         /// </summary>
         bool Filter(ChannelSftp.LsEntry entry)
         {
-            var res = !entry.getAttrs().isDir();
-            return res;
+            return !entry.getAttrs().isDir();
         }
 
         /// <summary>
@@ -46,7 +45,7 @@ namespace GalveVio.CommunicationCenter.UI
                 // Collapses the doubled slash when the parent is the root, e.g. "/" + "/" + "docs"
                 // gives "//docs", which becomes "/docs".
                 FullPath = FullPath.Replace("//", "/");
-                isValid = FindNodyByPath(FullPath) != null;
+                isValid = FindNodeByPath(FullPath) != null;
             }
             else if (_lstFileSystemNodes.SelectedItems.Count == 1)
             {

@@ -26,7 +26,7 @@ namespace GalveVio.CommunicationCenter.UI
             {
                 LsEntry = lsEntry;
                 Path = path;
-                Name = (string)lsEntry.getFilename();
+                Name = lsEntry.getFilename();
                 FullPath = String.Format("{0}/{1}", path, Name);
                 // At the root, path "/" and name "etc" join to "//etc"; collapsing gives "/etc",
                 // the same form used as cache keys.
@@ -53,7 +53,6 @@ namespace GalveVio.CommunicationCenter.UI
             {
                 FileSystemNode node = new FileSystemNode();
                 node.Path = "/";
-                node.Path = "/";
                 node.FullPath = "/";
                 node.Name = "/";
                 node.FileSystemNodeType = FileSystemNodeType.Dir;
@@ -64,14 +63,14 @@ namespace GalveVio.CommunicationCenter.UI
 
         private class AsyncResult
         {
-            public AsyncResult(string targetPath, bool isSucceess)
+            public AsyncResult(string targetPath, bool isSuccess)
             {
                 Path = targetPath;
-                IsSucceess = isSucceess;
+                IsSuccess = isSuccess;
             }
 
             public string Path { get; private set; }
-            public bool IsSucceess { get; set; }
+            public bool IsSuccess { get; set; }
         }
 
         protected class FileSystemNodeListViewItem : ListViewItem
@@ -98,7 +97,7 @@ namespace GalveVio.CommunicationCenter.UI
                 Text = node.Name;
                 ImageKey = node.FileSystemNodeType.ToString();
                 // The "*" child is a placeholder that gives an unloaded folder an expand glyph;
-                // treeView1_BeforeExpand looks for exactly this single child to know the folder
+                // _treeView_BeforeExpand looks for exactly this single child to know the folder
                 // still needs listing.
                 Nodes.Add("*");
                 FileSystemNode = node;
@@ -133,12 +132,12 @@ namespace GalveVio.CommunicationCenter.UI
         /// Zero means the newest history entry is shown.
         /// </summary>
         private int _posSelectionHistory;
-        private bool _isCmbDropedDown;
+        private bool _isCmbDroppedDown;
         /// <summary>
         /// Keys are absolute folder paths with single slashes and no trailing slash, "/" for the
         /// root. Entries are written on the worker thread and read on the UI thread.
         /// </summary>
-        private volatile Dictionary<string, ICollection<FileSystemNode>> _cachedFieSystem;
+        private volatile Dictionary<string, ICollection<FileSystemNode>> _cachedFileSystem;
         private bool _isConnected;
         private readonly string _host;
         private readonly string _user;
@@ -146,13 +145,13 @@ namespace GalveVio.CommunicationCenter.UI
         /// <summary>
         /// Returns true for entries to hide; null keeps all.
         /// </summary>
-        protected FilterDelgate FilterDelegate;
+        protected EntryFilter FilterDelegate;
 
         #endregion//Fields
 
         #region Delegates
 
-        protected delegate bool FilterDelgate(ChannelSftp.LsEntry entry);
+        protected delegate bool EntryFilter(ChannelSftp.LsEntry entry);
 
         #endregion//Delegates
 
@@ -162,12 +161,12 @@ namespace GalveVio.CommunicationCenter.UI
         {
             InitializeComponent();
             _worker = new BackgroundWorker();
-            _worker.DoWork += AsyncRetrievNodeList;
-            _worker.RunWorkerCompleted += OnAsyncRetrievNodeListFinishedForDblClickFolder;
+            _worker.DoWork += AsyncRetrieveNodeList;
+            _worker.RunWorkerCompleted += OnAsyncRetrieveNodeListFinishedForDblClickFolder;
 
             _workerCollapse = new BackgroundWorker();
-            _workerCollapse.DoWork += AsyncRetrievNodeList;
-            _workerCollapse.RunWorkerCompleted += OnAsyncRetrievNodeListFinishedForCollapse;
+            _workerCollapse.DoWork += AsyncRetrieveNodeList;
+            _workerCollapse.RunWorkerCompleted += OnAsyncRetrieveNodeListFinishedForCollapse;
            
             _selectionHistory = new List<string>();
             _cmbFileFilter.SelectedIndex = 0;
@@ -178,7 +177,7 @@ namespace GalveVio.CommunicationCenter.UI
             _host = host;
             _user = user;
             _password = password;
-            _cachedFieSystem = new Dictionary<string, ICollection<FileSystemNode>>();
+            _cachedFileSystem = new Dictionary<string, ICollection<FileSystemNode>>();
 
             if (!DesignMode)
             {
@@ -283,12 +282,12 @@ namespace GalveVio.CommunicationCenter.UI
         {
             // The cache keys have single slashes and no trailing one, "/" for the root.
             path = "/" + String.Join("/", path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries));
-            if (IsHolePathCached(path))
+            if (IsWholePathCached(path))
             {
-                var treeNode = FindNodyByPath(path);
+                var treeNode = FindNodeByPath(path);
                 _treeView.SelectedNode = treeNode;
                 PopulateListView(path);
-                PopuateCombo(path);
+                PopulateCombo(path);
                 treeNode.Expand();
                 AddToHistory(path);
                 return;
@@ -329,7 +328,7 @@ namespace GalveVio.CommunicationCenter.UI
             _lstFileSystemNodes.BeginUpdate();
             _lstFileSystemNodes.Items.Clear();
 
-            foreach (var fsNode in _cachedFieSystem[path])
+            foreach (var fsNode in _cachedFileSystem[path])
             {
                 _lstFileSystemNodes.Items.Add(new FileSystemNodeListViewItem(fsNode));
             }
@@ -359,15 +358,15 @@ namespace GalveVio.CommunicationCenter.UI
                 // it is collapsed to keep keys like "/usr" matching the cache.
                 fullPath = fullPath + "/" + treeNodeName;
                 fullPath = fullPath.Replace("//", "/");
-                var treeNode = FindNodyByPath(fullPath);
-                var childDirs = _cachedFieSystem[fullPath].Where(node => node.FileSystemNodeType == FileSystemNodeType.Dir);
+                var treeNode = FindNodeByPath(fullPath);
+                var childDirs = _cachedFileSystem[fullPath].Where(node => node.FileSystemNodeType == FileSystemNodeType.Dir);
 
                 // A count of 1 may be the "*" placeholder, so the children are rebuilt; a folder
                 // with exactly one real subfolder is rebuilt on every pass as well.
                 if (treeNode.Nodes.Count != childDirs.Count() || treeNode.Nodes.Count == 1)
                 {
                     treeNode.Nodes.Clear();
-                    foreach (var childDirNode in _cachedFieSystem[fullPath].Where(fsNode => fsNode.FileSystemNodeType == FileSystemNodeType.Dir))
+                    foreach (var childDirNode in _cachedFileSystem[fullPath].Where(fsNode => fsNode.FileSystemNodeType == FileSystemNodeType.Dir))
                     {
                         treeNode.Nodes.Add(new FileSystemNodeTreeViewNode(childDirNode));
                     }
@@ -380,12 +379,12 @@ namespace GalveVio.CommunicationCenter.UI
         /// The combo lists the subfolders of the current folder, displayed by FullPath, and its
         /// text is set to the current path afterwards.
         /// </summary>
-        private void PopuateCombo(string path)
+        private void PopulateCombo(string path)
         {
             _cmbPath.Items.Clear();
             _cmbPath.DisplayMember = "FullPath";
 
-            foreach (var fsNode in _cachedFieSystem[path].Where(fsNode => fsNode.FileSystemNodeType == FileSystemNodeType.Dir))
+            foreach (var fsNode in _cachedFileSystem[path].Where(fsNode => fsNode.FileSystemNodeType == FileSystemNodeType.Dir))
             {
                 _cmbPath.Items.Add(fsNode);
             }
@@ -397,7 +396,7 @@ namespace GalveVio.CommunicationCenter.UI
         /// Matches one segment per level by node text, starting at the root. It returns null as
         /// soon as a segment is not in the tree yet, and the root node for "/".
         /// </summary>
-        protected TreeNode FindNodyByPath(string path)
+        protected TreeNode FindNodeByPath(string path)
         {
             var folders = path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries);
             var node = _treeView.Nodes[0];
@@ -431,7 +430,7 @@ namespace GalveVio.CommunicationCenter.UI
         /// Every ancestor must be cached, not only the leaf, because PopulateTreeView reads the
         /// cache entry of each level from the root down.
         /// </summary>
-        private bool IsHolePathCached(string path)
+        private bool IsWholePathCached(string path)
         {
             var folders = new List<string>(path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries));
             var cachedKey = string.Empty;
@@ -440,7 +439,7 @@ namespace GalveVio.CommunicationCenter.UI
             {
                 cachedKey = String.Concat(cachedKey, '/', folder);
                 cachedKey = cachedKey.Replace("//", "/");
-                if(!_cachedFieSystem.ContainsKey(cachedKey))
+                if(!_cachedFileSystem.ContainsKey(cachedKey))
                 {
                     return false;
                 }
@@ -471,7 +470,7 @@ namespace GalveVio.CommunicationCenter.UI
         {
             using (RegistryKey hklm = GetMyRoot(true))
             {
-                hklm.SetValue(BrowserLastPath, Convert.ToString(path));
+                hklm.SetValue(BrowserLastPath, path);
             }
         }
 
@@ -516,7 +515,7 @@ namespace GalveVio.CommunicationCenter.UI
             var node = (FileSystemNodeTreeViewNode) _treeView.SelectedNode;
             _treeView.BeginUpdate();
             node.Collapse();
-            _cachedFieSystem.Remove(node.FileSystemNode.FullPath);
+            _cachedFileSystem.Remove(node.FileSystemNode.FullPath);
             GotoPath(node.FileSystemNode.FullPath);
             _treeView.EndUpdate();
 
@@ -658,29 +657,29 @@ namespace GalveVio.CommunicationCenter.UI
 
         #endregion//History
 
-        #region Async For Perfomence
+        #region Async For Performance
 
         /// <summary>
         /// Runs on the worker thread. Each uncached directory from the root down is listed and
         /// stored under its own path, so levels fetched before a failure stay cached. The first
-        /// failed listing stops the walk and reports IsSucceess false.
+        /// failed listing stops the walk and reports IsSuccess false.
         /// </summary>
-        private void AsyncRetrievNodeList(Object sender, DoWorkEventArgs e)
+        private void AsyncRetrieveNodeList(Object sender, DoWorkEventArgs e)
         {
             List<ChannelSftp.LsEntry> ftpList;
             string path = (String)e.Argument;
-            var FStree = new List<string>(path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries));
+            var folders = new List<string>(path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries));
             var cachedKey = string.Empty;
-            FStree.Insert(0, "");
+            folders.Insert(0, "");
             // Both workers run this; one at a time uses the sftp channel and writes the cache.
             lock (_sync)
             {
-                foreach (var folder in FStree)
+                foreach (var folder in folders)
                 {
                     cachedKey = String.Concat(cachedKey, '/', folder);
                     cachedKey = cachedKey.Replace("//", "/");
 
-                    if (!_cachedFieSystem.ContainsKey(cachedKey))
+                    if (!_cachedFileSystem.ContainsKey(cachedKey))
                     {
                         if (!_sftpConnection.GetFileList(cachedKey, out ftpList))
                         {
@@ -693,7 +692,7 @@ namespace GalveVio.CommunicationCenter.UI
                         {
                             // The "." and ".." entries are dropped so they never appear as folders in
                             // the tree or list.
-                            if ((string)entry.getFilename() != "." && (string)entry.getFilename() != "..")
+                            if (entry.getFilename() != "." && entry.getFilename() != "..")
                             {
                                 // The filter returns true to exclude an entry; with no filter every
                                 // entry is kept. Cached lists are therefore already filtered.
@@ -704,7 +703,7 @@ namespace GalveVio.CommunicationCenter.UI
                             }
                         }
                         fileSystemNodes.Sort(CompareNodes);
-                        _cachedFieSystem[cachedKey] = fileSystemNodes;
+                        _cachedFileSystem[cachedKey] = fileSystemNodes;
                     }
                 }
             }
@@ -712,21 +711,21 @@ namespace GalveVio.CommunicationCenter.UI
             e.Result = new AsyncResult(path, true);
         }
 
-        private void OnAsyncRetrievNodeListFinishedForDblClickFolder(Object sender, RunWorkerCompletedEventArgs e)
+        private void OnAsyncRetrieveNodeListFinishedForDblClickFolder(Object sender, RunWorkerCompletedEventArgs e)
         {
-            // PopulateTreeView must run before FindNodyByPath, because the target node does not
+            // PopulateTreeView must run before FindNodeByPath, because the target node does not
             // exist in the tree until its ancestors are filled. Setting SelectedNode raises
             // AfterSelect, which calls GotoPath again; the path is cached by then, so that call
             // takes the synchronous branch.
-            if (e.Result != null && ((AsyncResult)e.Result).IsSucceess)
+            if (e.Result != null && ((AsyncResult)e.Result).IsSuccess)
             {
                 AsyncResult result = (AsyncResult)e.Result;
                 AddToHistory(result.Path);
                 PopulateTreeView(result.Path);
-                var treeNode = FindNodyByPath(result.Path);
+                var treeNode = FindNodeByPath(result.Path);
                 _treeView.SelectedNode = treeNode;
                 PopulateListView(result.Path);
-                PopuateCombo(result.Path);
+                PopulateCombo(result.Path);
                 treeNode.Expand();
             }
             else if (e.Result != null && ((AsyncResult)e.Result).Path != null)
@@ -742,21 +741,21 @@ namespace GalveVio.CommunicationCenter.UI
         }
 
         /// <summary>
-        /// _workerCollapse is started from treeView1_BeforeExpand. Expand is called again after
+        /// _workerCollapse is started from _treeView_BeforeExpand. Expand is called again after
         /// filling, because that handler removed the placeholder while the listing loaded.
         /// </summary>
-        private void OnAsyncRetrievNodeListFinishedForCollapse(Object sender, RunWorkerCompletedEventArgs e)
+        private void OnAsyncRetrieveNodeListFinishedForCollapse(Object sender, RunWorkerCompletedEventArgs e)
         {
-            if (e.Result != null && ((AsyncResult)e.Result).IsSucceess)
+            if (e.Result != null && ((AsyncResult)e.Result).IsSuccess)
             {
                 AsyncResult result = (AsyncResult)e.Result;
                 PopulateTreeView(result.Path);
-                var treeNode = FindNodyByPath(result.Path);
+                var treeNode = FindNodeByPath(result.Path);
                 treeNode.Expand();
             }
         }
 
-        #endregion//Async For Perfomence
+        #endregion//Async For Performance
 
         #region Event Handlers
 
@@ -769,7 +768,7 @@ namespace GalveVio.CommunicationCenter.UI
             var item = (FileSystemNodeListViewItem)_lstFileSystemNodes.SelectedItems[0];
             if (item.FileSystemNode.FileSystemNodeType == FileSystemNodeType.Dir)
             {
-                var treeNode = FindNodyByPath(item.FileSystemNode.FullPath);
+                var treeNode = FindNodeByPath(item.FileSystemNode.FullPath);
                 _treeView.SelectedNode = treeNode;
             }
             else
@@ -822,7 +821,7 @@ namespace GalveVio.CommunicationCenter.UI
             }
         }
 
-        private void treeView1_BeforeExpand(object sender, TreeViewCancelEventArgs e)
+        private void _treeView_BeforeExpand(object sender, TreeViewCancelEventArgs e)
         {
             if (e.Node.Nodes.Count == 1 && e.Node.Nodes[0].Text == "*")
             {
@@ -900,13 +899,13 @@ namespace GalveVio.CommunicationCenter.UI
                 return true; // indicate that you handled this keystroke
             }
 
-            if (keyData == Keys.Tab && _cmbPath.Focused && !_isCmbDropedDown)
+            if (keyData == Keys.Tab && _cmbPath.Focused && !_isCmbDroppedDown)
             {
                 _cmbPath.DroppedDown = true;
                 return true; // indicate that you handled this keystroke
             }
 
-            if (keyData == Keys.Tab && _cmbPath.Focused && _isCmbDropedDown)
+            if (keyData == Keys.Tab && _cmbPath.Focused && _isCmbDroppedDown)
             {
                 if (_cmbPath.SelectedIndex < _cmbPath.Items.Count - 1)
                 {
@@ -920,12 +919,12 @@ namespace GalveVio.CommunicationCenter.UI
         
         private void _cmbPath_DropDown(object sender, EventArgs e)
         {
-            _isCmbDropedDown = true;
+            _isCmbDroppedDown = true;
         }
 
         private void _cmbPath_DropDownClosed(object sender, EventArgs e)
         {
-            _isCmbDropedDown = false;
+            _isCmbDroppedDown = false;
         }
 
         private void _lstFileSystemNodes_ItemSelectionChanged(object sender, ListViewItemSelectionChangedEventArgs e)
@@ -1003,7 +1002,7 @@ namespace GalveVio.CommunicationCenter.UI
             this.ColumnName = new System.Windows.Forms.ColumnHeader();
             this.ColumnSize = new System.Windows.Forms.ColumnHeader();
             this.ColumnDate = new System.Windows.Forms.ColumnHeader();
-            this.ColumnParmissions = new System.Windows.Forms.ColumnHeader();
+            this.ColumnPermissions = new System.Windows.Forms.ColumnHeader();
             this.imageList1 = new System.Windows.Forms.ImageList(this.components);
             this._cmbPath = new System.Windows.Forms.ComboBox();
             this._btnAction = new System.Windows.Forms.Button();
@@ -1053,7 +1052,7 @@ namespace GalveVio.CommunicationCenter.UI
             this.ColumnName,
             this.ColumnSize,
             this.ColumnDate,
-            this.ColumnParmissions});
+            this.ColumnPermissions});
             this._lstFileSystemNodes.Dock = System.Windows.Forms.DockStyle.Fill;
             this._lstFileSystemNodes.FullRowSelect = true;
             this._lstFileSystemNodes.HideSelection = false;
@@ -1084,10 +1083,10 @@ namespace GalveVio.CommunicationCenter.UI
             this.ColumnDate.Text = "Date";
             this.ColumnDate.Width = 143;
             // 
-            // ColumnParmissions
+            // ColumnPermissions
             // 
-            this.ColumnParmissions.Text = "Permissions";
-            this.ColumnParmissions.Width = 120;
+            this.ColumnPermissions.Text = "Permissions";
+            this.ColumnPermissions.Width = 120;
             // 
             // imageList1
             // 
@@ -1346,7 +1345,7 @@ namespace GalveVio.CommunicationCenter.UI
             this._treeView.SelectedImageIndex = 0;
             this._treeView.Size = new System.Drawing.Size(247, 269);
             this._treeView.TabIndex = 0;
-            this._treeView.BeforeExpand += new System.Windows.Forms.TreeViewCancelEventHandler(this.treeView1_BeforeExpand);
+            this._treeView.BeforeExpand += new System.Windows.Forms.TreeViewCancelEventHandler(this._treeView_BeforeExpand);
             this._treeView.BeforeCollapse += new System.Windows.Forms.TreeViewCancelEventHandler(this._treeView_BeforeCollapse);
             this._treeView.Enter += new System.EventHandler(this._treeView_Enter);
             this._treeView.AfterSelect += new System.Windows.Forms.TreeViewEventHandler(this._treeView_AfterSelect);
@@ -1498,7 +1497,7 @@ namespace GalveVio.CommunicationCenter.UI
         private ColumnHeader ColumnName;
         private ColumnHeader ColumnSize;
         private ColumnHeader ColumnDate;
-        private ColumnHeader ColumnParmissions;
+        private ColumnHeader ColumnPermissions;
         protected ListView _lstFileSystemNodes;
 
         private Panel _pnlTop;
