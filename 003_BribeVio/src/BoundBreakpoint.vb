@@ -25,13 +25,13 @@ Friend Class BoundBreakpoint
   End Sub
 
   Public Function Delete() As Integer Implements IDebugBoundBreakpoint2.Delete
-    ' _Deleted is set before the manager call, so a second Delete does nothing and returns 0.
+    ' _Deleted is set before the manager call, so a second Delete does nothing and returns S_OK.
     If Not _Deleted Then
       _Deleted = True
       _Engine._BreakpointManager.DeleteBoundBreakpoint(Me)
     End If
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
@@ -39,7 +39,7 @@ Friend Class BoundBreakpoint
   ''' returns E_FAIL and leaves _Enabled unchanged.
   ''' </summary>
   Public Function Enable(fEnable As Integer) As Integer Implements IDebugBoundBreakpoint2.Enable
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     Dim doEnable As Boolean = fEnable <> 0
 
@@ -49,7 +49,7 @@ Friend Class BoundBreakpoint
       If _Engine._BreakpointManager.TryGetNumber(Me, unixBreakpointNumber) Then
         _Engine._Debugger.EnableBreakpoint(unixBreakpointNumber)
         _Enabled = True
-        hr = 0
+        hr = VSConstants.S_OK
       End If
     Else
       Dim unixBreakpointNumber As Integer
@@ -58,7 +58,7 @@ Friend Class BoundBreakpoint
          _Engine._BreakpointManager.TryGetNumber(Me, unixBreakpointNumber) Then
         _Engine._Debugger.DisableBreakpoint(unixBreakpointNumber)
         _Enabled = False
-        hr = 0
+        hr = VSConstants.S_OK
       End If
     End If
 
@@ -67,18 +67,18 @@ Friend Class BoundBreakpoint
 
   Public Function GetBreakpointResolution(<Out> ByRef ppBPResolution As IDebugBreakpointResolution2) As Integer Implements IDebugBoundBreakpoint2.GetBreakpointResolution
     ppBPResolution = _BreakpointResolution
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function GetHitCount(<Out> ByRef pdwHitCount As UInteger) As Integer Implements IDebugBoundBreakpoint2.GetHitCount
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
     ' pdwHitCount stays 0 when the breakpoint has no remote number.
     pdwHitCount = 0
 
     Dim unixBreakpointNumber As Integer
     If _Engine._BreakpointManager.TryGetNumber(Me, unixBreakpointNumber) Then
       _Engine._Debugger.GetHitCount(unixBreakpointNumber, pdwHitCount)
-      hr = 0
+      hr = VSConstants.S_OK
     End If
 
     Return hr
@@ -86,7 +86,7 @@ Friend Class BoundBreakpoint
 
   Public Function GetPendingBreakpoint(<Out> ByRef ppPendingBreakpoint As IDebugPendingBreakpoint2) As Integer Implements IDebugBoundBreakpoint2.GetPendingBreakpoint
     ppPendingBreakpoint = _PendingBreakpoint
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
@@ -103,28 +103,28 @@ Friend Class BoundBreakpoint
       pState(0) = enum_BP_STATE.BPS_DISABLED
     End If
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function SetCondition(bpCondition As BP_CONDITION) As Integer Implements IDebugBoundBreakpoint2.SetCondition
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     Dim unixBpNumber As Integer
     If _Engine._BreakpointManager.TryGetNumber(Me, unixBpNumber) Then
       _Engine._Debugger.SetCondition(unixBpNumber, bpCondition)
 
-      hr = 0
+      hr = VSConstants.S_OK
     End If
     Return hr
   End Function
 
   Public Function SetHitCount(dwHitCount As UInteger) As Integer Implements IDebugBoundBreakpoint2.SetHitCount
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     Dim unixBreakpointNumber As Integer
     If _Engine._BreakpointManager.TryGetNumber(Me, unixBreakpointNumber) Then
       _Engine._Debugger.SetHitCount(unixBreakpointNumber, dwHitCount)
-      hr = 0
+      hr = VSConstants.S_OK
     End If
     Return hr
   End Function
@@ -133,12 +133,12 @@ Friend Class BoundBreakpoint
   ''' The pass count is sent as the remote ignore count.
   ''' </summary>
   Public Function SetPassCount(bpPassCount As BP_PASSCOUNT) As Integer Implements IDebugBoundBreakpoint2.SetPassCount
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     Dim unixBreakpointNumber As Integer
     If _Engine._BreakpointManager.TryGetNumber(Me, unixBreakpointNumber) Then
       _Engine._Debugger.SetPassCount(unixBreakpointNumber, bpPassCount)
-      hr = 0
+      hr = VSConstants.S_OK
     End If
     Return hr
   End Function

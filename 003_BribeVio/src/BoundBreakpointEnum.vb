@@ -23,21 +23,21 @@ Friend Class BoundBreakpointEnum
 
   Public Function Clone(<Out> ByRef ppEnum As IEnumDebugBoundBreakpoints2) As Integer Implements IEnumDebugBoundBreakpoints2.Clone
     ppEnum = Nothing
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 
   Public Function GetCount(<Out> ByRef pcelt As UInteger) As Integer Implements IEnumDebugBoundBreakpoints2.GetCount
     pcelt = CUInt(_BoundBreakpoints.Count)
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
   ''' Copies up to celt items from the cursor onward, and rgelt must hold celt entries. If fewer
-  ''' remain it returns 1 (S_FALSE): with one item left and celt 3, pceltFetched is 1.
+  ''' remain it returns S_FALSE: with one item left and celt 3, pceltFetched is 1.
   ''' </summary>
   Public Function [Next](celt As UInteger, rgelt() As IDebugBoundBreakpoint2, ByRef pceltFetched As UInteger) As Integer Implements IEnumDebugBoundBreakpoints2.Next
-    Dim hr As Integer = 0
+    Dim hr As Integer = VSConstants.S_OK
 
     Dim num As Integer = 0
     While _CurrentIndex < _BoundBreakpoints.Count AndAlso num < celt
@@ -47,7 +47,7 @@ Friend Class BoundBreakpointEnum
     End While
 
     If num < celt Then
-      hr = 1
+      hr = VSConstants.S_FALSE
     End If
     pceltFetched = CUInt(num)
 
@@ -56,12 +56,12 @@ Friend Class BoundBreakpointEnum
 
   Public Function Reset() As Integer Implements IEnumDebugBoundBreakpoints2.Reset
     _CurrentIndex = 0
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function Skip(celt As UInteger) As Integer Implements IEnumDebugBoundBreakpoints2.Skip
     _CurrentIndex += celt
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 End Class

@@ -25,7 +25,7 @@ Friend Class BreakpointResolution
 
   Public Function GetBreakpointType(pBPType() As enum_BP_TYPE) As Integer Implements IDebugBreakpointResolution2.GetBreakpointType
     pBPType(0) = enum_BP_TYPE.BPT_CODE
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
@@ -34,7 +34,7 @@ Friend Class BreakpointResolution
   ''' was requested.
   ''' </summary>
   Public Function GetResolutionInfo(dwFields As enum_BPRESI_FIELDS, pBPResolutionInfo() As BP_RESOLUTION_INFO) As Integer Implements IDebugBreakpointResolution2.GetResolutionInfo
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     If (dwFields And enum_BPRESI_FIELDS.BPRESI_BPRESLOCATION) <> 0 Then
       Dim bpResolutionLocation As New BP_RESOLUTION_LOCATION()
@@ -44,13 +44,13 @@ Friend Class BreakpointResolution
       pBPResolutionInfo(0).bpResLocation = bpResolutionLocation
 
       pBPResolutionInfo(0).dwFields = pBPResolutionInfo(0).dwFields Or enum_BPRESI_FIELDS.BPRESI_BPRESLOCATION
-      hr = 0
+      hr = VSConstants.S_OK
     End If
 
     If (dwFields And enum_BPRESI_FIELDS.BPRESI_PROGRAM) <> 0 Then
       pBPResolutionInfo(0).pProgram = m_Process
       pBPResolutionInfo(0).dwFields = pBPResolutionInfo(0).dwFields Or enum_BPRESI_FIELDS.BPRESI_PROGRAM
-      hr = 0
+      hr = VSConstants.S_OK
     End If
 
     Return hr

@@ -229,7 +229,7 @@ Public Class BribeVio
             If dialogAnswer <> DialogResult.OK Then Return VSConstants.E_FAIL
         End If
 
-        If dwReason = 2 Then                        ' show attaches to aleady up and running process (not launched suspended)
+        If dwReason = enum_ATTACH_REASON.ATTACH_REASON_USER Then                        ' show attaches to aleady up and running process (not launched suspended)
             Dim provider = ProjectInfoProvider.GetInstance()
             Dim ProjectDebugInformation As ProjectDebugInformation
             ' For an attach to a running process, the drive mapping comes from the project
@@ -272,7 +272,7 @@ Public Class BribeVio
             targetProcess.Engine = Me
             Me.Process = targetProcess
 
-            If dwReason = 2 Then        'cuando attacheo en un proceso ya corriendo
+            If dwReason = enum_ATTACH_REASON.ATTACH_REASON_USER Then        'cuando attacheo en un proceso ya corriendo
                 ' For reason 2 the callbacks are set here because LaunchSuspended did not run.
                 ' For reason 1 they were set there.
                 Me.Callback = pCallback
@@ -295,7 +295,7 @@ Public Class BribeVio
 
             ' The console window is opened before Run, so output the program writes right
             ' after starting reaches it.
-            If dwReason = 1 Then        'auto attach de process creado por el launcher, creado suspendido
+            If dwReason = enum_ATTACH_REASON.ATTACH_REASON_LAUNCH Then        'auto attach de process creado por el launcher, creado suspendido
                 If _consoleShell IsNot Nothing Then
                     OpenConsoleWindow(_consoleShell)
                 End If
@@ -303,7 +303,7 @@ Public Class BribeVio
                     _targetsPool.RemoveUsedTarget()
                     Return VSConstants.E_FAIL
                 End If
-            ElseIf dwReason = 2 Then        'cuando attacheo en un proceso ya corriendo
+            ElseIf dwReason = enum_ATTACH_REASON.ATTACH_REASON_USER Then        'cuando attacheo en un proceso ya corriendo
                 If Not _Debugger.Attach(Me.Process._Pid) Then
                     _targetsPool.RemoveUsedTarget()
                     Return VSConstants.E_FAIL
@@ -467,7 +467,7 @@ Public Class BribeVio
     End Function
 
     Public Function ResumeProcess(pProcess As IDebugProcess2) As Integer Implements IDebugEngineLaunch2.ResumeProcess
-        Dim result As Integer = 0
+        Dim result As Integer = VSConstants.S_OK
         ' pProcess is ignored; the node and the start notification both use Me.Process.
         Me.Process.Port.AddProgramNode(Me.Process)
         ProgramStartNotifier.Send(Me.Process.Port, CType(Me.Process, IDebugProcess2), DirectCast(Me.Process, IDebugProgram2))
@@ -480,7 +480,7 @@ Public Class BribeVio
     End Function
 
     Public Function TerminateProcess(pProcess As IDebugProcess2) As Integer Implements IDebugEngineLaunch2.TerminateProcess
-        Dim result As Integer = 0
+        Dim result As Integer = VSConstants.S_OK
 
         If Not _Debugger.Terminate() Then
             result = VSConstants.E_FAIL

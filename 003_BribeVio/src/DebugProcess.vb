@@ -116,9 +116,8 @@ Public Class DebugProcess
             pProcessInfo(0).Fields = pProcessInfo(0).Fields Or enum_PROCESS_INFO_FIELDS.PIF_FILE_NAME
         End If
         If (Fields And enum_PROCESS_INFO_FIELDS.PIF_PROCESS_ID) <> 0 Then
-            ' 1 is AD_PROCESS_ID_GUID, the same form GetHostPid reports; guidProcessId is read
-            ' only with that type.
-            pProcessInfo(0).ProcessId.ProcessIdType = 1
+            ' The same form GetHostPid reports; guidProcessId is read only with that type.
+            pProcessInfo(0).ProcessId.ProcessIdType = CUInt(enum_AD_PROCESS_ID.AD_PROCESS_ID_GUID)
             pProcessInfo(0).ProcessId.guidProcessId = Me.Guid
 
             pProcessInfo(0).Fields = pProcessInfo(0).Fields Or enum_PROCESS_INFO_FIELDS.PIF_PROCESS_ID
@@ -148,9 +147,9 @@ Public Class DebugProcess
     End Function
 
     Public Function GetPhysicalProcessId(ByVal pProcessId() As AD_PROCESS_ID) As Integer Implements IDebugProcess2.GetPhysicalProcessId
-        ' 0 selects the system numeric id in dwProcessId, which is 0 for a process built with the
-        ' second constructor unless _Pid is changed.
-        pProcessId(0).ProcessIdType = 0
+        ' The system numeric id in dwProcessId, which is 0 for a process built with the second
+        ' constructor unless _Pid is changed.
+        pProcessId(0).ProcessIdType = CUInt(enum_AD_PROCESS_ID.AD_PROCESS_ID_SYSTEM)
         pProcessId(0).dwProcessId = _Pid
         Return VSConstants.S_OK
     End Function

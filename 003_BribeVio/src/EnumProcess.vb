@@ -32,26 +32,26 @@ Public Class EnumProcess
     End While
     _CurrentIndex += i
 
-    Return If(i = celt, 0, 1)
+    Return If(i = celt, VSConstants.S_OK, VSConstants.S_FALSE)
   End Function
 
   ''' <summary>
-  ''' Moving past Count leaves the cursor at the end and returns 1 (S_FALSE). Landing exactly on
+  ''' Moving past Count leaves the cursor at the end and returns S_FALSE. Landing exactly on
   ''' Count is accepted. With 3 processes and the cursor at 2, Skip 2 stops at 3.
   ''' </summary>
   Public Function Skip(ByVal celt As UInteger) As Integer Implements IEnumDebugProcesses2.Skip
-    Dim hr As Integer = 0
+    Dim hr As Integer = VSConstants.S_OK
     _CurrentIndex += celt
     If _CurrentIndex > _ProcessList.Count Then
       _CurrentIndex = CUInt(_ProcessList.Count)
-      hr = 1
+      hr = VSConstants.S_FALSE
     End If
     Return hr
   End Function
 
   Public Function Reset() As Integer Implements IEnumDebugProcesses2.Reset
     _CurrentIndex = 0
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function Clone(<System.Runtime.InteropServices.Out()> ByRef ppEnum As IEnumDebugProcesses2) As Integer Implements IEnumDebugProcesses2.Clone
@@ -59,13 +59,13 @@ Public Class EnumProcess
 
     ppEnum = DirectCast(newEnum, IEnumDebugProcesses2)
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function GetCount(<System.Runtime.InteropServices.Out()> ByRef pcelt As UInteger) As Integer Implements IEnumDebugProcesses2.GetCount
     pcelt = CUInt(_ProcessList.Count)
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
 End Class

@@ -10,11 +10,11 @@ Friend Class ErrorBreakpoint
 
   Public Function GetBreakpointResolution(<Out> ByRef ppErrorResolution As IDebugErrorBreakpointResolution2) As Integer Implements IDebugErrorBreakpoint2.GetBreakpointResolution
     ppErrorResolution = Nothing
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 
   Public Function GetPendingBreakpoint(<Out> ByRef ppPendingBreakpoint As IDebugPendingBreakpoint2) As Integer Implements IDebugErrorBreakpoint2.GetPendingBreakpoint
     ppPendingBreakpoint = Nothing
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 End Class

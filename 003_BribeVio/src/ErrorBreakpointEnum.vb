@@ -17,7 +17,7 @@ Friend Class ErrorBreakpointEnum
 
   Public Function Clone(<Out> ByRef ppEnum As IEnumDebugErrorBreakpoints2) As Integer Implements IEnumDebugErrorBreakpoints2.Clone
     ppEnum = Nothing
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 
   Public Function GetCount(<Out> ByRef pcelt As UInteger) As Integer Implements IEnumDebugErrorBreakpoints2.GetCount
@@ -27,19 +27,19 @@ Friend Class ErrorBreakpointEnum
       pcelt = 1
     End If
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function [Next](celt As UInteger, rgelt() As IDebugErrorBreakpoint2, ByRef pceltFetched As UInteger) As Integer Implements IEnumDebugErrorBreakpoints2.Next
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 
   Public Function Reset() As Integer Implements IEnumDebugErrorBreakpoints2.Reset
     _CurrentIndex = 0
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function Skip(celt As UInteger) As Integer Implements IEnumDebugErrorBreakpoints2.Skip
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 End Class

@@ -180,7 +180,7 @@ Friend Class GdbSession
          Next
       Else
          'When PID known, break execution by sending -INT signal from Linux
-         cmd = "kill -2 " & _ctrcPid
+         cmd = ConfigKeys.Ctrc2 & _ctrcPid
          BashShellUtill.SendCommand(_ControlChannel, cmd, response)
       End If
 

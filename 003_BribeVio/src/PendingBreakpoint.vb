@@ -70,11 +70,11 @@ Friend Class PendingBreakpoint
   End Sub
 
   ''' <summary>
-  ''' Only file-line code locations are handled. Any other location returns E_FAIL (&amp;H80004005)
+  ''' Only file-line code locations are handled. Any other location returns E_FAIL
   ''' and leaves the breakpoint unbound.
   ''' </summary>
   Public Function Bind() As Integer Implements IDebugPendingBreakpoint2.Bind
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     If ((_BreakpointRequestInfo.dwFields And enum_BPREQI_FIELDS.BPREQI_BPLOCATION) <> 0 AndAlso
         _BreakpointRequestInfo.bpLocation.bpLocationType = enum_BP_LOCATION_TYPE.BPLT_CODE_FILE_LINE) Then
@@ -98,7 +98,7 @@ Friend Class PendingBreakpoint
         ' The bound breakpoint is stored only on success. On failure hr stays E_FAIL and any
         ' earlier binding is kept.
         _BoundBreakpoint = boundBreakpoint
-        hr = 0
+        hr = VSConstants.S_OK
       End If
     End If
 
@@ -110,13 +110,13 @@ Friend Class PendingBreakpoint
   ''' location. ppErrorEnum is always returned as Nothing.
   ''' </summary>
   Public Function CanBind(<Out> ByRef ppErrorEnum As IEnumDebugErrorBreakpoints2) As Integer Implements IDebugPendingBreakpoint2.CanBind
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     ppErrorEnum = Nothing
 
     If (_LocationType = enum_BP_LOCATION_TYPE.BPLT_CODE_FILE_LINE AndAlso
         (_BreakpointRequestInfo.dwFields And enum_BPREQI_FIELDS.BPREQI_BPLOCATION) <> 0) Then
-      hr = 0
+      hr = VSConstants.S_OK
     End If
     Return hr
   End Function
@@ -135,7 +135,7 @@ Friend Class PendingBreakpoint
       _BPManager.RemovePendingBreakpoint(Me)
     End If
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
@@ -148,7 +148,7 @@ Friend Class PendingBreakpoint
       _PendingBreakpointState.state = enum_PENDING_BP_STATE.PBPS_DISABLED
     End If
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
@@ -156,7 +156,7 @@ Friend Class PendingBreakpoint
   ''' enumerator.
   ''' </summary>
   Public Function EnumBoundBreakpoints(<Out> ByRef ppEnum As IEnumDebugBoundBreakpoints2) As Integer Implements IDebugPendingBreakpoint2.EnumBoundBreakpoints
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     ppEnum = Nothing
 
@@ -168,24 +168,24 @@ Friend Class PendingBreakpoint
 
       ppEnum = enumBoundBP
 
-      hr = 0
+      hr = VSConstants.S_OK
     End If
 
     Return hr
   End Function
 
   ''' <summary>
-  ''' Returns 0 even when there is no error breakpoint, leaving ppEnum as Nothing. bpErrorType is
+  ''' Returns S_OK even when there is no error breakpoint, leaving ppEnum as Nothing. bpErrorType is
   ''' not used.
   ''' </summary>
   Public Function EnumErrorBreakpoints(bpErrorType As enum_BP_ERROR_TYPE, <Out> ByRef ppEnum As IEnumDebugErrorBreakpoints2) As Integer Implements IDebugPendingBreakpoint2.EnumErrorBreakpoints
-    Dim hr As Integer = 0
+    Dim hr As Integer = VSConstants.S_OK
 
     ppEnum = Nothing
 
     If _ErrorBreakpoint IsNot Nothing Then
       ppEnum = New ErrorBreakpointEnum(_ErrorBreakpoint)
-      hr = 0
+      hr = VSConstants.S_OK
     End If
 
     Return hr
@@ -193,12 +193,12 @@ Friend Class PendingBreakpoint
 
   Public Function GetBreakpointRequest(<Out> ByRef ppBPRequest As IDebugBreakpointRequest2) As Integer Implements IDebugPendingBreakpoint2.GetBreakpointRequest
     ppBPRequest = _Request
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
   ''' The state is copied into the caller's first element. A null or empty array is skipped and
-  ''' still returns 0.
+  ''' still returns S_OK.
   ''' </summary>
   Public Function GetState(pState() As PENDING_BP_STATE_INFO) As Integer Implements IDebugPendingBreakpoint2.GetState
     Dim bpSte(0) As PENDING_BP_STATE_INFO
@@ -208,7 +208,7 @@ Friend Class PendingBreakpoint
       pState(0) = bpSte(0)
     End If
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
@@ -216,7 +216,7 @@ Friend Class PendingBreakpoint
   ''' E_FAIL is returned.
   ''' </summary>
   Public Function SetCondition(bpCondition As BP_CONDITION) As Integer Implements IDebugPendingBreakpoint2.SetCondition
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     If _BoundBreakpoint IsNot Nothing Then
       hr = _BoundBreakpoint.SetCondition(bpCondition)
@@ -231,7 +231,7 @@ Friend Class PendingBreakpoint
   ''' and E_FAIL is returned.
   ''' </summary>
   Public Function SetPassCount(bpPassCount As BP_PASSCOUNT) As Integer Implements IDebugPendingBreakpoint2.SetPassCount
-    Dim hr As Integer = &H80004005
+    Dim hr As Integer = VSConstants.E_FAIL
 
     If _BoundBreakpoint IsNot Nothing Then
       hr = _BoundBreakpoint.SetPassCount(bpPassCount)
@@ -253,7 +253,7 @@ Friend Class PendingBreakpoint
       End If
     End If
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Private Sub [Set](ByRef target As UInteger, flag As UInteger)

@@ -42,11 +42,11 @@ Public Class PortSupplier
     Dim port As New Port(Me, pName)
     _Ports.Add(port)
     debug_port = port
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function CanAddPort() As Integer Implements IDebugPortSupplier2.CanAddPort
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
@@ -70,50 +70,50 @@ Public Class PortSupplier
 
     ppEnum = portList
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   ''' <summary>
-  ''' Returns 1 (S_FALSE) and sets port to Nothing when no port has a matching Guid.
+  ''' Returns S_FALSE and sets port to Nothing when no port has a matching Guid.
   ''' </summary>
   Public Function GetPort(ByRef guidPort As Guid, <Out> ByRef port As IDebugPort2) As Integer Implements IDebugPortSupplier2.GetPort
     For Each debugPort As Port In _Ports
       If debugPort.Guid = guidPort Then
         port = debugPort
-        Return 0
+        Return VSConstants.S_OK
       End If
     Next
     port = Nothing
-    Return 1
+    Return VSConstants.S_FALSE
   End Function
 
   Public Function GetPortSupplierId(<Out> ByRef portSupplierGuid As Guid) As Integer Implements IDebugPortSupplier2.GetPortSupplierId
     portSupplierGuid = New Guid("217A0FA8-2304-4304-971F-EA18F157928F")
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function GetPortSupplierName(<Out> ByRef name As String) As Integer Implements IDebugPortSupplier2.GetPortSupplierName
     name = PortSupplierName
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function RemovePort(pPort As IDebugPort2) As Integer Implements IDebugPortSupplier2.RemovePort
-    ' &H80004001 is E_NOTIMPL. Ports are never taken out of _Ports.
-    Return &H80004001
+    ' Ports are never taken out of _Ports.
+    Return VSConstants.E_NOTIMPL
   End Function
 
   Public Function GetDescription(pdwFlags() As enum_PORT_SUPPLIER_DESCRIPTION_FLAGS, <Out> ByRef pbstrText As String) As Integer Implements IDebugPortSupplierDescription2.GetDescription
     pdwFlags(0) = 0
     pbstrText = "VSBrige for Linux SSH"
 
-    Return 0
+    Return VSConstants.S_OK
   End Function
 
   Public Function SetServer(pServer As IDebugCoreServer2) As Integer Implements IDebugPortSupplierEx2.SetServer
     Me.Server = pServer
-    Return 0
+    Return VSConstants.S_OK
   End Function
 End Class
 
@@ -140,24 +140,24 @@ Public Class EnumPorts
       _CurrentIndex += 1
     End While
 
-    Return If(pceltFetched = celt, 0, 1)
+    Return If(pceltFetched = celt, VSConstants.S_OK, VSConstants.S_FALSE)
   End Function
 
   Public Function Skip(celt As UInteger) As Integer Implements IEnumDebugPorts2.Skip
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 
   Public Function Reset() As Integer Implements IEnumDebugPorts2.Reset
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 
   Public Function Clone(<Out> ByRef ppEnum As IEnumDebugPorts2) As Integer Implements IEnumDebugPorts2.Clone
     ppEnum = Nothing
-    Return &H80004001
+    Return VSConstants.E_NOTIMPL
   End Function
 
   Public Function GetCount(<Out> ByRef pcelt As UInteger) As Integer Implements IEnumDebugPorts2.GetCount
     pcelt = CUInt(_PortList.Count)
-    Return 0
+    Return VSConstants.S_OK
   End Function
 End Class

@@ -31,8 +31,8 @@ Public Class VariableContainerProperty
     ''' Enumerate all childerns
     ''' </summary>
     Public Overrides Function EnumChildren(ByVal dwFields As enum_DEBUGPROP_INFO_FLAGS, ByVal dwRadix As UInteger, ByRef guidFilter As Guid, ByVal dwAttribFilter As enum_DBG_ATTRIB_FLAGS, ByVal pszNameFilter As String, ByVal dwTimeout As UInteger, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer
-        ' S_OK (0) once the children are handed out; S_FALSE (1) when none exist and ppEnum stays Nothing.
-        Dim result As Integer = 1
+        ' S_OK once the children are handed out; S_FALSE when none exist and ppEnum stays Nothing.
+        Dim result As Integer = VSConstants.S_FALSE
 
         ppEnum = Nothing
         Dim lst As List(Of DebugProperty)
@@ -66,7 +66,7 @@ Public Class VariableContainerProperty
             Next
 
             ppEnum = New EnumProperty(outchildren, _Childerns.Count)
-            result = 0
+            result = VSConstants.S_OK
 
         End If
         Return result
