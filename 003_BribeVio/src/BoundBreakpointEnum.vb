@@ -10,14 +10,14 @@ Friend Class BoundBreakpointEnum
   Private _BoundBreakpoints As List(Of BoundBreakpoint)
   Private _CurrentIndex As UInteger
 
-  Friend Sub New(boudBreakpoints As List(Of BoundBreakpoint))
-    _BoundBreakpoints = boudBreakpoints
+  Friend Sub New(boundBreakpoints As List(Of BoundBreakpoint))
+    _BoundBreakpoints = boundBreakpoints
     _CurrentIndex = 0
   End Sub
 
-  Friend Sub New(boudBreakpoints As BoundBreakpoint)
+  Friend Sub New(boundBreakpoint As BoundBreakpoint)
     _BoundBreakpoints = New List(Of BoundBreakpoint)
-    _BoundBreakpoints.Add(boudBreakpoints)
+    _BoundBreakpoints.Add(boundBreakpoint)
     _CurrentIndex = 0
   End Sub
 

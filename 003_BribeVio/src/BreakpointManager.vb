@@ -22,15 +22,15 @@ Friend Class BreakpointManager
     _Engine = engine
   End Sub
 
-  Friend Sub CreatePending(bpRequest As IDebugBreakpointRequest2, <Out> ByRef pengingBp As PendingBreakpoint)
+  Friend Sub CreatePending(bpRequest As IDebugBreakpointRequest2, <Out> ByRef pendingBp As PendingBreakpoint)
     Dim bp As New PendingBreakpoint(Me, bpRequest)
 
     _PendingBpList.Add(bp)
-    pengingBp = bp
+    pendingBp = bp
   End Sub
 
   Friend Function TryBind(pendingBp As PendingBreakpoint, fileName As String, lineNumber As UInteger, condition As String, passCount As UInteger, <Out> ByRef boundBreakpoint As BoundBreakpoint) As Boolean
-    Dim bindSucess As Boolean = False
+    Dim bindSuccess As Boolean = False
 
     boundBreakpoint = Nothing
 
@@ -43,14 +43,14 @@ Friend Class BreakpointManager
     Dim unixPath As String = _Engine._UnixPath
 
     fileName = fileName.Replace("\", "/")
-    Dim debugPort = System.Text.RegularExpressions.Regex.Replace(fileName, System.Text.RegularExpressions.Regex.Escape(dosPath), unixPath, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+    Dim unixFileName = System.Text.RegularExpressions.Regex.Replace(fileName, System.Text.RegularExpressions.Regex.Escape(dosPath), unixPath, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
     Dim unixBreakpointNumber As Integer
 
     ' An empty mapped path skips the remote call, and the bind fails.
-    If debugPort.Length > 0 AndAlso
-       _Engine._Debugger.CreateBreakpoint(debugPort, lineNumber, condition, passCount, unixBreakpointNumber) Then
-      boundBreakpoint = New BoundBreakpoint(_Engine, pendingBp, New BreakpointResolution(_Engine.Process, debugPort, fileName, lineNumber))
+    If unixFileName.Length > 0 AndAlso
+       _Engine._Debugger.CreateBreakpoint(unixFileName, lineNumber, condition, passCount, unixBreakpointNumber) Then
+      boundBreakpoint = New BoundBreakpoint(_Engine, pendingBp, New BreakpointResolution(_Engine.Process, unixFileName, fileName, lineNumber))
       ' Dictionary.Add throws if the remote number or the breakpoint is already mapped.
       _UnixBreakpointNumberToBoundBP.Add(unixBreakpointNumber, boundBreakpoint)
       _BoundBPToUnixBreakpointNumber.Add(boundBreakpoint, unixBreakpointNumber)
@@ -59,10 +59,10 @@ Friend Class BreakpointManager
       ' for it.
       _Engine.EngineCallback.Breakpoint(boundBreakpoint)
 
-      bindSucess = True
+      bindSuccess = True
     End If
 
-    Return bindSucess
+    Return bindSuccess
   End Function
 
   ''' <summary>

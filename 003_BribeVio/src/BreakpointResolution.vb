@@ -18,7 +18,7 @@ Friend Class BreakpointResolution
     ' to it next.
     m_CodeContext = New MemoryAddress(0UI)
     m_DebugContext = New DebugDocumentContext(unixFileName, fileName, lineNumber, 0UI)
-    m_CodeContext.SetDebugConext(m_DebugContext)
+    m_CodeContext.SetDebugContext(m_DebugContext)
 
     m_Process = process
   End Sub

@@ -221,8 +221,8 @@ Public Class BribeVio
         ' Any other IDebugProcess2 throws InvalidCastException.
         Dim targetProcess As DebugProcess = CType(iProcess, DebugProcess)
 
-        Dim avalability As Integer = _targetsPool.GetAvalability(targetProcess._Host, targetProcess._User)
-        If avalability < 3 Then         ' 3 are needed on 6000 -debug console, debug daemon and run daemon-
+        Dim availability As Integer = _targetsPool.GetAvalability(targetProcess._Host, targetProcess._User)
+        If availability < 3 Then         ' 3 are needed on 6000 -debug console, debug daemon and run daemon-
             ' The dialog waits for the same 3 connections taken below. Any answer other than
             ' OK returns E_FAIL before any shell is obtained.
             Dim dialogAnswer As DialogResult = WaitForSshConnectionsDialog.Show(targetProcess._Host, targetProcess._User, 3)
@@ -231,12 +231,12 @@ Public Class BribeVio
 
         If dwReason = enum_ATTACH_REASON.ATTACH_REASON_USER Then                        ' show attaches to aleady up and running process (not launched suspended)
             Dim provider = ProjectInfoProvider.GetInstance()
-            Dim ProjectDebugInformation As ProjectDebugInformation
+            Dim debugInformation As ProjectDebugInformation
             ' For an attach to a running process, the drive mapping comes from the project
             ' properties of the executable. It overrides any paths read by ParseOptions.
-            If provider IsNot Nothing AndAlso provider.GetProjectProperties(targetProcess._Exec, ProjectDebugInformation) Then
-                _DosPath = ProjectDebugInformation.WindowsNetworkDrive
-                _UnixPath = ProjectDebugInformation.UnixNetworkDrive
+            If provider IsNot Nothing AndAlso provider.GetProjectProperties(targetProcess._Exec, debugInformation) Then
+                _DosPath = debugInformation.WindowsNetworkDrive
+                _UnixPath = debugInformation.UnixNetworkDrive
             Else
                 If _logger IsNot Nothing Then _logger.Error("Fail to get Debug Information for " + targetProcess._Exec)
                 MessageBox.Show("Fail to get Debug Information")
@@ -511,10 +511,10 @@ Public Class BribeVio
     ''' <summary>
     ''' Notifies the debugger that the program has stopped and releases the used target.
     ''' </summary>
-    ''' <param name="rocess">DebugProcess</param>
+    ''' <param name="process">DebugProcess</param>
     ''' <param name="exitCode">uint</param>
-    Friend Sub ProgramStopped(rocess As DebugProcess, exitCode As UInteger)
-        ' The rocess parameter is not used; all notifications use Me.Process.
+    Friend Sub ProgramStopped(process As DebugProcess, exitCode As UInteger)
+        ' The process parameter is not used; all notifications use Me.Process.
         ProgramStopNotifier.Send(Me.Process.Port, Me.Process, Me.Process)
         EngineCallback.ProgramDestroyed(Me.Process, exitCode)
 

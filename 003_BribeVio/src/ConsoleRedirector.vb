@@ -7,14 +7,14 @@ Imports NLog
 ''' </summary>
 Class ConsoleRedirector
     Private Const _bufferSize As Integer = 2048
-    Private _Consolehell As GalveVio.CommunicationCenter.IDorratecShell
+    Private _ConsoleShell As GalveVio.CommunicationCenter.IDorratecShell
     Private _stdinThread As Threading.Thread
     Private _stdoutThread As Threading.Thread
     Private _consoleWindow As IVSBConsole
     Private _Alive As Boolean = True
 
     Friend Sub New(ByVal consoleShell As GalveVio.CommunicationCenter.IDorratecShell, ByVal iConsole As IVSBConsole)
-        _Consolehell = consoleShell
+        _ConsoleShell = consoleShell
         _consoleWindow = iConsole
         'Clean found the prompt from buffer.
         _consoleWindow.Clean()
@@ -51,16 +51,13 @@ Class ConsoleRedirector
 
                 Dim inputBytes = _consoleWindow.Read()
 
-                Dim sb As New System.Text.StringBuilder()
                 ' Encoding.Default is the system ANSI code page, so input is decoded with it
                 ' before being sent.
-                sb.Append(System.Text.Encoding.Default.GetString(inputBytes))
-
-                Dim input = sb.ToString()
+                Dim input = System.Text.Encoding.Default.GetString(inputBytes)
                 ' Typed input is echoed into the window before it goes to the shell.
                 _consoleWindow.Write(inputBytes)
                 ' A failed write to the shell ends both pumps.
-                If _Consolehell.Write(input) = False Then
+                If _ConsoleShell.Write(input) = False Then
                     [Stop]()
                 End If
             Catch ex As Exception
@@ -74,7 +71,7 @@ Class ConsoleRedirector
     End Sub
 
     Friend Sub PumpStdOut()
-        Dim _prompt = _Consolehell.GetPrompt()
+        Dim _prompt = _ConsoleShell.GetPrompt()
         ' The trailing "$" is stripped and the rest matched literally, so a prompt "user@host$"
         ' makes every "user@host" in output become a new line and ">".
         _prompt = _prompt.TrimEnd("$"c)
@@ -85,12 +82,11 @@ Class ConsoleRedirector
         While _Alive
             Try
                 ' A result of -1 means the shell stopped; any other result keeps pumping.
-                If _Consolehell.NonPromptReceive(output) <> -1 Then
+                If _ConsoleShell.NonPromptReceive(output) <> -1 Then
                     If output IsNot Nothing AndAlso output <> String.Empty Then
                         output = System.Text.RegularExpressions.Regex.Replace(output, pattern, vbCrLf & ">")
                         ' Encoded as the window decodes it, with the system default encoding.
-                        Dim enc As System.Text.Encoding = System.Text.Encoding.Default
-                        _consoleWindow.Write(enc.GetBytes(output))
+                        _consoleWindow.Write(System.Text.Encoding.Default.GetBytes(output))
                     End If
                 Else
                     [Stop]()

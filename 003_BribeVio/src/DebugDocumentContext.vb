@@ -48,7 +48,7 @@ Class DebugDocumentContext
         End If
 
         _MemoryAddress = New MemoryAddress(address)
-        _MemoryAddress.SetDebugConext(Me)
+        _MemoryAddress.SetDebugContext(Me)
     End Sub
 
     Public Function Compare(ByVal cMode As enum_DOCCONTEXT_COMPARE, ByVal rgpDocContextSet() As IDebugDocumentContext2, ByVal dwDocContextSetLen As UInteger, ByRef pdwDocContext As UInteger) As Integer Implements IDebugDocumentContext2.Compare

@@ -53,23 +53,23 @@ Class DebugExpression
 
         ' The expression sent for re-evaluation is the variable's full name, such as "b.x" for an
         ' expanded member.
-        Dim value As String = _debugProperty._VariableInformation.FullName
+        Dim expression As String = _debugProperty._VariableInformation.FullName
 
+        Dim newName As String
         Dim newValue As String
-        Dim newTypeName As String
-        Dim newCode As String
-        Dim nuOffChildern As Integer
+        Dim newType As String
+        Dim numOfChildren As Integer
         Dim errorCode As String
         ' EvaluateExpression gives the name, value and type in this order.
-        If _engine._Debugger.EvaluateExpression(_debugProperty._ThreadNum, _debugProperty._FrameNum, value, newValue, newTypeName, _
-                                                 newCode, nuOffChildern, errorCode) Then
+        If _engine._Debugger.EvaluateExpression(_debugProperty._ThreadNum, _debugProperty._FrameNum, expression, newName, newValue, _
+                                                 newType, numOfChildren, errorCode) Then
 
             ' On success the existing property is updated in place and returned itself, so holders
             ' of it see the new value, type and child count.
-            _debugProperty._VariableInformation.FullName = newValue
-            _debugProperty._VariableInformation.Value = newTypeName
-            _debugProperty._VariableInformation.Type = newCode
-            _debugProperty._NumOfChildern = nuOffChildern
+            _debugProperty._VariableInformation.FullName = newName
+            _debugProperty._VariableInformation.Value = newValue
+            _debugProperty._VariableInformation.Type = newType
+            _debugProperty._NumOfChildren = numOfChildren
             ppResult = _debugProperty
             hrResult = S_OK
         End If

@@ -34,7 +34,7 @@ Public Class DebugProcess
     ''' </summary>
     Private _threads As Dictionary(Of Integer, DebugThread) = New Dictionary(Of Integer, DebugThread)
     ''' <summary>
-    ''' Next number handed out by AddThread(pid). It starts at 1 because OnProgramStarted takes
+    ''' Next number handed out by AddThread(threadId). It starts at 1 because OnProgramStarted takes
     ''' number 0.
     ''' </summary>
     Private _threadcount As Integer = 1
@@ -219,8 +219,7 @@ Public Class DebugProcess
     Public Function EnumPrograms(ByRef ppEnum As IEnumDebugPrograms2) As Integer Implements IDebugProcess2.EnumPrograms
         Dim list As List(Of IDebugProgram2) = New List(Of IDebugProgram2)
         list.Add(Me)
-        Dim ep As New EnumPrograms(list)
-        ppEnum = ep
+        ppEnum = New EnumPrograms(list)
         Return VSConstants.S_OK
 
     End Function
@@ -242,10 +241,10 @@ Public Class DebugProcess
     ' u_step is the unit of the step.
     Public Function [Step](ByVal t As IDebugThread2, ByVal u_kind As enum_STEPKIND, ByVal u_step As enum_STEPUNIT) As Integer Implements IDebugProgram2.[Step], IDebugProgram3.[Step]
         ' CType throws InvalidCastException if t is not a DebugThread.
-        Dim frame As DebugThread = CType(t, DebugThread)
-        Dim unit As enum_STEPUNIT = CType(u_step, enum_STEPUNIT)
-        Dim kind As enum_STEPKIND = CType(u_kind, enum_STEPKIND)
-        Utils.Message(ConfigKeys.MessageStepCalled, New Object(2) {frame.ID, kind, unit})
+        Dim thread As DebugThread = CType(t, DebugThread)
+        Dim unit As enum_STEPUNIT = u_step
+        Dim kind As enum_STEPKIND = u_kind
+        Utils.Message(ConfigKeys.MessageStepCalled, New Object(2) {thread.ID, kind, unit})
         ' Unit is checked before kind, so an instruction step ignores kind. Exit Function returns
         ' 0, which equals S_OK.
         If unit = enum_STEPUNIT.STEP_INSTRUCTION Then
@@ -410,8 +409,8 @@ Public Class DebugProcess
         Return result
     End Function
 
-    Friend Function AddThread(ByVal pid As String) As Boolean
-        Dim id As UInteger = Convert.ToUInt32(pid)
+    Friend Function AddThread(ByVal threadId As String) As Boolean
+        Dim id As UInteger = Convert.ToUInt32(threadId)
         ' The number comes from the counter: the first call after start gets 1 and leaves the
         ' counter at 2.
         Dim thread As DebugThread
@@ -424,8 +423,8 @@ Public Class DebugProcess
         Return True
     End Function
 
-    Friend Function AddThread(ByVal threadNum As UInteger, ByVal pid As String) As Boolean
-        Dim id As UInteger = Convert.ToUInt32(pid)
+    Friend Function AddThread(ByVal threadNum As UInteger, ByVal threadId As String) As Boolean
+        Dim id As UInteger = Convert.ToUInt32(threadId)
         Dim thread As DebugThread = New DebugThread(Me, id, CInt(threadNum))
         SyncLock _threads
             ' Add throws ArgumentException if this number is already in use.
@@ -440,10 +439,10 @@ Public Class DebugProcess
         Return True
     End Function
 
-    Friend Function RemoveThread(ByVal pid As String) As Boolean
+    Friend Function RemoveThread(ByVal threadId As String) As Boolean
         Dim result As Boolean = False
         ' Matches on the backend id, not the dictionary key.
-        Dim id As Integer = Convert.ToInt32(pid)
+        Dim id As Integer = Convert.ToInt32(threadId)
         SyncLock _threads
             For Each kvp As KeyValuePair(Of Integer, DebugThread) In _threads
                 If kvp.Value.ID = id Then

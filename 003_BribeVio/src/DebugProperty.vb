@@ -11,7 +11,7 @@ Public Class DebugProperty
     ''' Marks the item expandable in ConstructDebugPropertyInfo when above zero. Children made by
     ''' EnumChildren get zero.
     ''' </summary>
-    Friend _NumOfChildern As Integer
+    Friend _NumOfChildren As Integer
     Friend _ThreadNum As Integer
     Friend _FrameNum As Integer
     Private m_VariableInformation As VariableInfo
@@ -39,7 +39,7 @@ Public Class DebugProperty
         _FrameNum = frameNum
         _VariableInformation = varInfo
         _Parent = parent
-        _NumOfChildern = numOfChildren
+        _NumOfChildren = numOfChildren
     End Sub
     ''' <summary>
     ''' bIsReadOnly is folded into the IsReadOnly attribute bit. That bit is what SetValueAsString
@@ -60,7 +60,7 @@ Public Class DebugProperty
         End If
 
         _Parent = parent
-        _NumOfChildern = numOfChildren
+        _NumOfChildren = numOfChildren
     End Sub
 
 
@@ -222,7 +222,7 @@ Public Class DebugProperty
         If (dwFields And enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_ATTRIB) <> 0 Then
             debugPropertyInfo.dwAttrib = debugPropertyInfo.dwAttrib Or _VariableInformation.Attributes
             debugPropertyInfo.dwFields = debugPropertyInfo.dwFields Or enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_ATTRIB
-            If _NumOfChildern > 0 Then
+            If _NumOfChildren > 0 Then
                 debugPropertyInfo.dwAttrib = debugPropertyInfo.dwAttrib Or DebugFlags.IsExpandable
             End If
         End If
@@ -237,14 +237,14 @@ Public Class DebugProperty
             debugPropertyInfo.dwFields = debugPropertyInfo.dwFields Or enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_VALUE
             debugPropertyInfo.dwAttrib = debugPropertyInfo.dwAttrib Or _VariableInformation.Attributes
             debugPropertyInfo.dwFields = debugPropertyInfo.dwFields Or enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_ATTRIB
-            If _NumOfChildern > 0 Then
+            If _NumOfChildren > 0 Then
                 debugPropertyInfo.dwAttrib = debugPropertyInfo.dwAttrib Or DebugFlags.IsExpandable
             End If
         End If
 
         ' The property itself is returned whenever it has children, even if DEBUGPROP_INFO_PROP
         ' was not requested. This lets the window expand it.
-        If (dwFields And enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_PROP) <> 0 OrElse (_NumOfChildern > 0) Then
+        If (dwFields And enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_PROP) <> 0 OrElse (_NumOfChildren > 0) Then
             debugPropertyInfo.pProperty = Me
             debugPropertyInfo.dwFields = debugPropertyInfo.dwFields Or enum_DEBUGPROP_INFO_FLAGS.DEBUGPROP_INFO_PROP
         End If

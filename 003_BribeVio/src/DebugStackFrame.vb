@@ -83,11 +83,10 @@ Public Class DebugStackFrame
     End Function
 
     Public Function GetDebugProperty(ByRef ppProperty As IDebugProperty2) As Integer Implements IDebugStackFrame2.GetDebugProperty
-        Dim result As Integer = VSConstants.S_OK
         Dim v As New StackFrameProperty(m_engine, _DebugContext, m_thread.ThreadNumber, _FrameNumber)
         v.UpdateVariables(_Locals, _Parameters)
-        ppProperty = (v)
-        Return result
+        ppProperty = v
+        Return VSConstants.S_OK
     End Function
 
     ''' <summary>
@@ -213,10 +212,10 @@ Public Class DebugStackFrame
             ' with DosPath "C:\work", a backslash separator and UnixPath "/home/u",
             ' "/home/u/src/a.c" becomes "C:/work/src/a.c" and then "C:\work\src\a.c".
             sRepStr = sRepStr.Replace(ConfigKeys.SourceFileSep, "/")
-            Dim sPattenStr As String = m_engine._UnixPath
+            Dim sPatternStr As String = m_engine._UnixPath
             ' _UnixPath is used as a regex pattern, so its metacharacters take effect. "$"
             ' sequences in the replacement are substitutions. Matching ignores case.
-            dosPath = Regex.Replace(FullPathDocumentName, sPattenStr, sRepStr, RegexOptions.IgnoreCase)
+            dosPath = Regex.Replace(FullPathDocumentName, sPatternStr, sRepStr, RegexOptions.IgnoreCase)
             dosPath = dosPath.Replace("/"c, "\"c)
         End If
         _DebugContext = New DebugDocumentContext(FullPathDocumentName, dosPath, LineNumber, AddrMin)

@@ -53,8 +53,7 @@ Public Class DebugThread : Implements IDebugThread2
 #Region "IDebugThread2 interface"
     Public Function EnumFrameInfo(ByVal dwFieldSpec As enum_FRAMEINFO_FLAGS, ByVal nRadix As UInteger, ByRef ppEnum As Microsoft.VisualStudio.Debugger.Interop.IEnumDebugFrameInfo2) As Integer Implements Microsoft.VisualStudio.Debugger.Interop.IDebugThread2.EnumFrameInfo
         ' Frames are looked up by ThreadNumber, not ID; dwFieldSpec and nRadix are not used.
-        Dim list As EnumStackFrames = New EnumStackFrames(Process, Me.ThreadNumber)
-        ppEnum = list
+        ppEnum = New EnumStackFrames(Process, Me.ThreadNumber)
         Return VSConstants.S_OK
     End Function
 

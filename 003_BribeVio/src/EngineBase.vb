@@ -29,7 +29,7 @@ Friend MustInherit Class EngineBase
    Friend MustOverride Sub SetPassCount(ByVal breakpointNumber As Integer, ByVal bpPassCount As BP_PASSCOUNT)
    Friend MustOverride Function GetStackDepth(ByVal threadNum As Integer, ByRef depth As UInteger) As Boolean
    Friend MustOverride Function GetStackFrame(ByVal thread As DebugThread, ByVal frameNum As Integer, ByRef frame As DebugStackFrame) As Boolean
-   Friend MustOverride Function EvaluateExpression(ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal expression As String, ByRef name As String, ByRef value As String, ByRef type As String, ByRef numOfCheldren As Integer, ByRef errorMessage As String) As Boolean
+   Friend MustOverride Function EvaluateExpression(ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal expression As String, ByRef name As String, ByRef value As String, ByRef type As String, ByRef numOfChildren As Integer, ByRef errorMessage As String) As Boolean
    Friend MustOverride Function SetVariable(ByVal variable As String, ByVal val As String) As Boolean
    Friend MustOverride Sub GetChildren(ByVal engine As BribeVio, ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal fullName As String, ByVal parent As DebugProperty, ByRef tmpChildrenList As List(Of DebugProperty))
    Friend MustOverride Function ReadMemory(ByVal addr As UInt64, ByVal dwCount As UInteger, ByVal rgbMemory As Byte(), ByRef pdwRead As UInteger, ByRef pdwUnreadable As UInteger) As Boolean

@@ -55,9 +55,7 @@ Public Class EnumProcess
   End Function
 
   Public Function Clone(<System.Runtime.InteropServices.Out()> ByRef ppEnum As IEnumDebugProcesses2) As Integer Implements IEnumDebugProcesses2.Clone
-    Dim newEnum As EnumProcess = New EnumProcess(Me)
-
-    ppEnum = DirectCast(newEnum, IEnumDebugProcesses2)
+    ppEnum = New EnumProcess(Me)
 
     Return VSConstants.S_OK
   End Function

@@ -156,23 +156,23 @@ Friend Class GdbSession
       ' the line that started the GDB session.
       If _ctrcPid = 0 Then
          'When no PID known, break execution in using GDB client
-         cmd = ConfigKeys.Break
+         cmd = ConfigKeys.ListAllProcesses
          BashShellUtill.SendCommand(_ControlChannel, cmd, response)
 
-         Dim responeSplited As String() = response.Split(ControlChars.Lf)
-         For Each control As String In responeSplited
-            Dim bragcSplitedRegEx As String = ConfigKeys.break_from_gdbbragsplit_lineRegEx
-            Dim match As Match = System.Text.RegularExpressions.Regex.Match(control, bragcSplitedRegEx)
+         Dim responseLines As String() = response.Split(ControlChars.Lf)
+         For Each control As String In responseLines
+            Dim lineRegEx As String = ConfigKeys.ProcessLineRegEx
+            Dim match As Match = System.Text.RegularExpressions.Regex.Match(control, lineRegEx)
 
             If match.Success Then
-               Dim controlCPid As String = match.Groups(2).Value.ToString()
+               Dim commandLine As String = match.Groups(2).Value.ToString()
 
-               If controlCPid = _StartCmdline Then
+               If commandLine = _StartCmdline Then
                   Dim targetPID As String = match.Groups(1).Value.ToString()
                   Dim convTargetPID As Integer = Convert.ToInt32(targetPID)
-                  ' Ctrc2 is followed by the pid parsed from that matching line. Only the first
+                  ' SendInterrupt is followed by the pid parsed from that matching line. Only the first
                   ' match is signalled.
-                  cmd = ConfigKeys.Ctrc2 & convTargetPID
+                  cmd = ConfigKeys.SendInterrupt & convTargetPID
                   BashShellUtill.SendCommand(_ControlChannel, cmd, response)
                   Exit For
                End If
@@ -180,7 +180,7 @@ Friend Class GdbSession
          Next
       Else
          'When PID known, break execution by sending -INT signal from Linux
-         cmd = ConfigKeys.Ctrc2 & _ctrcPid
+         cmd = ConfigKeys.SendInterrupt & _ctrcPid
          BashShellUtill.SendCommand(_ControlChannel, cmd, response)
       End If
 
@@ -220,7 +220,7 @@ Friend Class GdbSession
 
       ' A cached frame is returned without sending any command. The cache is cleared each time the
       ' target runs.
-      rc = _uniqueStrackFrame.TryGetFrame(threadNum, frameNum, frame)
+      rc = _frameCache.TryGetFrame(threadNum, frameNum, frame)
 
       If rc = False AndAlso SelectFrame(threadNum, frameNum) Then
          Dim cmd As String = ConfigKeys.GetFrame
@@ -233,15 +233,15 @@ Friend Class GdbSession
          If match.Success Then
             frame = New DebugStackFrame(thisProcess.Engine, thread, frameNum)
 
-            'get the stck frame address
+            'get the stack frame address
             frame.AddrMax = UInt32.Parse(match.Groups(1).Value, System.Globalization.NumberStyles.AllowHexSpecifier)
             ' A frame is reported as a single address, so the minimum equals the maximum.
             frame.AddrMin = frame.AddrMax
 
-            'get the stck frame function name
+            'get the stack frame function name
             frame.FunctionName = match.Groups(2).Value
 
-            'get the stck frame file full path name, only if the file is available
+            'get the stack frame file full path name, only if the file is available
             If match.Groups(3).Success Then
                frame.DocumentName = match.Groups(3).Value
             End If
@@ -250,7 +250,7 @@ Friend Class GdbSession
                frame.FullPathDocumentName = match.Groups(4).Value
             End If
 
-            'get the stck frame line number
+            'get the stack frame line number
             If match.Groups(5).Success Then
                frame.LineNumber = Convert.ToUInt32(match.Groups(5).Value)
             End If
@@ -301,7 +301,7 @@ Friend Class GdbSession
             End If
 
             'Unique the data 
-            _uniqueStrackFrame.AddFrame(threadNum, frameNum, frame)
+            _frameCache.AddFrame(threadNum, frameNum, frame)
             rc = True
          End If
 
@@ -432,9 +432,9 @@ Friend Class GdbSession
       Dim varType As String = match.Groups(4).Value
       Dim varValue As String = match.Groups(5).Value
 
-      ' An entry with an empty, null or vtable name is an unnamed layer rather than a member. It
+      ' An entry named public, private or protected is an unnamed layer rather than a member. It
       ' is expanded recursively with its name added to the path instead of being listed.
-      If varName = ConfigKeys.EmptyString OrElse varName = ConfigKeys.NullString OrElse varName = ConfigKeys.vTableString Then
+      If varName = ConfigKeys.PublicLayer OrElse varName = ConfigKeys.PrivateLayer OrElse varName = ConfigKeys.ProtectedLayer Then
          Dim complexTypeEvalFlags As UInt64
          complexTypeEvalFlags = DebugFlags.IsLocalVariable Or DebugFlags.IsGeneric Or DebugFlags.HasValueOverride
 
@@ -618,7 +618,7 @@ Friend Class GdbSession
       End If
 
       If passCount <> 0 Then
-         cmd &= ConfigKeys._i & passCount
+         cmd &= ConfigKeys.IgnoreCountPrefix & passCount
       End If
 
       Dim response As String
@@ -642,14 +642,14 @@ Friend Class GdbSession
       Return rc
    End Function
 
-   Friend Overrides Function EvaluateExpression(ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal expression As String, ByRef name As String, ByRef value As String, ByRef type As String, ByRef numOfCheldren As Integer, ByRef errorMessage As String) As Boolean
+   Friend Overrides Function EvaluateExpression(ByVal threadNum As Integer, ByVal frameNum As Integer, ByVal expression As String, ByRef name As String, ByRef value As String, ByRef type As String, ByRef numOfChildren As Integer, ByRef errorMessage As String) As Boolean
 
       Dim rc As Boolean = False
       name = Nothing
       value = Nothing
       type = Nothing
-      numOfCheldren = 0
-      errorMessage = ConfigKeys.GlobalVariableString
+      numOfChildren = 0
+      errorMessage = ConfigKeys.EvaluateFailed
 
       If SelectFrame(threadNum, frameNum) = False Then
          Return False
@@ -658,7 +658,7 @@ Friend Class GdbSession
       Dim evalName As String
       ' The variable-object path is tried first because it also yields the type and child count.
       ' The fallback print gives only a value, with a fixed type string.
-      If EvalVariable(expression, evalName, numOfCheldren, value, type) Then
+      If EvalVariable(expression, evalName, numOfChildren, value, type) Then
          name = expression
          rc = True
          DeleteVariable(evalName)
@@ -689,16 +689,16 @@ Friend Class GdbSession
 
       Dim rc As Boolean = False
       pdwRead = 0
-      Dim respose As String
+      Dim response As String
       pdwRead = 0
 
       ' addr and dwCount are concatenated in decimal.
-      Dim cmd As String = ConfigKeys.GetMemoryStr & addr & ConfigKeys._i64 & dwCount
+      Dim cmd As String = ConfigKeys.GetMemoryStr & addr & ConfigKeys.MemoryReadFormat & dwCount
 
-      SendSyncCommand(cmd, respose)
+      SendSyncCommand(cmd, response)
 
-      Dim regEx As String = ConfigKeys.GetMemroyRegEx
-      Dim match As Match = System.Text.RegularExpressions.Regex.Match(respose, regEx)
+      Dim regEx As String = ConfigKeys.GetMemoryRegEx
+      Dim match As Match = System.Text.RegularExpressions.Regex.Match(response, regEx)
 
 
       If match.Success Then
@@ -706,7 +706,7 @@ Friend Class GdbSession
          Dim content As String = match.Groups(2).Value
 
 
-         Dim memory As MatchCollection = System.Text.RegularExpressions.Regex.Matches(content, ConfigKeys.MemroyRegEx)
+         Dim memory As MatchCollection = System.Text.RegularExpressions.Regex.Matches(content, ConfigKeys.MemoryRegEx)
 
          Dim i As UInteger = 0
 
@@ -750,7 +750,7 @@ Friend Class GdbSession
       Dim skipFirst As Boolean = False
 
       Do
-         Dim cmd As String = ConfigKeys.GetDisassembly & current & ConfigKeys.To_ & [next] & ConfigKeys._m
+         Dim cmd As String = ConfigKeys.GetDisassembly & current & ConfigKeys.EndAddressPrefix & [next] & ConfigKeys.DisassemblyMode
          Dim response As String
          SendSyncCommand(cmd, response)
 
@@ -853,8 +853,8 @@ Friend Class GdbSession
 
       'need to set the height output to to big so the gdb will not page the response and will
       'send "press any key to see more" message which will interfere with our response
-      Dim setHight As String = "set height 0"
-      result = SendSyncCommand(setHight, response)
+      Dim setHeight As String = "set height 0"
+      result = SendSyncCommand(setHeight, response)
       If result = False OrElse IsSuccessResponse(response) = False Then
          MessageBox.Show("Set Hight Failed")
       End If
@@ -1057,12 +1057,12 @@ Friend Class GdbSession
 
 
    'this method - sends gdb command and get the response. status should be updated
-   Friend Overridable Function SendSyncCommand(ByVal cmd As String, ByRef respose As String) As Boolean
+   Friend Overridable Function SendSyncCommand(ByVal cmd As String, ByRef response As String) As Boolean
       Logger.Debug(ConfigKeys.SendSyncCommandPrefix & cmd)
 
       _CommandChannel.Send(cmd)
 
-      respose = ""
+      response = ""
 
       'Look for the end of response (prompt)
       Do
@@ -1071,17 +1071,17 @@ Friend Class GdbSession
          If receive Is Nothing Then
             Exit Do
          End If
-         respose &= receive
-      Loop While IsPromptResponse(respose) = False
+         response &= receive
+      Loop While IsPromptResponse(response) = False
 
       'write response to log file
-      Logger.Debug("SendSyncCommand RESPONSE:" & respose)
+      Logger.Debug("SendSyncCommand RESPONSE:" & response)
 
       ' The result is always True. Callers judge success from the response text.
       Return True
    End Function
 
-   'thuis method - sends gdb command async to execute
+   'this method - sends gdb command async to execute
    Friend Overridable Function SendAsyncCommand(ByVal cmd As String) As Boolean
       Logger.Debug("SendAsyncCommand:" & cmd)
 
@@ -1113,7 +1113,7 @@ Friend Class GdbSession
          _StartCommand.Reset()
 
          ' Cached frames belong to the last stop. Once the target runs again they are stale.
-         _uniqueStrackFrame.Clear()
+         _frameCache.Clear()
          Dim lastChunk As String = ""
 
          While _Alive AndAlso _State <> GdbState.PROMPT
@@ -1122,7 +1122,7 @@ Friend Class GdbSession
             ' output is processed.
             Dim sz As Integer = _CommandChannel.NonPromptReceive(chunk)
             If sz = -1 Then
-               Logger.Debug(ConfigKeys.AsyncThredReaderTimeOut)
+               Logger.Debug(ConfigKeys.AsyncThreadReaderTimeOut)
                _State = GdbState.TERMINATED
                _Alive = False
                Exit While
@@ -1136,7 +1136,7 @@ Friend Class GdbSession
             'after the last Lf is not a whole line yet, so it waits for the next pass.
             Dim lines As String() = lastChunk.Split(ControlChars.Lf)
             For Each line As String In lines.Take(lines.Length - 1)
-               Logger.Debug(ConfigKeys.AsyncThredReaderLine & line)
+               Logger.Debug(ConfigKeys.AsyncThreadReaderLine & line)
 
                Dim regEx As String = ConfigKeys.ThreadCreateRegEx
                Dim match As Match = System.Text.RegularExpressions.Regex.Match(line, regEx)
@@ -1146,7 +1146,7 @@ Friend Class GdbSession
                   Dim tid As String = match.Groups(2).Value.ToString()
                   thisProcess.AddThread(tid)
 
-                  Logger.Debug(ConfigKeys.AsyncThredReaderThreadCreated, tid)
+                  Logger.Debug(ConfigKeys.AsyncThreadReaderThreadCreated, tid)
 
                End If
 
@@ -1161,7 +1161,7 @@ Friend Class GdbSession
                      MessageBox.Show(ConfigKeys.RemoveThreadFailed)
                   End If
 
-                  Logger.Debug(ConfigKeys.AsyncThredReaderThredExit, tid)
+                  Logger.Debug(ConfigKeys.AsyncThreadReaderThreadExit, tid)
                End If
 
                regEx = ConfigKeys.AsyncMonitor
@@ -1304,7 +1304,7 @@ Friend Class GdbSession
       value = Nothing
       type = Nothing
 
-      Dim cmd As String = ConfigKeys.eval
+      Dim cmd As String = ConfigKeys.CreateVariable
       cmd &= variable
 
       Dim response As String
@@ -1375,7 +1375,7 @@ Friend Class GdbSession
    ''' Starts signaled, because no async command is pending.
    ''' </summary>
    Private _CommandFinished As ManualResetEvent = New ManualResetEvent(True)
-   Private _uniqueStrackFrame As FrameCache = New FrameCache()
+   Private _frameCache As FrameCache = New FrameCache()
    Private Logger As NLog.Logger = NLog.LogManager.GetCurrentClassLogger()
 
    ''' <summary>

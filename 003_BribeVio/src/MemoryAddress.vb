@@ -15,7 +15,7 @@ Public Class MemoryAddress
     Friend ReadOnly Property Address As UInteger
     Friend ReadOnly Property DocumentContext As IDebugDocumentContext2
 
-    Friend Sub SetDebugConext(ByVal context As IDebugDocumentContext2)
+    Friend Sub SetDebugContext(ByVal context As IDebugDocumentContext2)
         _DocumentContext = context
     End Sub
 

@@ -164,9 +164,7 @@ Friend Class PendingBreakpoint
       Dim boundBreakpoints As New List(Of BoundBreakpoint)
       boundBreakpoints.Add(_BoundBreakpoint)
 
-      Dim enumBoundBP As New BoundBreakpointEnum(boundBreakpoints)
-
-      ppEnum = enumBoundBP
+      ppEnum = New BoundBreakpointEnum(boundBreakpoints)
 
       hr = VSConstants.S_OK
     End If

@@ -44,7 +44,7 @@ Public Class Port
         BashShellUtill.SendCommand(shell, ConfigKeys.ProcessList & User, response)
         shell.Discard()
         For Each line As String In response.Split(ControlChars.Lf)
-            Dim match As Match = Regex.Match(line, ConfigKeys.break_from_gdbbragsplit_lineRegEx)
+            Dim match As Match = Regex.Match(line, ConfigKeys.ProcessLineRegEx)
             If match.Success Then
                 Dim exec As String = match.Groups(2).Value.Split(" "c)(0)
                 processes.Add(New DebugProcess(Me, UInteger.Parse(match.Groups(1).Value), exec, User, Host))

@@ -66,9 +66,7 @@ Public Class PortSupplier
 
     ' The enumerator is given _Ports itself rather than a copy, so ports added later are visible
     ' through it.
-    Dim portList As New EnumPorts(_Ports)
-
-    ppEnum = portList
+    ppEnum = New EnumPorts(_Ports)
 
     Return VSConstants.S_OK
   End Function

@@ -1,7 +1,6 @@
 Imports System.Collections.Generic
 Imports Microsoft.VisualStudio.Debugger.Interop
 Imports Microsoft.Win32
-Imports GlueProjectPackage
 
 
 ''' <summary>
@@ -28,7 +27,7 @@ Public Class VariableContainerProperty
 
     End Sub
     ''' <summary>
-    ''' Enumerate all childerns
+    ''' Enumerate all children
     ''' </summary>
     Public Overrides Function EnumChildren(ByVal dwFields As enum_DEBUGPROP_INFO_FLAGS, ByVal dwRadix As UInteger, ByRef guidFilter As Guid, ByVal dwAttribFilter As enum_DBG_ATTRIB_FLAGS, ByVal pszNameFilter As String, ByVal dwTimeout As UInteger, ByRef ppEnum As IEnumDebugPropertyInfo2) As Integer
         ' S_OK once the children are handed out; S_FALSE when none exist and ppEnum stays Nothing.
@@ -38,7 +37,7 @@ Public Class VariableContainerProperty
         Dim lst As List(Of DebugProperty)
         ' A variable that has no children is asked again on each enumeration, since an empty cache
         ' looks unfetched.
-        If _Childerns.Count = 0 Then
+        If _Children.Count = 0 Then
             _Engine._Debugger.GetChildren(_Engine, _ThreadNum, _FrameNum, _VariableInformation.FullName, _Parent, lst)
             For Each item As DebugProperty In lst
                 Me.AddChild(item)
@@ -46,14 +45,14 @@ Public Class VariableContainerProperty
 
         End If
 
-        If _Childerns.Count > 0 Then
+        If _Children.Count > 0 Then
 
             ' The bound is an upper index, so Count - 1 allocates exactly Count entries.
-            Dim outchildren(_Childerns.Count - 1) As DEBUG_PROPERTY_INFO
+            Dim outchildren(_Children.Count - 1) As DEBUG_PROPERTY_INFO
 
-            'enumerate the childers
+            'enumerate the children
             Dim count As UInteger = 0
-            For Each ch As DebugProperty In _Childerns
+            For Each ch As DebugProperty In _Children
 
                 ' GetPropertyInfo fills its result through an array, so a one-element array is
                 ' passed per child.
@@ -65,7 +64,7 @@ Public Class VariableContainerProperty
                 count += 1
             Next
 
-            ppEnum = New EnumProperty(outchildren, _Childerns.Count)
+            ppEnum = New EnumProperty(outchildren, _Children.Count)
             result = VSConstants.S_OK
 
         End If
