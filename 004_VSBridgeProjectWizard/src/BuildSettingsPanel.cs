@@ -50,7 +50,7 @@ namespace VSBridgeProjectWizard
             get { return _txtCleanRule.Text; }
         }
 
-        public string CompileComand
+        public string CompileCommand
         {
             get { return _txtCompileCommand.Text; }
         }

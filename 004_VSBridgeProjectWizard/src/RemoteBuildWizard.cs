@@ -49,9 +49,9 @@ namespace VSBridgeProjectWizard
                     {
                         replacementsDictionary.Add("$CleanCmd$", inputForm.CleanRule);
                     }
-                    if (inputForm.CompileComand != null)
+                    if (inputForm.CompileCommand != null)
                     {
-                        replacementsDictionary.Add("$CompileCmd$", inputForm.CompileComand);
+                        replacementsDictionary.Add("$CompileCmd$", inputForm.CompileCommand);
                     }
                     if (inputForm.OutputPath != null)
                     {
@@ -65,12 +65,12 @@ namespace VSBridgeProjectWizard
                     {
                         replacementsDictionary.Add("$LinkCmd$", inputForm.LinkCommand);
                     }
-                    string _WizardRemoteTarget = "";
+                    string wizardRemoteTarget = "";
                     if (inputForm.HostName != null && inputForm.UserName != null)
                     {
-                        _WizardRemoteTarget = inputForm.UserName + "@" + inputForm.HostName;
+                        wizardRemoteTarget = inputForm.UserName + "@" + inputForm.HostName;
                     }
-                    replacementsDictionary.Add("$WizardRemoteTarget$", _WizardRemoteTarget);
+                    replacementsDictionary.Add("$WizardRemoteTarget$", wizardRemoteTarget);
                     if (inputForm.Password != null)
                     {
                         replacementsDictionary.Add("$WizardTargetPWD$", inputForm.Password);

@@ -145,7 +145,7 @@ namespace VSBridgeProjectWizard
 
         public string CleanRule { get { return _buildSettingsPanel.CleanRule; } }
 
-        public string CompileComand { get { return _buildSettingsPanel.CompileComand; } }
+        public string CompileCommand { get { return _buildSettingsPanel.CompileCommand; } }
 
         public string LinkCommand { get { return _buildSettingsPanel.LinkCommand; } }
 
@@ -292,11 +292,11 @@ namespace VSBridgeProjectWizard
         {
             if (!string.IsNullOrEmpty(HostName) && !string.IsNullOrEmpty(UserName))
             {
-                using (GalveVio.CommunicationCenter.UI.SftpFileBrowserDialog folderBrowserDialog = new GalveVio.CommunicationCenter.UI.SftpFileBrowserDialog(HostName, UserName, Password))
+                using (GalveVio.CommunicationCenter.UI.SftpFileBrowserDialog fileBrowserDialog = new GalveVio.CommunicationCenter.UI.SftpFileBrowserDialog(HostName, UserName, Password))
                 {
-                    if (folderBrowserDialog.ShowDialog() == global::System.Windows.Forms.DialogResult.OK)
+                    if (fileBrowserDialog.ShowDialog() == global::System.Windows.Forms.DialogResult.OK)
                     {
-                        return folderBrowserDialog.FullPath;
+                        return fileBrowserDialog.FullPath;
                     }
                 }
             }
