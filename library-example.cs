@@ -1,4 +1,4 @@
-// An example of the communication center (part 002) used as a library, run by Mono's csharp as
+// An example of the communication center (GalveVioCommunicationCenter) used as a library, run by Mono's csharp as
 // the README shows: a shell from TargetsPool runs one command, then SshSyncFS puts a file into a
 // new remote folder, gets it back under another name, and removes both.
 using System.IO;
