@@ -119,6 +119,37 @@ namespace GalveVio.Tests
         }
 
         [Fact]
+        public void ListButtonsActOnTheItemSelectedAfterAnEarlierNewFolder()
+        {
+            MakeRemoteFolder();
+            using (var dialog = new FileDialog())
+            using (var timer = new Timer { Interval = 200 })
+            {
+                string name = null;
+                timer.Tick += (s, e) =>
+                {
+                    InputBox box = Application.OpenForms.OfType<InputBox>().FirstOrDefault(f => f.Visible);
+                    if (box != null)
+                    {
+                        box.Controls.Find("_textBox", false)[0].Text = name;
+                        ((Button)box.Controls.Find("_btnAction", false)[0]).PerformClick();
+                    }
+                };
+                timer.Start();
+                dialog.Show();
+                Wait.Until(() => dialog.List.Items.Count == 3);
+                dialog.List.Focus();
+                foreach (string folderName in new[] { "one", "two" })
+                {
+                    dialog.List.Items[dialog.List.Items.Count - 1].Selected = true;
+                    name = folderName;
+                    dialog.NewFolder.PerformClick();
+                    Wait.Until(() => dialog.Names.Contains(folderName));
+                }
+            }
+        }
+
+        [Fact]
         public void OneFolderIsListedAtATimeAndATypedPathMayEndWithASlash()
         {
             string folder = MakeRemoteFolder();

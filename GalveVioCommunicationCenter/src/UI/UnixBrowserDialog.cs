@@ -495,9 +495,8 @@ namespace GalveVio.CommunicationCenter.UI
         #region New Folder
 
         /// <summary>
-        /// The list buttons are enabled while the list has focus and an item is selected, and
-        /// disabled when the tree gets focus or the list is refilled, since each of them acts on
-        /// a list item.
+        /// The list buttons are enabled while a list item is selected, and disabled when the tree
+        /// gets focus or the list is refilled, since each of them acts on a list item.
         /// </summary>
         private void UpdateListviewButtons(bool isEnabled)
         {
@@ -929,7 +928,7 @@ namespace GalveVio.CommunicationCenter.UI
 
         private void _lstFileSystemNodes_ItemSelectionChanged(object sender, ListViewItemSelectionChangedEventArgs e)
         {
-            UpdateListviewButtons(_lstFileSystemNodes.Focused && _lstFileSystemNodes.SelectedItems.Count > 0);
+            UpdateListviewButtons(_lstFileSystemNodes.SelectedItems.Count > 0);
             if (_lstFileSystemNodes.SelectedItems.Count == 1)
             {
                 var item = (FileSystemNodeListViewItem)_lstFileSystemNodes.SelectedItems[0];
